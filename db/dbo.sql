@@ -1,0 +1,14 @@
+-- Schema dbo: organismes, and the checks shared by several areas.
+-- Procedure parameters are named p_<name of the code's @parameter> (the data worker adds the prefix).
+CREATE TABLE dbo.ORGANISME (
+  CdOrganisme CHAR(5) NOT NULL PRIMARY KEY,
+  LibOrganisme VARCHAR(100) NOT NULL,
+  EstGds TINYINT(1) NOT NULL DEFAULT 0
+);
+
+DELIMITER //
+CREATE PROCEDURE dbo.sp_get_ORGANISME(IN p_CdOrganisme CHAR(5))
+BEGIN
+  SELECT * FROM dbo.ORGANISME WHERE CdOrganisme = p_CdOrganisme;
+END //
+DELIMITER ;
