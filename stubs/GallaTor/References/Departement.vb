@@ -29,6 +29,12 @@ Namespace GallaTor.Objets.References
 
     Public Module DepartementExtensions
 
+        ''' <summary>Numéro du département en chiffres, culture invariante ("68").</summary>
+        <Extension()>
+        Public Function ToNumberInvariantString(dept As Departement) As String
+            Return CInt(dept).ToString(CultureInfo.InvariantCulture)
+        End Function
+
         ''' <summary>Nom du département ("Haut-Rhin") ; son numéro sur deux chiffres s'il n'a pas de nom ; vide si NonDefini.</summary>
         <Extension()>
         Public Function ToDepartementString(dept As Departement) As String
