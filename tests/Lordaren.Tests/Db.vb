@@ -29,6 +29,7 @@ Public Module Db
         If GallaTor.Objets.Core.BaseEntity.Services IsNot Nothing Then Return
         Dim services As New ServiceCollection()
         services.AddSingleton(New Lordaren.Apps.GestIpg.GestIpgRuntimeSettings(New Lordaren.Authentication.Entities.User("test")))
+        services.AddSingleton(Of Lordaren.InterServices.Objets.ITiersLoader, Lordaren.Elevage.Objets.Arsoe.TiersLoader)()
         GallaTor.Objets.Core.BaseEntity.Services = services.BuildServiceProvider()
     End Sub
 

@@ -114,23 +114,23 @@ Namespace Elevage.Editions
 
 #Region " Chargeurs de base "
 
-        Public Overloads Shared Function Load(ByVal ti As Objets.Tiers) As EditHistoViewElevageCollection
+        Public Overloads Shared Function Load(ByVal ti As Tiers) As EditHistoViewElevageCollection
 
             Return Load_Tiers(ti, Nothing)
         End Function
 
-        Public Overloads Shared Function Load(ByVal ti As Objets.Tiers, _
+        Public Overloads Shared Function Load(ByVal ti As Tiers, _
           ByVal handler As EventHandler(Of DataProcessingEventArgs)) As EditHistoViewElevageCollection
 
             Return Load_Tiers(ti, handler)
         End Function
 
-        Public Overloads Shared Function Load(ByVal ti As Objets.Tiers, ByVal orga As Organisme) As EditHistoViewElevageCollection
+        Public Overloads Shared Function Load(ByVal ti As Tiers, ByVal orga As Organisme) As EditHistoViewElevageCollection
 
             Return Load_Tiers(ti, orga, Nothing)
         End Function
 
-        Public Overloads Shared Function Load(ByVal ti As Objets.Tiers, ByVal orga As Organisme, _
+        Public Overloads Shared Function Load(ByVal ti As Tiers, ByVal orga As Organisme, _
           ByVal handler As EventHandler(Of DataProcessingEventArgs)) As EditHistoViewElevageCollection
 
             Return Load_Tiers(ti, orga, handler)
@@ -178,7 +178,7 @@ Namespace Elevage.Editions
             Return Load_ModeleMode(idModele, modeEdit, handler)
         End Function
 
-        Private Overloads Shared Function Load_Tiers(ByVal ti As Objets.Tiers, ByVal handler As EventHandler(Of DataProcessingEventArgs)) As EditHistoViewElevageCollection
+        Private Overloads Shared Function Load_Tiers(ByVal ti As Tiers, ByVal handler As EventHandler(Of DataProcessingEventArgs)) As EditHistoViewElevageCollection
 
             ' Only this holder overload rejects a null holder with ArgumentNullException.
             ArgumentNullException.ThrowIfNull(ti, NameOf(ti))
@@ -190,7 +190,7 @@ Namespace Elevage.Editions
             Return EditHistoViewElevageCollection.NewInstance((From v As EditHistoViewElevage In ehvc Order By v.DateHeureEdition Descending))
         End Function
 
-        Private Overloads Shared Function Load_Tiers(ByVal ti As Objets.Tiers, ByVal orga As Organisme, _
+        Private Overloads Shared Function Load_Tiers(ByVal ti As Tiers, ByVal orga As Organisme, _
            ByVal handler As EventHandler(Of DataProcessingEventArgs)) As EditHistoViewElevageCollection
 
             Dim ehec As EditHistoElevageCollection = EditHistoElevageCollection.Load(ti, orga, handler)

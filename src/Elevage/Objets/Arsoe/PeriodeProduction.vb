@@ -1,0 +1,65 @@
+Imports Microsoft.Data.SqlClient
+
+Namespace Elevage.Objets.Arsoe
+
+    ''' <summary>
+    ''' A period during which a herd produces one species ("B" bovine, "O" ovine, "C" caprine,
+    ''' "P" porcine, "V" poultry); an open period has no end date.
+    ''' </summary>
+    <Serializable()>
+    Public Class PeriodeProduction
+
+        Private ReadOnly _Espece As String
+        Private ReadOnly _DateDebutProduction As DateOnly
+        Private ReadOnly _DateFinProduction As DateOnly
+
+        Private Sub New(dRow As DataRow)
+            _Espece = dRow("Espece").ToString()
+            _DateDebutProduction = DateOnly.FromDateTime(CDate(dRow("DtDebutProduction")))
+            If Not dRow.IsNull("DtFinProduction") Then _DateFinProduction = DateOnly.FromDateTime(CDate(dRow("DtFinProduction")))
+        End Sub
+
+        Public ReadOnly Property Espece As String
+            Get
+                Return _Espece
+            End Get
+        End Property
+
+        Public ReadOnly Property DateDebutProduction As DateOnly
+            Get
+                Return _DateDebutProduction
+            End Get
+        End Property
+
+        ''' <summary>DateOnly.MinValue (Nothing) while the period is open.</summary>
+        Public ReadOnly Property DateFinProduction As DateOnly
+            Get
+                Return _DateFinProduction
+            End Get
+        End Property
+
+        ''' <summary>Started, and open or ending today or later.</summary>
+        Public ReadOnly Property EstActif As Boolean
+            Get
+                Dim today As DateOnly = DateOnly.FromDateTime(Date.Today)
+                Return _DateDebutProduction <= today AndAlso (_DateFinProduction = Nothing OrElse _DateFinProduction >= today)
+            End Get
+        End Property
+
+        ''' <summary>The periods of a herd, oldest first.</summary>
+        Friend Shared Function LoadCheptel(numero As IdentifiantCheptel) As List(Of PeriodeProduction)
+            Dim dtbl As DataTable = NewEdeDataWorker.NewInstance().GetDataTable(Nothing, CommandType.StoredProcedure, "ede.sp_getcol_CHEPTEL_PERIODE_PRODUCTION_Cheptel",
+                                                                                New SqlParameter("@CpCheptel", numero.CodePays),
+                                                                                New SqlParameter("@NumCheptel", numero.Numero))
+            Dim periodes As New List(Of PeriodeProduction)
+            If dtbl IsNot Nothing Then
+                For Each dRow As DataRow In dtbl.Rows
+                    periodes.Add(New PeriodeProduction(dRow))
+                Next
+            End If
+            Return periodes
+        End Function
+
+    End Class
+
+End Namespace
