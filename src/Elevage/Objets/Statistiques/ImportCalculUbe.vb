@@ -60,13 +60,13 @@ Namespace Elevage.Objets.Statistiques
             If dRow.IsNull("Cheptel") = False Then SetNumeroCheptel(New IdentifiantCheptel(dRow("Cheptel").ToString.Substring(0, 2), dRow("Cheptel").ToString.Substring(2, 8)))
             ' An empty cell skips its setter and leaves that value untouched. A text cell that
             ' cannot convert throws instead of being skipped.
-            If dRow.IsNull("Cotisation_bovine (�)") = False Then SetCotisationBovine(CDec(dRow("Cotisation_bovine (�)")))
-            If dRow.IsNull("Cotisation_ovine (�)") = False Then SetCotisationOvine(CDec(dRow("Cotisation_ovine (�)")))
-            If dRow.IsNull("Cotisation_caprine (�)") = False Then SetCotisationCaprine(CDec(dRow("Cotisation_caprine (�)")))
+            If dRow.IsNull("Cotisation_bovine (€)") = False Then SetCotisationBovine(CDec(dRow("Cotisation_bovine (€)")))
+            If dRow.IsNull("Cotisation_ovine (€)") = False Then SetCotisationOvine(CDec(dRow("Cotisation_ovine (€)")))
+            If dRow.IsNull("Cotisation_caprine (€)") = False Then SetCotisationCaprine(CDec(dRow("Cotisation_caprine (€)")))
             ' CInt rounds halves to the even number, so 2.5 days becomes 2 and 3.5 becomes 4.
             If dRow.IsNull("Nb Jr _Vache") = False Then SetNombreJoursVache(CInt(dRow("Nb Jr _Vache")))
-            If dRow.IsNull("Nb Jr _M�le") = False Then SetNombreJoursMale(CInt(dRow("Nb Jr _M�le")))
-            If dRow.IsNull("Nb Jr _G�nisse") = False Then SetNombreJoursGenisse(CInt(dRow("Nb Jr _G�nisse")))
+            If dRow.IsNull("Nb Jr _Mâle") = False Then SetNombreJoursMale(CInt(dRow("Nb Jr _Mâle")))
+            If dRow.IsNull("Nb Jr _Génisse") = False Then SetNombreJoursGenisse(CInt(dRow("Nb Jr _Génisse")))
             If dRow.IsNull("UBE bovin _vache") = False Then SetUbeVache(CDec(dRow("UBE bovin _vache")))
             If dRow.IsNull("UBE bovin_autre") = False Then SetUbeAutresBovins(CDec(dRow("UBE bovin_autre")))
             If dRow.IsNull("REOLAN") = False Then SetNombreOvinsLait(CInt(dRow("REOLAN")))
