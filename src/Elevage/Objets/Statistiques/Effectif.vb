@@ -239,6 +239,25 @@ Namespace Elevage.Objets.Statistiques
         End Function
 
 
+        Protected Overrides Function InternalSaveEntityToDatabase(ByVal mode As String) As Boolean
+            Dim paramMODE As New SqlParameter("@MODE", SqlDbType.Char, 1)
+            paramMODE.Value = FillParameter(mode)
+            Dim paramId As New SqlParameter("@IDEffectif", SqlDbType.Int)
+            paramId.Value = FillParameter(MyBase.DatabasePrimaryKeyValue)
+            Dim paramNumCheptel As New SqlParameter("@NumCheptel", SqlDbType.Char, 8)
+            paramNumCheptel.Value = FillParameter(_NumeroCheptel.Numero)
+            Dim paramDtEffectif As New SqlParameter("@DtEffectif", SqlDbType.Date)
+            paramDtEffectif.Value = FillParameter(_DtEffectif)
+            Dim paramDtMaj As New SqlParameter("@DtMajFichierSource", SqlDbType.Date)
+            paramDtMaj.Value = FillParameter(_DtMajFichierSource)
+            Dim paramDtExtraction As New SqlParameter("@DtExtraction", SqlDbType.DateTime)
+            paramDtExtraction.Value = FillParameter(_DtExtraction)
+            Dim paramCdMode As New SqlParameter("@CdModeExtraction", SqlDbType.VarChar, 10)
+            paramCdMode.Value = FillParameter(_CdModeExtraction)
+
+            Return ProcessEntityWithUpdateResults(ExecuteNonQuery(CommandType.StoredProcedure, "stats.Action_EFF_PAR_CATEGORIE", paramMODE, paramId, paramNumCheptel, paramDtEffectif, paramDtMaj, paramDtExtraction, paramCdMode))
+        End Function
+
         ''' <summary>
         ''' Stops at the first missing field, so the user sees only one warning at a time.
         ''' </summary>
@@ -976,6 +995,25 @@ Exit_Sub:
 			_Categorie = CategorieEffectif.GetCategorieEffectif(_CdCategorie)
 
 		End Sub
+
+		Protected Overrides Function InternalSaveEntityToDatabase(mode As String) As Boolean
+			Dim paramMODE As New SqlParameter("@MODE", SqlDbType.Char, 1)
+			paramMODE.Value = FillParameter(mode)
+			Dim paramId As New SqlParameter("@IDEffectifDetail", SqlDbType.Int)
+			paramId.Value = FillParameter(MyBase.DatabasePrimaryKeyValue)
+			Dim paramCdEffectif As New SqlParameter("@CdEffectif", SqlDbType.Int)
+			paramCdEffectif.Value = FillParameter(_CdEffectif)
+			Dim paramCpBovin As New SqlParameter("@CpBovin", SqlDbType.Char, 2)
+			paramCpBovin.Value = FillParameter(_NumBovin.CodePays)
+			Dim paramNumBovin As New SqlParameter("@NumBovin", SqlDbType.VarChar, 12)
+			paramNumBovin.Value = FillParameter(_NumBovin.Numero)
+			Dim paramCause As New SqlParameter("@CauseEntree", SqlDbType.Char, 1)
+			paramCause.Value = FillParameter(_CauseEntree)
+			Dim paramCdCategorie As New SqlParameter("@CdCategorie", SqlDbType.Int)
+			paramCdCategorie.Value = FillParameter(_CdCategorie)
+
+			Return ProcessEntityWithUpdateResults(ExecuteNonQuery(CommandType.StoredProcedure, "stats.Action_EFF_PAR_CATEGORIE_DETAIL", paramMODE, paramId, paramCdEffectif, paramCpBovin, paramNumBovin, paramCause, paramCdCategorie))
+		End Function
 
 		''' <summary>
 		''' Stops at the first missing field, so the user sees one warning per validation attempt.
