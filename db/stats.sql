@@ -273,3 +273,8 @@ BEGIN
 END //
 
 DELIMITER ;
+
+-- Statuses of the Octagri anomalies (dictionary STANCH).
+INSERT IGNORE INTO ref.EDE_DIVERS (CdRef, ValRef, LibRef) VALUES
+  ('STANCH', '-', 'Aucun'), ('STANCH', 'T', 'Traité'), ('STANCH', 'C', 'A contacter'), ('STANCH', 'D', 'Dossier envoyé'),
+  ('STANCH', 'E', 'A expertiser'), ('STANCH', 'I', 'Voir en interne'), ('STANCH', 'X', 'Ignoré');
