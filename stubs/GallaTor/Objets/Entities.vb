@@ -178,7 +178,8 @@ Namespace GallaTor.Objets.Core
 
         <ThreadStatic()> Private Shared _SavesRunning As Integer
 
-        Private _DataState As DataState = DataState.NewNotPersistent
+        ' No initializer: it would run after the base constructor and undo the deserialized state.
+        Private _DataState As DataState
         Private _PrimaryKey As Object
         <NonSerialized()> Private _SavingMode As String
 

@@ -117,6 +117,27 @@ Namespace Elevage.Objets.Gds
             _LoadedCheptel = False
         End Sub
 
+        ''' <summary>
+        ''' Enregistre la période selon le mode ("I", "U" ou "D"). Un ajout reçoit l'identifiant
+        ''' créé ; une date de fin ouverte (DateOnly.MinValue) est enregistrée à NULL.
+        ''' </summary>
+        Protected Overrides Function InternalSaveEntityToDatabase(ByVal mode As String) As Boolean
+            Dim pMode As New SqlParameter("@MODE", SqlDbType.Char, 1)
+            Dim pIdGdsCheptelAsda As New SqlParameter("@IdGdsCheptelAsda", SqlDbType.Int)
+            Dim pNumeroCheptel As New SqlParameter("@Cheptel", SqlDbType.Char, 8)
+            Dim pDtDebut As New SqlParameter("@DtDebut", SqlDbType.Date)
+            Dim pDtFin As New SqlParameter("@DtFin", SqlDbType.Date)
+            Dim pTypeAsda As New SqlParameter("@TypeAsda", SqlDbType.VarChar, 3)
+            pMode.Value = FillParameter(mode)
+            pIdGdsCheptelAsda.Value = FillParameter(IdGdsCheptelAsda)
+            pNumeroCheptel.Value = FillParameter(_NumCheptel?.Numero)
+            pDtDebut.Value = FillParameter(_DtDebut)
+            pDtFin.Value = FillParameter(_DtFin)
+            pTypeAsda.Value = FillParameter(_TypeAsda)
+            Return ProcessEntityWithUpdateResults(ExecuteNonQuery(CommandType.StoredProcedure, "ede.Action_GDS_CHEPTEL_ASDA",
+                                                                  pMode, pIdGdsCheptelAsda, pNumeroCheptel, pDtDebut, pDtFin, pTypeAsda))
+        End Function
+
 #End Region
 
 #Region " Validation "
@@ -129,7 +150,7 @@ Namespace Elevage.Objets.Gds
             ArgumentNullException.ThrowIfNull(e, NameOf(e))
             Call MyBase.OnValidating(e)
             '   Test 1 : le cheptel doit être renseigné
-            If _Cheptel Is Nothing Then
+            If Me.Cheptel Is Nothing Then
                 Call UserMessage.MessageWarning(WarnTitleSaisieIncomplete, "Le cheptel est obligatoire !")
                 e.Validated = False
                 Exit Sub
@@ -190,6 +211,7 @@ Namespace Elevage.Objets.Gds
                     ' Cheptel is also announced as changed, since it is derived from the number.
                     Call Me.OnPropertyChanging("NumeroCheptel", "Cheptel")
                     _NumCheptel = value
+                    _LoadedCheptel = False
                     Call Me.OnPropertyChanged("NumeroCheptel", "Cheptel")
                 End If
             End Set

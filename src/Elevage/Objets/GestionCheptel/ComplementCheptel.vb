@@ -446,6 +446,37 @@ Namespace Elevage.Objets.GestionCheptel
 
 #Region "Méthodes d'accès aux données"
 
+        ''' <summary>
+        ''' Enregistre le complément selon le mode ("I", "U" ou "D"). Un ajout reçoit l'identifiant
+        ''' créé ; une fin de validité ouverte (Date.MinValue) est enregistrée à NULL.
+        ''' </summary>
+        Protected Overrides Function InternalSaveEntityToDatabase(ByVal mode As String) As Boolean
+            Dim QryResult As QueryResult
+
+            '//Création des paramètres.
+            Dim paramMODE As New SqlParameter("@MODE", SqlDbType.Char, 1)
+            paramMODE.Value = FillParameter(mode)
+            Dim paramPK As New SqlParameter("@IdComplement", SqlDbType.Int)
+            paramPK.Value = FillParameter(Me.IdComplement)
+            Dim paramCheptel As New SqlParameter("@Cheptel", SqlDbType.Char, 8)
+            paramCheptel.Value = FillParameter(Me.NumeroCheptel?.Numero)
+            Dim paramOrga As New SqlParameter("@CdOrganisme", SqlDbType.Char, 5)
+            paramOrga.Value = FillParameter(Me.CodeOrganisme)
+            Dim paramTypeComplement As New SqlParameter("@CdTypeComplement", SqlDbType.VarChar, 10)
+            paramTypeComplement.Value = FillParameter(Me.CodeTypeComplement)
+            Dim paramDtDebutValidite As New SqlParameter("@DtDebutValidite", SqlDbType.DateTime)
+            paramDtDebutValidite.Value = FillParameter(Me.DateDebutValidite)
+            Dim paramDtFinValidite As New SqlParameter("@DtFinValidite", SqlDbType.DateTime)
+            paramDtFinValidite.Value = FillParameter(Me.DateFinValidite)
+            Dim paramObservations As New SqlParameter("@Observations", SqlDbType.VarChar, 255)
+            paramObservations.Value = FillParameter(Me.Observations)
+
+            '//Exécution de la requête.
+            QryResult = ExecuteNonQuery(CommandType.StoredProcedure, "ede.Action_CHEP_COMPLEMENTS", paramMODE, paramPK, paramCheptel, paramOrga,
+                                        paramTypeComplement, paramDtDebutValidite, paramDtFinValidite, paramObservations)
+            Return ProcessEntityWithUpdateResults(QryResult)
+        End Function
+
         Private Shared Function ReadData(ByVal idCompl As Integer) As DataRow
 
             ' Load treats a Nothing result as "no record for this key".
