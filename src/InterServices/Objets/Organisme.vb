@@ -6,7 +6,7 @@ Namespace InterServices.Objets
     ''' An organisme (GDS, milk recording, chamber ...) that owns reference data and bills.
     ''' </summary>
     <Serializable()>
-    Public Class Organisme
+    Partial Public Class Organisme
 
         Private Sub New(dRow As DataRow)
             IdOrganisme = dRow.Item("CdOrganisme").ToString
