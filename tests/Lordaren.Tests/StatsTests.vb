@@ -1,7 +1,9 @@
 Imports System.IO
 Imports GallaTor.Objets.References
 Imports Lordaren.Elevage.Objets.Arsoe
+Imports Lordaren.Core.UI
 Imports Lordaren.Elevage.Objets.Statistiques
+Imports Lordaren.Octagri.Process
 Imports NPOI.XSSF.UserModel
 
 Public Class StatsTests
@@ -146,6 +148,65 @@ Public Class StatsTests
         Assert.Equal(10, bilan.NombreTotalN10)
         Assert.Equal(18, bilan.Copy().NombreTotalR2)
         Assert.Equal(#1/1/2039#, bilan.DateDebutPeriode)
+    End Sub
+
+#End Region
+
+#Region " Anomalies Octagri "
+
+    <Fact>
+    Public Sub CheptelAnoOctagri_CreeeDUnControle_SEnregistreSeRelitEtChangeDeStatut()
+        Dim numero As String = NouveauNumero("67")
+        Db.Exec("INSERT INTO ede.CHEPTEL (CpCheptel, NumCheptel, Denomination, Commune, CategorieCheptelBovin) VALUES ('FR', @p0, 'EARL OCTA', 'COLMAR', 'VL')", numero)
+        Db.Exec("INSERT INTO ede.CHEPTEL_PERIODE_PRODUCTION VALUES ('FR', @p0, 'B', '2001-01-01', NULL), ('FR', @p0, 'C', '2001-01-01', '2002-01-01'), ('FR', @p0, 'V', '2001-01-01', NULL)", numero)
+        Db.Exec("INSERT INTO ede.CHEPTEL_ENT_OCTAGRI VALUES ('FR', @p0, @p1, 'EXT-42')", numero, "E" & numero.Substring(2))
+        Dim chept As Cheptel = Cheptel.Load(New IdentifiantCheptel("FR", numero))
+
+        Dim ano As New CheptelAnoOctagri(chept, New TiersOctagriCheckResult(TiersOctagriCheckResultType.DonneesDifferentes, "Adresse différente"))
+        Assert.True(ano.SaveToDatabase())
+        Dim relue As CheptelAnoOctagri = CheptelAnoOctagri.Load(chept, chept.EntrepriseOctagri, 2)
+
+        Assert.Equal("E" & numero.Substring(2), relue.CodeEntrepriseOctagri)
+        Assert.Equal("EXT-42", relue.IdEntrepriseOctagri)
+        Assert.Equal(TiersOctagriCheckResultType.DonneesDifferentes, relue.CodeAnomalie)
+        Assert.Equal("Adresse différente", relue.LibelleAnomalie)
+        Assert.Equal("-", relue.Statut)
+        Assert.Equal(BasicIcons.NoIcon, relue.IconeStatut)
+        Assert.Equal({True, False, False, False, True}, {relue.EstBovins, relue.EstOvins, relue.EstCaprins, relue.EstPorcins, relue.EstVolailles})
+        Assert.Equal(LordarenIcons.Volailles, relue.IconeEstVolailles)
+        Assert.Equal("EARL OCTA", relue.NomEleveur)
+        Assert.Equal("VL", relue.Categorie)
+        Assert.EndsWith("/EXT-42", relue.LienHttpOctagri.ToString())
+
+        Assert.True(relue.MarkStatutContacter(True))
+        Dim contactee As CheptelAnoOctagri = CheptelAnoOctagri.Load(chept.NumeroCheptel, relue.CodeEntrepriseOctagri, 2)
+        Assert.Equal("C", contactee.Statut)
+        Assert.Equal("A contacter", contactee.LibelleStatut)
+        Assert.Equal(LordarenIcons.Telephone, contactee.IconeStatut)
+        Assert.True(contactee.MarkStatutIgnorer(False))
+        Assert.Equal("C", CheptelAnoOctagri.Load(chept.NumeroCheptel, relue.CodeEntrepriseOctagri, 2).Statut)
+        Assert.True(contactee.SaveToDatabase())
+        Assert.Equal("X", CheptelAnoOctagri.Load(chept.NumeroCheptel, relue.CodeEntrepriseOctagri, 2).Statut)
+    End Sub
+
+    <Fact>
+    Public Sub CheptelAnoOctagri_Copy_RestitueChaqueChamp_SansEntrepriseLeCodeEstVide()
+        Dim numero As String = NouveauNumero("67")
+        Db.Exec("INSERT INTO ede.CHEPTEL (CpCheptel, NumCheptel, Denomination) VALUES ('FR', @p0, 'EARL COPIE')", numero)
+        Db.Exec("INSERT INTO ede.CHEPTEL_PERIODE_PRODUCTION VALUES ('FR', @p0, 'O', '2001-01-01', NULL)", numero)
+        Dim ano As New CheptelAnoOctagri(Cheptel.Load(New IdentifiantCheptel("FR", numero)), New TiersOctagriCheckResult(TiersOctagriCheckResultType.EntrepriseAbsente, "Pas d'entreprise"))
+        Assert.True(ano.MarkStatutDossierEnvoye(False))
+
+        Dim copie As CheptelAnoOctagri = CType(ano.Copy(), CheptelAnoOctagri)
+
+        Assert.Equal(String.Empty, copie.CodeEntrepriseOctagriFormatted)
+        Assert.Equal(2, copie.IndicateurSynchronisation)
+        Assert.Equal(TiersOctagriCheckResultType.EntrepriseAbsente, copie.CodeAnomalie)
+        Assert.Equal("Pas d'entreprise", copie.LibelleAnomalie)
+        Assert.Equal(ano.DateAnomalie, copie.DateAnomalie)
+        Assert.Equal("D", copie.Statut)
+        Assert.True(copie.EstOvins)
+        Assert.False(copie.EstBovins)
     End Sub
 
 #End Region
