@@ -154,6 +154,11 @@ Public Class StatsTests
 
 #Region " Anomalies Octagri "
 
+    ''' <summary>The statuses of db/stats.sql, in case the references were loaded again since.</summary>
+    Private Shared Sub InsererStatuts()
+        Db.Exec("INSERT IGNORE INTO ref.EDE_DIVERS (CdRef, ValRef, LibRef) VALUES ('STANCH', '-', 'Aucun'), ('STANCH', 'C', 'A contacter'), ('STANCH', 'D', 'Dossier envoyé'), ('STANCH', 'X', 'Ignoré')")
+    End Sub
+
     <Fact>
     Public Sub CheptelAnoOctagri_CreeeDUnControle_SEnregistreSeRelitEtChangeDeStatut()
         Dim numero As String = NouveauNumero("67")
@@ -161,6 +166,7 @@ Public Class StatsTests
         Db.Exec("INSERT INTO ede.CHEPTEL_PERIODE_PRODUCTION VALUES ('FR', @p0, 'B', '2001-01-01', NULL), ('FR', @p0, 'C', '2001-01-01', '2002-01-01'), ('FR', @p0, 'V', '2001-01-01', NULL)", numero)
         Db.Exec("INSERT INTO ede.CHEPTEL_ENT_OCTAGRI VALUES ('FR', @p0, @p1, 'EXT-42')", numero, "E" & numero.Substring(2))
         Dim chept As Cheptel = Cheptel.Load(New IdentifiantCheptel("FR", numero))
+        InsererStatuts()
 
         Dim ano As New CheptelAnoOctagri(chept, New TiersOctagriCheckResult(TiersOctagriCheckResultType.DonneesDifferentes, "Adresse différente"))
         Assert.True(ano.SaveToDatabase())
@@ -194,6 +200,7 @@ Public Class StatsTests
         Dim numero As String = NouveauNumero("67")
         Db.Exec("INSERT INTO ede.CHEPTEL (CpCheptel, NumCheptel, Denomination) VALUES ('FR', @p0, 'EARL COPIE')", numero)
         Db.Exec("INSERT INTO ede.CHEPTEL_PERIODE_PRODUCTION VALUES ('FR', @p0, 'O', '2001-01-01', NULL)", numero)
+        InsererStatuts()
         Dim ano As New CheptelAnoOctagri(Cheptel.Load(New IdentifiantCheptel("FR", numero)), New TiersOctagriCheckResult(TiersOctagriCheckResultType.EntrepriseAbsente, "Pas d'entreprise"))
         Assert.True(ano.MarkStatutDossierEnvoye(False))
 
