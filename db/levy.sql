@@ -447,3 +447,292 @@ BEGIN
 END //
 
 DELIMITER ;
+
+-- What the yearly extraction reads about the herds.
+
+DROP TABLE IF EXISTS ede.CHEPTEL_INFO;
+CREATE TABLE ede.CHEPTEL_INFO (
+  CpCheptel CHAR(2) NOT NULL,
+  NumCheptel CHAR(8) NOT NULL,
+  TypeExploitation CHAR(2) NOT NULL,
+  EstAdherantCL TINYINT(1) NOT NULL DEFAULT 0,
+  PRIMARY KEY (CpCheptel, NumCheptel)
+);
+
+DROP TABLE IF EXISTS ede.CHEPTEL_UNITE_LAITIERE;
+CREATE TABLE ede.CHEPTEL_UNITE_LAITIERE (
+  CpCheptel CHAR(2) NOT NULL,
+  NumCheptel CHAR(8) NOT NULL,
+  NumSecteur CHAR(3) NOT NULL,
+  DtDebut DATE NOT NULL,
+  DtFin DATE NULL,
+  PRIMARY KEY (CpCheptel, NumCheptel, DtDebut)
+);
+
+DROP TABLE IF EXISTS ede.CHEPTEL_ADRESSE_COURRIER;
+CREATE TABLE ede.CHEPTEL_ADRESSE_COURRIER (
+  CpCheptel CHAR(2) NOT NULL,
+  NumCheptel CHAR(8) NOT NULL,
+  Destinataire1 VARCHAR(50) NOT NULL DEFAULT '',
+  Destinataire2 VARCHAR(50) NOT NULL DEFAULT '',
+  ComplementAdresse VARCHAR(50) NOT NULL DEFAULT '',
+  AdresseVoie VARCHAR(50) NOT NULL DEFAULT '',
+  DistributionSpeciale VARCHAR(50) NOT NULL DEFAULT '',
+  CodePostal VARCHAR(10) NOT NULL DEFAULT '',
+  Commune VARCHAR(50) NOT NULL DEFAULT '',
+  Pays VARCHAR(50) NOT NULL DEFAULT '',
+  PRIMARY KEY (CpCheptel, NumCheptel)
+);
+
+DROP TABLE IF EXISTS ede.HISTO_ARSOE_EDIT;
+CREATE TABLE ede.HISTO_ARSOE_EDIT (
+  CpCheptel CHAR(2) NOT NULL,
+  NumCheptel CHAR(8) NOT NULL,
+  CdTypeEdition VARCHAR(4) NOT NULL,
+  CdAnnee SMALLINT NOT NULL,
+  DtHeureEdition DATETIME NOT NULL,
+  NbPages INT NOT NULL DEFAULT 0,
+  NbBovinsValide INT NOT NULL DEFAULT 0,
+  EstProvisoire TINYINT(1) NOT NULL DEFAULT 0,
+  KEY (CpCheptel, NumCheptel)
+);
+
+DROP TABLE IF EXISTS ede.STAT_TYPE_NOTIF;
+CREATE TABLE ede.STAT_TYPE_NOTIF (
+  CpCheptel CHAR(2) NOT NULL,
+  NumCheptel CHAR(8) NOT NULL,
+  CdAnnee SMALLINT NOT NULL,
+  NbElectronique INT NOT NULL DEFAULT 0,
+  NbIgnore INT NOT NULL DEFAULT 0,
+  NbPapier INT NOT NULL DEFAULT 0,
+  PRIMARY KEY (CpCheptel, NumCheptel, CdAnnee)
+);
+
+DROP TABLE IF EXISTS ede.ABO_NOTIF_ELEC;
+CREATE TABLE ede.ABO_NOTIF_ELEC (
+  CpCheptel CHAR(2) NOT NULL,
+  NumCheptel CHAR(8) NOT NULL,
+  CdService CHAR(3) NOT NULL,
+  DtDebut DATE NOT NULL,
+  DtFin DATE NULL,
+  PRIMARY KEY (CpCheptel, NumCheptel, CdService, DtDebut)
+);
+
+DROP TABLE IF EXISTS ede.CONTRAT_CPB;
+CREATE TABLE ede.CONTRAT_CPB (
+  CpCheptel CHAR(2) NOT NULL,
+  NumCheptel CHAR(8) NOT NULL,
+  DtDebut DATE NOT NULL,
+  DtFin DATE NULL,
+  PRIMARY KEY (CpCheptel, NumCheptel, DtDebut)
+);
+
+DROP TABLE IF EXISTS ede.CPB_VEAU;
+CREATE TABLE ede.CPB_VEAU (
+  CpCheptel CHAR(2) NOT NULL,
+  NumCheptel CHAR(8) NOT NULL,
+  CpBovin CHAR(2) NOT NULL,
+  NumBovin VARCHAR(12) NOT NULL,
+  PRIMARY KEY (CpCheptel, NumCheptel, CpBovin, NumBovin)
+);
+
+DROP TABLE IF EXISTS ede.RECENSEMENT_OC;
+CREATE TABLE ede.RECENSEMENT_OC (
+  CpCheptel CHAR(2) NOT NULL,
+  NumCheptel CHAR(8) NOT NULL,
+  CdAnnee SMALLINT NOT NULL,
+  OvinsLaitRepro INT NOT NULL DEFAULT 0,
+  OvinsViandeRepro INT NOT NULL DEFAULT 0,
+  OvinsLaitAnneePassee INT NOT NULL DEFAULT 0,
+  OvinsViandeAnneePassee INT NOT NULL DEFAULT 0,
+  OvinsEngraisses INT NOT NULL DEFAULT 0,
+  CaprinsLaitRepro INT NOT NULL DEFAULT 0,
+  CaprinsViandeRepro INT NOT NULL DEFAULT 0,
+  CaprinsLaitAnneePassee INT NOT NULL DEFAULT 0,
+  CaprinsViandeAnneePassee INT NOT NULL DEFAULT 0,
+  CaprinsEngraisses INT NOT NULL DEFAULT 0,
+  PRIMARY KEY (CpCheptel, NumCheptel, CdAnnee)
+);
+
+DROP TABLE IF EXISTS ede.DOC_CIRC_OC;
+CREATE TABLE ede.DOC_CIRC_OC (
+  CpCheptel CHAR(2) NOT NULL,
+  NumCheptel CHAR(8) NOT NULL,
+  DtDocument DATE NOT NULL,
+  CdTypeDocument CHAR(1) NOT NULL,
+  KEY (CpCheptel, NumCheptel)
+);
+
+DROP TABLE IF EXISTS ede.SUIVI_APCA;
+CREATE TABLE ede.SUIVI_APCA (
+  CpCheptel CHAR(2) NOT NULL,
+  NumCheptel CHAR(8) NOT NULL,
+  Periode CHAR(6) NOT NULL,
+  CdCritere VARCHAR(10) NOT NULL,
+  Valeur DECIMAL(10,2) NOT NULL,
+  KEY (Periode, CdCritere)
+);
+
+DROP TABLE IF EXISTS ede.CVO_LISTE_VOLAILLE;
+CREATE TABLE ede.CVO_LISTE_VOLAILLE (
+  CpCheptel CHAR(2) NOT NULL,
+  NumCheptel CHAR(8) NOT NULL,
+  DtMiseEnPlace DATE NOT NULL,
+  CdCategorie VARCHAR(10) NOT NULL,
+  Quantite INT NOT NULL,
+  KEY (CpCheptel, NumCheptel)
+);
+
+DROP TABLE IF EXISTS ref.CVO_CATEGORIE_VOLAILLE;
+CREATE TABLE ref.CVO_CATEGORIE_VOLAILLE (
+  CdCategorie VARCHAR(10) NOT NULL PRIMARY KEY,
+  Famille VARCHAR(50) NOT NULL,
+  CaisseCoupDur TINYINT(1) NOT NULL DEFAULT 0
+);
+
+DROP TABLE IF EXISTS dbo.ORGANISME_OPTIONS_COMPTA;
+CREATE TABLE dbo.ORGANISME_OPTIONS_COMPTA (
+  CdOrganisme CHAR(5) NOT NULL,
+  DtDebut DATE NOT NULL,
+  UsesOctagri TINYINT(1) NOT NULL DEFAULT 0,
+  PRIMARY KEY (CdOrganisme, DtDebut)
+);
+
+DELIMITER //
+
+CREATE OR REPLACE PROCEDURE ede.sp_get_CHEPTEL_INFO(IN p_CpCheptel CHAR(2), IN p_NumCheptel CHAR(8))
+BEGIN
+  SELECT * FROM ede.CHEPTEL_INFO i WHERE i.CpCheptel = p_CpCheptel AND i.NumCheptel = p_NumCheptel;
+END //
+
+CREATE OR REPLACE PROCEDURE ede.sp_get_CHEPTEL_UNITE_LAITIERE_Active(IN p_CpCheptel CHAR(2), IN p_NumCheptel CHAR(8), IN p_DtRech DATE)
+BEGIN
+  SELECT * FROM ede.CHEPTEL_UNITE_LAITIERE u
+  WHERE u.CpCheptel = p_CpCheptel AND u.NumCheptel = p_NumCheptel AND u.DtDebut <= p_DtRech AND (u.DtFin IS NULL OR u.DtFin >= p_DtRech)
+  ORDER BY u.DtDebut DESC LIMIT 1;
+END //
+
+CREATE OR REPLACE PROCEDURE ede.sp_get_CHEPTEL_ADRESSE_COURRIER(IN p_CpCheptel CHAR(2), IN p_NumCheptel CHAR(8))
+BEGIN
+  SELECT * FROM ede.CHEPTEL_ADRESSE_COURRIER a WHERE a.CpCheptel = p_CpCheptel AND a.NumCheptel = p_NumCheptel;
+END //
+
+CREATE OR REPLACE PROCEDURE ede.sp_get_HISTO_ARSOE_EDIT_LastLivreBovin(IN p_CpCheptel CHAR(2), IN p_NumCheptel CHAR(8), IN p_CdAnnee SMALLINT, IN p_AvecProvisoires TINYINT(1))
+BEGIN
+  SELECT * FROM ede.HISTO_ARSOE_EDIT h
+  WHERE h.CpCheptel = p_CpCheptel AND h.NumCheptel = p_NumCheptel AND h.CdTypeEdition = 'LB' AND h.CdAnnee = p_CdAnnee
+    AND (p_AvecProvisoires = 1 OR h.EstProvisoire = 0)
+  ORDER BY h.DtHeureEdition DESC LIMIT 1;
+END //
+
+CREATE OR REPLACE PROCEDURE ede.sp_get_STAT_TYPE_NOTIF(IN p_CpCheptel CHAR(2), IN p_NumCheptel CHAR(8), IN p_CdAnnee SMALLINT)
+BEGIN
+  SELECT * FROM ede.STAT_TYPE_NOTIF s WHERE s.CpCheptel = p_CpCheptel AND s.NumCheptel = p_NumCheptel AND s.CdAnnee = p_CdAnnee;
+END //
+
+CREATE OR REPLACE PROCEDURE ede.sp_getcol_ABO_NOTIF_ELEC_Actif(IN p_CpCheptel CHAR(2), IN p_NumCheptel CHAR(8), IN p_DtRech DATE)
+BEGIN
+  SELECT * FROM ede.ABO_NOTIF_ELEC a
+  WHERE a.CpCheptel = p_CpCheptel AND a.NumCheptel = p_NumCheptel AND a.DtDebut <= p_DtRech AND (a.DtFin IS NULL OR a.DtFin >= p_DtRech);
+END //
+
+CREATE OR REPLACE PROCEDURE ede.sp_getcol_CONTRAT_CPB_Actif(IN p_CpCheptel CHAR(2), IN p_NumCheptel CHAR(8), IN p_DtRech DATE)
+BEGIN
+  SELECT * FROM ede.CONTRAT_CPB k
+  WHERE k.CpCheptel = p_CpCheptel AND k.NumCheptel = p_NumCheptel AND k.DtDebut <= p_DtRech AND (k.DtFin IS NULL OR k.DtFin >= p_DtRech);
+END //
+
+CREATE OR REPLACE PROCEDURE ede.sp_getcol_BOVIN_VeauxCpb(IN p_CpCheptel CHAR(2), IN p_NumCheptel CHAR(8), IN p_CdAnnee SMALLINT)
+BEGIN
+  SELECT b.* FROM ede.CPB_VEAU v JOIN ede.BOVIN b ON b.CpBovin = v.CpBovin AND b.NumBovin = v.NumBovin
+  WHERE v.CpCheptel = p_CpCheptel AND v.NumCheptel = p_NumCheptel AND YEAR(b.DtNaissance) = p_CdAnnee;
+END //
+
+CREATE OR REPLACE PROCEDURE ede.sp_get_RECENSEMENT_OC_MaxAnnee(IN p_CpCheptel CHAR(2), IN p_NumCheptel CHAR(8), IN p_CdAnnee SMALLINT)
+BEGIN
+  SELECT * FROM ede.RECENSEMENT_OC r
+  WHERE r.CpCheptel = p_CpCheptel AND r.NumCheptel = p_NumCheptel AND (p_CdAnnee IS NULL OR r.CdAnnee <= p_CdAnnee)
+  ORDER BY r.CdAnnee DESC LIMIT 1;
+END //
+
+CREATE OR REPLACE PROCEDURE ede.sp_getcol_DOC_CIRC_OC_Periode(IN p_CpCheptel CHAR(2), IN p_NumCheptel CHAR(8), IN p_DtDebut DATE, IN p_DtFin DATE, IN p_CdTypeDocument CHAR(1))
+BEGIN
+  SELECT * FROM ede.DOC_CIRC_OC d
+  WHERE d.CpCheptel = p_CpCheptel AND d.NumCheptel = p_NumCheptel AND d.DtDocument BETWEEN p_DtDebut AND p_DtFin AND d.CdTypeDocument = p_CdTypeDocument;
+END //
+
+CREATE OR REPLACE PROCEDURE ede.sp_getcol_SUIVI_APCA_PeriodeCritere(IN p_Periode CHAR(6), IN p_CdCritere VARCHAR(10))
+BEGIN
+  SELECT * FROM ede.SUIVI_APCA s WHERE s.Periode = p_Periode AND s.CdCritere = p_CdCritere;
+END //
+
+-- Conventional ear tags (no electronic technology) placed from p_DtDebut to p_DtFin, per herd and type.
+CREATE OR REPLACE PROCEDURE ede.sp_getcol_BILAN_BOUCLE_BOVIN_Conv(IN p_DtDebut DATE, IN p_DtFin DATE)
+BEGIN
+  SELECT b.CpCheptel, b.NumCheptel, b.TypeBoucle, '' AS TypeElectronique, SUM(b.NbBoucles) AS NombreBoucles
+  FROM ede.BOUCLE_BOVIN b
+  WHERE b.TypeElectronique IS NULL AND b.DtPose BETWEEN p_DtDebut AND p_DtFin
+  GROUP BY b.CpCheptel, b.NumCheptel, b.TypeBoucle
+  ORDER BY b.CpCheptel, b.NumCheptel;
+END //
+
+-- N98 tags (classic type, conventional) of a herd ordered from p_DtDebut to p_DtFin.
+CREATE OR REPLACE PROCEDURE ede.sp_getcol_BOUC_BOVIN_N98_Periode(IN p_CpCheptel CHAR(2), IN p_NumCheptel CHAR(8), IN p_DtDebut DATE, IN p_DtFin DATE)
+BEGIN
+  SELECT * FROM ede.BOUC_BOVIN b
+  WHERE b.CpCheptel = p_CpCheptel AND b.NumCheptel = p_NumCheptel AND b.TypeBoucle = '4' AND b.TypeElectronique = ''
+    AND b.DtCommande BETWEEN p_DtDebut AND p_DtFin;
+END //
+
+CREATE OR REPLACE PROCEDURE ede.sp_getcol_CVO_LISTE_VOLAILLE_Cheptel(IN p_CpCheptel CHAR(2), IN p_NumCheptel CHAR(8), IN p_DtDebut DATETIME, IN p_DtFin DATETIME)
+BEGIN
+  SELECT l.*, k.Famille, k.CaisseCoupDur
+  FROM ede.CVO_LISTE_VOLAILLE l LEFT JOIN ref.CVO_CATEGORIE_VOLAILLE k ON k.CdCategorie = l.CdCategorie
+  WHERE l.CpCheptel = p_CpCheptel AND l.NumCheptel = p_NumCheptel AND l.DtMiseEnPlace BETWEEN DATE(p_DtDebut) AND DATE(p_DtFin);
+END //
+
+CREATE OR REPLACE PROCEDURE dbo.sp_get_ORGANISME_OPTIONS_COMPTA(IN p_CdOrganisme CHAR(5), IN p_DtRech DATE)
+BEGIN
+  SELECT * FROM dbo.ORGANISME_OPTIONS_COMPTA o WHERE o.CdOrganisme = p_CdOrganisme AND o.DtDebut <= p_DtRech
+  ORDER BY o.DtDebut DESC LIMIT 1;
+END //
+
+-- Herds to bill for a levy type: number LIKE p_Filtre, not billed yet for the type (unless p_AllowDoublon),
+-- one row per matching production period.
+CREATE OR REPLACE PROCEDURE ede.sp_getcol_COT_EXTRACTION_Bovin(IN p_IdTypeCotisation INT, IN p_Filtre VARCHAR(10), IN p_AllowDoublon TINYINT(1), IN p_CdAnnee SMALLINT,
+  IN p_Hcp TINYINT(1), IN p_Cpl TINYINT(1), IN p_Cpv TINYINT(1), IN p_Cplv TINYINT(1))
+BEGIN
+  SELECT c.* FROM ede.CHEPTEL c
+  JOIN ede.CHEPTEL_PERIODE_PRODUCTION p ON p.CpCheptel = c.CpCheptel AND p.NumCheptel = c.NumCheptel AND p.Espece = 'B'
+    AND YEAR(p.DtDebutProduction) <= p_CdAnnee AND (p.DtFinProduction IS NULL OR YEAR(p.DtFinProduction) >= p_CdAnnee)
+  WHERE c.NumCheptel LIKE p_Filtre
+    AND ((p_Hcp = 1 AND COALESCE(c.CategorieCheptelBovin, '') NOT IN ('CPL', 'CPV', 'CPLV'))
+      OR (p_Cpl = 1 AND c.CategorieCheptelBovin = 'CPL') OR (p_Cpv = 1 AND c.CategorieCheptelBovin = 'CPV')
+      OR (p_Cplv = 1 AND c.CategorieCheptelBovin = 'CPLV'))
+    AND (p_AllowDoublon = 1 OR NOT EXISTS (SELECT 1 FROM ede.COT_COTISATION k WHERE k.IdTypeCotisation = p_IdTypeCotisation
+      AND k.CdPays = c.CpCheptel AND k.NumeroTiers = c.NumCheptel AND k.FactureAnnule = 0))
+  ORDER BY c.NumCheptel;
+END //
+
+CREATE OR REPLACE PROCEDURE ede.sp_getcol_COT_EXTRACTION_OvinCaprin(IN p_IdTypeCotisation INT, IN p_Filtre VARCHAR(10), IN p_AllowDoublon TINYINT(1), IN p_DtRech DATE)
+BEGIN
+  SELECT c.* FROM ede.CHEPTEL c
+  JOIN ede.CHEPTEL_PERIODE_PRODUCTION p ON p.CpCheptel = c.CpCheptel AND p.NumCheptel = c.NumCheptel AND p.Espece IN ('O', 'C')
+    AND p.DtDebutProduction <= p_DtRech AND (p.DtFinProduction IS NULL OR p.DtFinProduction >= p_DtRech)
+  WHERE c.NumCheptel LIKE p_Filtre
+    AND (p_AllowDoublon = 1 OR NOT EXISTS (SELECT 1 FROM ede.COT_COTISATION k WHERE k.IdTypeCotisation = p_IdTypeCotisation
+      AND k.CdPays = c.CpCheptel AND k.NumeroTiers = c.NumCheptel AND k.FactureAnnule = 0))
+  ORDER BY c.NumCheptel;
+END //
+
+CREATE OR REPLACE PROCEDURE ede.sp_getcol_COT_EXTRACTION_Volaille(IN p_IdTypeCotisation INT, IN p_Filtre VARCHAR(10), IN p_AllowDoublon TINYINT(1), IN p_CdAnnee SMALLINT)
+BEGIN
+  SELECT c.* FROM ede.CHEPTEL c
+  JOIN ede.CVO_LISTE_VOLAILLE l ON l.CpCheptel = c.CpCheptel AND l.NumCheptel = c.NumCheptel AND YEAR(l.DtMiseEnPlace) = p_CdAnnee
+  WHERE c.NumCheptel LIKE p_Filtre
+    AND (p_AllowDoublon = 1 OR NOT EXISTS (SELECT 1 FROM ede.COT_COTISATION k WHERE k.IdTypeCotisation = p_IdTypeCotisation
+      AND k.CdPays = c.CpCheptel AND k.NumeroTiers = c.NumCheptel AND k.FactureAnnule = 0))
+  ORDER BY c.NumCheptel;
+END //
+
+DELIMITER ;

@@ -1164,7 +1164,7 @@ ErrorEnd3:
           'on traite les remises : uniquement sur les remisables lorsque l'on est en prel auto 
           For Each typArt As TypeCotisationArticle In _TypeCotisation.Articles
             Dim artRec As CotisationArticle = cotis.ArticlesTous(typArt.CodeModeDecompte)
-            If artRec.TarifArticleRemisable And cotis.TypeFacture = "P" Then
+            If artRec.TarifArticle.Remisable And cotis.TypeFacture = "P" Then
               artRec.TauxRemise = cotis.Prestation.TauxRemisePrelAuto
             End If
 
