@@ -1,7 +1,7 @@
 #!/usr/bin/env bash
 # Installs and starts what the library and its tests need on a clean Debian machine (MariaDB as the
 # stand-in for SQL Server, cupsd with a PDF queue as the printer, libgdiplus and fonts for
-# System.Drawing), then loads the database from db/*.sql: the schemas, the tables, views and
+# System.Drawing, poppler-utils to read the printed PDF files back), then loads the database from db/*.sql: the schemas, the tables, views and
 # procedures of each area, then the example data set (db/zz-data.sql).
 set -euo pipefail
 cd "$(dirname "$0")"
@@ -12,6 +12,7 @@ command -v cupsd >/dev/null 2>&1 || need+=(cups)
 [ -e /usr/lib/cups/backend/cups-pdf ] || need+=(printer-driver-cups-pdf)
 [ -e /usr/lib/libgdiplus.so ] || [ -e /usr/lib/x86_64-linux-gnu/libgdiplus.so.0 ] || need+=(libgdiplus)
 [ -d /usr/share/fonts/truetype/liberation ] || need+=(fonts-liberation)
+command -v pdftotext >/dev/null 2>&1 || need+=(poppler-utils)
 if [ ${#need[@]} -gt 0 ]; then
   apt-get update -qq
   DEBIAN_FRONTEND=noninteractive apt-get install -y -qq "${need[@]}" >/dev/null

@@ -60,7 +60,7 @@ Namespace Elevage.Editions.Etats
 
 		Public Sub New(colReperes As BoucleOvinCaprinCollection, imprimante As String,
 					   typeListe As TypeListeBoucleOvinCaprin)
-			MyBase.New("Liste des 2eme rep�res � commander", False, 20,
+			MyBase.New("Liste des 2eme repères à commander", False, 20,
 					   New Margins(40, 40, 40, 40), imprimante, 1)
 			Me._Reperes = colReperes
 			Me._TypeListe = typeListe
@@ -89,15 +89,15 @@ Namespace Elevage.Editions.Etats
 					Me._LColonne = 70
 				Case TypeListeBoucleOvinCaprin.NonDefini
 					Throw New InvalidOperationException(
-						"Le type de liste Ovins/Caprins n'est pas d�fini.")
+						"Le type de liste Ovins/Caprins n'est pas défini.")
 				Case Else
 					Throw New InvalidOperationException(
 						"Le type de liste Ovins/Caprins n'est pas reconnu.")
 			End Select
 
 			' Up to 37 × 5 = 185 tags fit on a full-number page and 37 × 10 = 370 on an
-			' order-number page. For example, 200 full-number tags give 200 \ 185 + 1 = 2 pages.
-			Return Me._Reperes.Count \ (_MaxLigneParPage * Me._MaxColonneParPage) + 1
+			' order-number page. For example, 200 full-number tags give 2 pages, 185 give 1.
+			Return (Me._Reperes.Count - 1) \ (_MaxLigneParPage * Me._MaxColonneParPage) + 1
 		End Function
 
 		Protected Overrides Sub OnDocumentBeginPrint(e As PrintEventArgs)
@@ -125,14 +125,14 @@ Namespace Elevage.Editions.Etats
 			Using bigFont As New Font("Arial", 18, FontStyle.Bold Or FontStyle.Italic Or FontStyle.Underline,
 									  GraphicsUnit.Point)
 				MyBase.DrawString(
-					"Liste des 2    rep�res � commander (Cocher la case)",
+					"Liste des 2    repères à commander (Cocher la case)",
 					bigFont, Brushes.Black, New RectangleF(0, 0, e.MarginBounds.Width, _HEntetePage), MyBase.TxtAlignTopCenter)
 			End Using
 
 			Using smallFont As New Font("Arial", 8, FontStyle.Bold Or FontStyle.Italic, GraphicsUnit.Point)
 				' This is drawn on its own, in a smaller font at a fixed x = 190, over the blank
 				' run after the "2" in the title. Changing the title text or font moves that gap.
-				MyBase.DrawString("�me", smallFont, Brushes.Black, 190, 0)
+				MyBase.DrawString("ème", smallFont, Brushes.Black, 190, 0)
 			End Using
 
 			Dim hBas As Single = (e.MarginBounds.Height - _HEntetePage - MyBase.HauteurPiedPage - 999) / 2
@@ -180,7 +180,7 @@ Namespace Elevage.Editions.Etats
 												  normalFont, Brushes.Black, New RectangleF(xDeb + 25, yDeb, Me._LColonne - 25, _HLigne), MyBase.TxtAlignMiddleLeft)
 							Case TypeListeBoucleOvinCaprin.NonDefini
 								Throw New InvalidOperationException(
-									"Le type de liste Ovins/Caprins n'est pas d�fini.")
+									"Le type de liste Ovins/Caprins n'est pas défini.")
 							Case Else
 								Throw New InvalidOperationException(
 									"Le type de liste Ovins/Caprins n'est pas reconnu.")

@@ -86,8 +86,8 @@ Namespace Elevage.Editions.Etats
 		End Function
 
 		Protected Overrides Function InternalCalculNombrePages(e As EtatPrintPageEventArgs) As Int32
-			' 56 is 28 rows × 2 tables per page. For example, 60 tags give 60 \ 56 + 1 = 2 pages.
-			Return Me._ListeBoucles.Count \ 56 + 1
+			' 56 is 28 rows × 2 tables per page. For example, 60 tags give 2 pages, 56 give 1.
+			Return (Me._ListeBoucles.Count - 1) \ 56 + 1
 		End Function
 
 		Protected Overrides Sub OnDocumentBeginPrint(e As PrintEventArgs)
@@ -125,7 +125,7 @@ Namespace Elevage.Editions.Etats
 											 GraphicsUnit.Point)
 					Using bigFont As New Font("Arial", 18, FontStyle.Bold Or FontStyle.Italic Or FontStyle.Underline,
 											  GraphicsUnit.Point)
-						MyBase.DrawString("STOCK DE BOUCLES DISPONIBLES - V�rification",
+						MyBase.DrawString("STOCK DE BOUCLES DISPONIBLES - Vérification",
 										  bigFont, Brushes.Black, New RectangleF(0, 0, e.MarginBounds.Width, _HEntetePage), MyBase.TxtAlignTopCenter)
 
 						' Les tableaux
@@ -158,10 +158,10 @@ Namespace Elevage.Editions.Etats
 										  New RectangleF(sizetxt.Width + 15, ySuiv, lColCadre - sizetxt.Width - 15, 20),
 										  MyBase.TxtAlignMiddleLeft)
 						ySuiv += 20
-						sizetxt = MyBase.MeasureString("Dont boucles livr�es depuis plus de 2 ans :",
+						sizetxt = MyBase.MeasureString("Dont boucles livrées depuis plus de 2 ans :",
 													   underlineFont)
 						MyBase.DrawString(
-							"Dont boucles livr�es depuis plus de 2 ans :",
+							"Dont boucles livrées depuis plus de 2 ans :",
 							underlineFont, Brushes.Black, New RectangleF(10, ySuiv, lColCadre, 20),
 							MyBase.TxtAlignMiddleLeft)
 						MyBase.DrawString(Me._ListeBoucles.NombreBouclesPlus2Ans.ToNumberInvariantString(), normalFont,
@@ -169,10 +169,10 @@ Namespace Elevage.Editions.Etats
 										  New RectangleF(sizetxt.Width + 15, ySuiv, lColCadre - sizetxt.Width - 15, 20),
 										  MyBase.TxtAlignMiddleLeft)
 						ySuiv += 20
-						sizetxt = MyBase.MeasureString("Date d�extraction :",
+						sizetxt = MyBase.MeasureString("Date d’extraction :",
 													   underlineFont)
 						MyBase.DrawString(
-							"Date d�extraction :",
+							"Date d’extraction :",
 							underlineFont, Brushes.Black, New RectangleF(10, ySuiv, lColCadre, 20),
 							MyBase.TxtAlignMiddleLeft)
 						MyBase.DrawString(BoucleBovin.DateChargementFichier.ToShortDateString(), normalFont,
@@ -195,13 +195,13 @@ Namespace Elevage.Editions.Etats
 						ySuiv = 170
 						' The warning occupies 170–200, between the info box and the tables, which
 						' start at 210.
-						If Me._Cheptel.NombreBovinsPresents > 0 Then
+						If Me._ListeBoucles.NombreBouclesPlus2Ans > 0 Then
 							sizetxt = MyBase.MeasureString("Attention :", underlineFont)
 							MyBase.DrawString("Attention :", underlineFont, Brushes.Black,
 											  New RectangleF(0, ySuiv, e.MarginBounds.Width, _HInfoBouc2ans),
 											  MyBase.TxtAlignMiddleLeft)
 							MyBase.DrawString(
-								"Les boucles livr�es depuis plus de 2 ans sont � utiliser en priorit�.", normalFont,
+								"Les boucles livrées depuis plus de 2 ans sont à utiliser en priorité.", normalFont,
 								Brushes.Black, New RectangleF(sizetxt.Width + 5, ySuiv, e.MarginBounds.Width - sizetxt.Width - 5, _HInfoBouc2ans),
 								MyBase.TxtAlignMiddleLeft)
 						End If
@@ -256,7 +256,7 @@ Namespace Elevage.Editions.Etats
 											  New RectangleF(xLeft + 0, 210, 100, HLigne1), MyBase.TxtAlignMiddleCenter)
 							MyBase.DrawString("Date de livraison", boldFont, Brushes.Black,
 											  New RectangleF(xLeft + 100, 210, 100, HLigne1), MyBase.TxtAlignMiddleCenter)
-							MyBase.DrawString("D�truite", boldFont, Brushes.Black,
+							MyBase.DrawString("Détruite", boldFont, Brushes.Black,
 											  New RectangleF(xLeft + 200, 210, 50, HLigne1), MyBase.TxtAlignMiddleCenter)
 							MyBase.DrawString("Perdue", boldFont, Brushes.Black,
 											  New RectangleF(xLeft + 250, 210, 50, HLigne1), MyBase.TxtAlignMiddleCenter)
@@ -313,7 +313,7 @@ Namespace Elevage.Editions.Etats
 						MyBase.DrawLine(Pens.Black, xLeft + 360 + _HInfoBouc2ans, ySuiv + HLigne1 + 3, xLeft + 360 + _HInfoBouc2ans, ySuiv + HLigne1 + 13)
 
 						' Calculer la taille
-						Dim size As SizeF = MyBase.MeasureString("Joindre un document de notification si cette case est coch�e", italicFont)
+						Dim size As SizeF = MyBase.MeasureString("Joindre un document de notification si cette case est cochée", italicFont)
 						' The label is centered on 330 + 390 / 2 = 525, which is the midpoint
 						' between the two ticks. The label is padded by 5 on each side.
 						Dim rect As New RectangleF(xLeft + (390 - size.Width) / 2 - 5, ySuiv + HLigne1 + 3, size.Width + 10, HLigne1)
@@ -323,7 +323,7 @@ Namespace Elevage.Editions.Etats
 						' The white fill erases the bracket line behind the label, so the line
 						' must be drawn before this call.
 						MyBase.FillRectangle(Brushes.White, rect)
-						MyBase.DrawString("Joindre un document de notification si cette case est coch�e", italicFont,
+						MyBase.DrawString("Joindre un document de notification si cette case est cochée", italicFont,
 										  Brushes.Black, rect, MyBase.TxtAlignMiddleCenter)
 					End Using
 				End Using
