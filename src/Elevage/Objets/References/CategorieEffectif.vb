@@ -127,6 +127,26 @@ Public NotInheritable Class CategorieEffectif
     End Sub
 
     ''' <summary>
+    ''' Saves through ref.Action_EFF_CATEGORIE with the mode; after a success the shared cache is
+    ''' reloaded on its next access.
+    ''' </summary>
+    Protected Overrides Function InternalSaveEntityToDatabase(mode As String) As Boolean
+        Dim res As GallaTor.Data.QueryResult = ExecuteNonQuery(CommandType.StoredProcedure, "ref.Action_EFF_CATEGORIE",
+            New SqlParameter("@MODE", SqlDbType.Char, 1) With {.Value = FillParameter(mode)},
+            New SqlParameter("@IDCategorie", SqlDbType.Int) With {.Value = IdCategorie},
+            New SqlParameter("@NomCourt", SqlDbType.VarChar, 50) With {.Value = FillParameter(_NomCourt)},
+            New SqlParameter("@NomLong", SqlDbType.VarChar, 200) With {.Value = FillParameter(_NomLong)},
+            New SqlParameter("@LimiteAgeDebut", SqlDbType.Int) With {.Value = _LimiteAgeDebut},
+            New SqlParameter("@LimiteAgeFin", SqlDbType.Int) With {.Value = _LimiteAgeFin},
+            New SqlParameter("@Sexe", SqlDbType.Char, 1) With {.Value = FillParameter(_Sexe)},
+            New SqlParameter("@Race", SqlDbType.Int) With {.Value = CInt(_TypeProduction)},
+            New SqlParameter("@EstVache", SqlDbType.Int) With {.Value = CInt(_EstVache)},
+            New SqlParameter("@CdModeExtraction", SqlDbType.VarChar, 10) With {.Value = FillParameter(_CdModeExtraction)})
+        If res.Success Then ResetDictionary()
+        Return ProcessEntityWithUpdateResults(res)
+    End Function
+
+    ''' <summary>
     ''' Checks run in order and stop at the first failure, so only one warning is shown per save
     ''' attempt.
     ''' </summary>

@@ -124,8 +124,7 @@ Namespace Elevage.Objets.References
         ' ===================================================================================================
         Protected Overrides ReadOnly Property ReloadDataRow() As DataRow
             Get
-                ' Reload goes through IdCommune, which holds the INSEE code read as an integer
-                ' (see FillEntityFromDataRow).
+                ' Reload goes through IdCommune, the row's own key (see FillEntityFromDataRow).
                 Return ReadData(Me.IdCommune)
             End Get
         End Property
@@ -135,13 +134,11 @@ Namespace Elevage.Objets.References
         ' MODIFS:		Date - Nom - Description
         ' ===================================================================================================
         Protected Overrides Sub FillEntityFromDataRow(ByVal dRow As DataRow, ByVal rowPosition As Integer)
-            ' The primary key is the CodeInsee column converted with CInt, so "35238" gives a key
-            ' of 35238 and IdCommune returns that number. A value CInt cannot convert makes the
-            ' load throw.
+            ' The primary key is the IdCommune column: one commune can have several dated rows.
             ArgumentNullException.ThrowIfNull(dRow, "dRow")
 
             ' Gestion de la clef primaire
-            SetObjectDatabasePrimaryKeyValue(CInt(dRow("CodeInsee")))
+            SetObjectDatabasePrimaryKeyValue(CInt(dRow("IdCommune")))
             _CodeInsee = dRow("CodeInsee").ToString
             _CdEtabEquarissage = dRow("CdEtabEquarissage").ToString
             _DtDebut = CDate(dRow("DtDebut"))
@@ -149,6 +146,19 @@ Namespace Elevage.Objets.References
             _DtFin = If(Not dRow.IsNull("DtFin"), CDate(dRow("DtFin")), Nothing)
 
         End Sub
+
+        ''' <summary>
+        ''' Saves through ref.Action_EQUA_COMMUNE with the mode; an open end date is sent as NULL.
+        ''' </summary>
+        Protected Overrides Function InternalSaveEntityToDatabase(ByVal mode As String) As Boolean
+            Return ProcessEntityWithUpdateResults(ExecuteNonQuery(CommandType.StoredProcedure, "ref.Action_EQUA_COMMUNE",
+                New SqlParameter("@MODE", SqlDbType.Char, 1) With {.Value = FillParameter(mode)},
+                New SqlParameter("@IdCommune", SqlDbType.Int) With {.Value = IdCommune},
+                New SqlParameter("@CodeInsee", SqlDbType.Char, 5) With {.Value = FillParameter(_CodeInsee)},
+                New SqlParameter("@CdEtabEquarissage", SqlDbType.VarChar, 10) With {.Value = FillParameter(_CdEtabEquarissage)},
+                New SqlParameter("@DtDebut", SqlDbType.DateTime) With {.Value = FillParameter(_DtDebut)},
+                New SqlParameter("@DtFin", SqlDbType.DateTime) With {.Value = FillParameter(_DtFin)}))
+        End Function
 
 #End Region
 

@@ -177,6 +177,26 @@ Namespace Elevage.Objets.References
 
 #End Region
 
+#Region " InternalSaveEntityToDatabase "
+
+        ''' <summary>
+        ''' Enregistre le document par ref.Action_EQUA_DOCUMENT selon le mode ; une fin de validité
+        ''' non renseignée est envoyée à NULL.
+        ''' </summary>
+        Protected Overrides Function InternalSaveEntityToDatabase(mode As String) As Boolean
+            Return ProcessEntityWithUpdateResults(ExecuteNonQuery(CommandType.StoredProcedure, "ref.Action_EQUA_DOCUMENT",
+                New SqlParameter("@MODE", SqlDbType.Char, 1) With {.Value = FillParameter(mode)},
+                New SqlParameter("@IdDocument", SqlDbType.Int) With {.Value = IdDocument},
+                New SqlParameter("@CdEtabEquarissage", SqlDbType.VarChar, 10) With {.Value = FillParameter(_CdEtabEquarissage)},
+                New SqlParameter("@NomDocument", SqlDbType.VarChar, 255) With {.Value = FillParameter(_NomDocument)},
+                New SqlParameter("@CheminDocument", SqlDbType.VarChar, 1000) With {.Value = FillParameter(_CheminDocument)},
+                New SqlParameter("@DtDebutValidite", SqlDbType.DateTime) With {.Value = FillParameter(_DtDebValidite)},
+                New SqlParameter("@DtFinValidite", SqlDbType.DateTime) With {.Value = FillParameter(_DtFinValidite)},
+                New SqlParameter("@Notes", SqlDbType.VarChar, 1000) With {.Value = FillParameter(_Notes)}))
+        End Function
+
+#End Region
+
 #Region " OnValidating "
 
         ''' <summary>

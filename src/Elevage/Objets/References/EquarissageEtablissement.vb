@@ -8,7 +8,7 @@ Imports GallaTor.Objets.Core
 Imports GallaTor.UI.Core
 Imports Lordaren.Data
 Imports Lordaren.Core.Data
-Imports Lordaren.Elevage.Objets.Belterex
+Imports Lordaren.Elevage.Objets.Arsoe
 
 Namespace Elevage.Objets.References
 
@@ -204,6 +204,7 @@ Namespace Elevage.Objets.References
             res = ExecuteNonQuery(
                     CommandType.StoredProcedure,
                     "ref.Action_EQUA_ETABLISSEMENT",
+                    paramMode,
                     paramId,
                     paramCodeDepartement,
                     paramNumeroTiers,
