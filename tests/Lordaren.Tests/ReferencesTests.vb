@@ -80,7 +80,7 @@ Public Class ReferencesTests
         cat.NomCourt = Cle("C", 12)
         cat.LimiteAgeDebut = 24
         Assert.False(cat.SaveToDatabase())
-        Assert.Contains(UserMessage.Messages, Function(m) m.Contains("La limite d'âge inférieure"))
+        Assert.Contains(UserMessage.Messages.ToArray(), Function(m) m.Contains("La limite d'âge inférieure"))
         cat.LimiteAgeDebut = 6
         cat.ModeExtraction = Nothing
         Assert.False(cat.SaveToDatabase())
@@ -162,7 +162,7 @@ Public Class ReferencesTests
         InsererCommune(insee, etab.IdEtablissementEquarissage, #1/1/2020#, Nothing)
 
         Assert.False(etab.Delete())
-        Assert.Contains(UserMessage.Messages, Function(m) m.Contains("'" & etab.IdEtablissementEquarissage & "' ne peut être supprimé"))
+        Assert.Contains(UserMessage.Messages.ToArray(), Function(m) m.Contains("'" & etab.IdEtablissementEquarissage & "' ne peut être supprimé"))
         Assert.Equal(1, CInt(Db.Exec("SELECT COUNT(*) FROM ref.EQUA_ETABLISSEMENT WHERE IdEtabEquarissage = @p0", etab.IdEtablissementEquarissage)))
 
         Db.Exec("DELETE FROM ref.EQUA_COMMUNE WHERE CodeInsee = @p0", insee)
@@ -180,8 +180,8 @@ Public Class ReferencesTests
         ' The document has no end: an end of activity leaves it outside.
         etab.DateFinActivite = #12/31/2030#
         Assert.False(etab.SaveToDatabase())
-        Assert.Contains(UserMessage.Messages, Function(m) m.Contains("cet établissement d'équarissage est incompatible"))
-        Assert.True(CInt(Db.Exec("SELECT COUNT(*) FROM ref.EQUA_ETABLISSEMENT WHERE IdEtabEquarissage = @p0 AND DtFinActivite IS NULL", etab.IdEtablissementEquarissage)) = 1)
+        Assert.Contains(UserMessage.Messages.ToArray(), Function(m) m.Contains("cet établissement d'équarissage est incompatible"))
+        Assert.Equal(1, CInt(Db.Exec("SELECT COUNT(*) FROM ref.EQUA_ETABLISSEMENT WHERE IdEtabEquarissage = @p0 AND DtFinActivite IS NULL", etab.IdEtablissementEquarissage)))
     End Sub
 
 #End Region
@@ -228,11 +228,11 @@ Public Class ReferencesTests
         com.CodeEtablissementEquarissage = etab.IdEtablissementEquarissage
         com.DateDebut = #6/1/2019#
         Assert.False(com.SaveToDatabase())
-        Assert.Contains(UserMessage.Messages, Function(m) m.Contains("avec les autres p"))
+        Assert.Contains(UserMessage.Messages.ToArray(), Function(m) m.Contains("avec les autres p"))
         com.CodeEtablissementEquarissage = NouvelEtablissement(#1/1/2021#, Nothing).IdEtablissementEquarissage
         com.DateDebut = #1/1/2020#
         Assert.False(com.SaveToDatabase())
-        Assert.Contains(UserMessage.Messages, Function(m) m.Contains("auquel elle est rattach"))
+        Assert.Contains(UserMessage.Messages.ToArray(), Function(m) m.Contains("auquel elle est rattach"))
 
         com.CodeEtablissementEquarissage = etab.IdEtablissementEquarissage
         Assert.True(com.SaveToDatabase())
@@ -270,7 +270,7 @@ Public Class ReferencesTests
         ' Open end while the establishment closes in 2030.
         doc.DateFinValidite = Nothing
         Assert.False(doc.SaveToDatabase())
-        Assert.Contains(UserMessage.Messages, Function(m) m.Contains("ce document est incompatible"))
+        Assert.Contains(UserMessage.Messages.ToArray(), Function(m) m.Contains("ce document est incompatible"))
 
         doc.DateFinValidite = #12/31/2025#
         Assert.True(doc.SaveToDatabase())
