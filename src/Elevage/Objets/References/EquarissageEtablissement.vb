@@ -8,7 +8,7 @@ Imports GallaTor.Objets.Core
 Imports GallaTor.UI.Core
 Imports Lordaren.Data
 Imports Lordaren.Core.Data
-Imports Lordaren.Elevage.Objets.Arsoe
+Imports Lordaren.Elevage.Objets.Belterex
 
 Namespace Elevage.Objets.References
 
