@@ -261,7 +261,7 @@ Namespace Elevage.Objets.ControlePerfLait
         If (Me._Zone Is Nothing) OrElse (Me._Zone.IdZoneCL = 0) Then
           Dim zoneCL As AgentZoneCL = AgentZoneCL.Load(Me.NumeroSecteur)
           ' When the sector has no zone link, ZoneCL.EmptyZone is used instead of Nothing.
-          Me._Zone = If(zoneCL Is Nothing, ZoneCL.EmptyZone, zoneCL.Zone)
+          Me._Zone = If(zoneCL Is Nothing, ControlePerfLait.ZoneCL.EmptyZone, zoneCL.Zone)
         End If
         Return Me._Zone
       End Get

@@ -108,6 +108,22 @@ Namespace Elevage.Objets.ControlePerfLait
             _Libelle = dRow("Libelle").ToString
         End Sub
 
+        ''' <summary>
+        ''' Enregistre la zone (mode "I", "U" ou "D") ; le cache des zones est relu ensuite.
+        ''' </summary>
+        Protected Overrides Function InternalSaveEntityToDatabase(mode As String) As Boolean
+            Dim paramMODE As New SqlParameter("@MODE", SqlDbType.Char, 1)
+            paramMODE.Value = FillParameter(mode)
+            Dim paramId As New SqlParameter("@IdZoneCL", SqlDbType.Int)
+            paramId.Value = FillParameter(IdZoneCL)
+            Dim paramLibelle As New SqlParameter("@Libelle", SqlDbType.VarChar, 50)
+            paramLibelle.Value = FillParameter(Libelle)
+
+            Dim QryResult As GallaTor.Data.QueryResult = ExecuteNonQuery(CommandType.StoredProcedure, "ede.Action_CL_ZONES", paramMODE, paramId, paramLibelle)
+            If QryResult.Success Then Call ResetDictionary()
+            Return ProcessEntityWithUpdateResults(QryResult)
+        End Function
+
 #End Region
 
 #Region " Validation "

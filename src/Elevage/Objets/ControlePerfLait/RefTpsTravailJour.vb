@@ -101,6 +101,27 @@ Public NotInheritable Class RefTpsTravailJour
     End Sub
 
     ''' <summary>
+    ''' Enregistre la période (mode "I", "U" ou "D") ; le temps de travail est envoyé en minutes.
+    ''' </summary>
+    Protected Overrides Function InternalSaveEntityToDatabase(ByVal mode As String) As Boolean
+        Dim paramMODE As New SqlParameter("@MODE", SqlDbType.Char, 1)
+        paramMODE.Value = FillParameter(mode)
+        Dim paramId As New SqlParameter("@IdTpsTravailJour", SqlDbType.Int)
+        paramId.Value = FillParameter(Me.IdTpsTravailJour)
+        Dim paramDtDebut As New SqlParameter("@DtDebutValidite", SqlDbType.DateTime)
+        paramDtDebut.Value = FillParameter(Me.DateDebutValidite)
+        Dim paramDtFin As New SqlParameter("@DtFinValidite", SqlDbType.DateTime)
+        paramDtFin.Value = FillParameter(Me.DateFinValidite)
+        Dim paramTps As New SqlParameter("@TpsTravailJour", SqlDbType.Int)
+        paramTps.Value = FillParameter(CInt(Me.TpsTravailJour.DureeTotaleSecondes / 60))
+        Dim paramCommentaire As New SqlParameter("@Commentaire", SqlDbType.VarChar, 255)
+        paramCommentaire.Value = FillParameter(Me.Commentaire)
+
+        Return ProcessEntityWithUpdateResults(ExecuteNonQuery(CommandType.StoredProcedure, "ref.Action_CL_TPS_TRAVAIL_JOUR",
+                                                              paramMODE, paramId, paramDtDebut, paramDtFin, paramTps, paramCommentaire))
+    End Function
+
+    ''' <summary>
     ''' Checks run in this order and stop at the first failure, with one warning each. The overlap
     ''' check comes last because it queries the database.
     ''' </summary>

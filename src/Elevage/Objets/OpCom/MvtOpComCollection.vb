@@ -39,7 +39,7 @@ Public NotInheritable Class MvtOpComCollection
         If items Is Nothing Then
             Throw New ArgumentNullException("items")
         End If
-        For Each item In items
+        For Each item As MvtOpCom In items
             Me.Add(item)
         Next
     End Sub
