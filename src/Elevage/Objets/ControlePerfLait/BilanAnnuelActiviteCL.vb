@@ -860,7 +860,7 @@ Namespace Elevage.Objets.ControlePerfLait
                 If _BilansDuree.ContainsKey(bilan.NumeroMois) Then
                     _BilansDuree(bilan.NumeroMois).Add(bilan.DureeActivite)
                 Else
-                    _BilansDuree.Add(bilan.NumeroMois, bilan.DureeActivite)
+                    _BilansDuree.Add(bilan.NumeroMois, bilan.DureeActivite.Copy())
                 End If
                 ' Every single Add rebuilds all derived values unless the lock is set by the
                 ' caller.
