@@ -1,5 +1,6 @@
 -- Schema dbo: organismes, and the checks shared by several areas.
 -- Procedure parameters are named p_<name of the code's @parameter> (the data worker adds the prefix).
+DROP TABLE IF EXISTS dbo.ORGANISME;
 CREATE TABLE dbo.ORGANISME (
   CdOrganisme CHAR(5) NOT NULL PRIMARY KEY,
   LibOrganisme VARCHAR(100) NOT NULL,
@@ -7,7 +8,7 @@ CREATE TABLE dbo.ORGANISME (
 );
 
 DELIMITER //
-CREATE PROCEDURE dbo.sp_get_ORGANISME(IN p_CdOrganisme CHAR(5))
+CREATE OR REPLACE PROCEDURE dbo.sp_get_ORGANISME(IN p_CdOrganisme CHAR(5))
 BEGIN
   SELECT * FROM dbo.ORGANISME WHERE CdOrganisme = p_CdOrganisme;
 END //
