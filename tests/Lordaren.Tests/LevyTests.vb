@@ -28,19 +28,20 @@ Public Class LevyTests
     ''' A levy type of a new organisme with its service (5 % discount on automatic debit) and
     ''' articles "code:fixed quantity:unit price:discountable:optional:active by default".
     ''' </summary>
-    Private Shared Function NouveauType(annee As Integer, espece As String, mode As String, articles As String(), Optional colonnes As String = "", Optional valeurs As String = "") As TypeCotisation
-        Dim org As String = "L" & Guid.NewGuid().ToString("N").Substring(0, 4).ToUpperInvariant()
-        Dim code As String = Guid.NewGuid().ToString("N").Substring(0, 8)
+    Private Shared Function NouveauType(annee As Integer, espece As String, mode As String, articles As String(), Optional colonnes As String = "", Optional valeurs As String = "",
+                                        Optional org As String = Nothing, Optional dept As Departement = Departement.BasRhin, Optional code As String = Nothing) As TypeCotisation
+        If org Is Nothing Then org = "L" & Guid.NewGuid().ToString("N").Substring(0, 4).ToUpperInvariant()
+        If code Is Nothing Then code = Guid.NewGuid().ToString("N").Substring(0, 8)
         Dim idPrest As Integer = 100000 + Hasard(900000000)
-        Db.Exec("INSERT INTO dbo.ORGANISME VALUES (@p0, 'Organisme test', 0); INSERT INTO ede.COT_PRESTATION VALUES (@p1, 'Prestation', 5);", org, idPrest)
+        Db.Exec("INSERT IGNORE INTO dbo.ORGANISME VALUES (@p0, 'Organisme test', 0); INSERT INTO ede.COT_PRESTATION VALUES (@p1, 'Prestation', 5);", org, idPrest)
         Dim id As Integer = CInt(Db.Exec("INSERT INTO ede.COT_TYPE_COTISATION (CdAnnee, CdEspece, CdModeSelection, CdOrganisme, CdDepartement, CdTypeCotisation, LibTypeCotisation, IdPrestation" & colonnes & ") " &
-                                         "VALUES (@p0, @p1, @p2, @p3, 67, @p4, 'Cotisation test', @p5" & valeurs & "); SELECT LAST_INSERT_ID();", annee, espece, mode, org, code, idPrest))
+                                         "VALUES (@p0, @p1, @p2, @p3, @p6, @p4, 'Cotisation test', @p5" & valeurs & "); SELECT LAST_INSERT_ID();", annee, espece, mode, org, code, idPrest, CInt(dept)))
         For i As Integer = 0 To articles.Length - 1
             Dim a As String() = articles(i).Split(":"c)
             Db.Exec("INSERT INTO ede.COT_TYPE_COTISATION_ARTICLE (IdTypeCotisation, NumOrdre, CdModeDecompte, QuantiteFixe, PrixUnitaireHT, Remisable, Facultatif, FacultatifActiveDefaut) VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7)",
                     id, i, a(0), Decimal.Parse(a(1), Globalization.CultureInfo.InvariantCulture), Decimal.Parse(a(2), Globalization.CultureInfo.InvariantCulture), a(3) = "1", a(4) = "1", a(5) = "1")
         Next
-        Return TypeCotisation.Load(New Annee(annee), espece, org, Departement.BasRhin, code)
+        Return TypeCotisation.Load(New Annee(annee), espece, org, dept, code)
     End Function
 
     ''' <summary>The levies saved for the type, read back with their articles.</summary>
@@ -218,6 +219,33 @@ Public Class LevyTests
         Assert.Equal(100D, cot.ArticlesTous("OCGD").NombreElement)
         Assert.Equal(2D, cot.ArticlesTous("DOOC").NombreElement)
         Assert.True(cot.AvecCvoOvins)
+    End Sub
+
+    ''' <summary>The 2021 levies of the GDS of Alsace take the GDS/FMSE quantity of the herd's 2020 levy when it is paid.</summary>
+    <Fact>
+    Public Sub RecensementOC_Remise2021_RepriseLaQuantiteDeLaCotisation2020Soldee()
+        If TypeCotisation.Load(New Annee(2020), "OC", "GDSAL", Departement.Alsace, "COOG") Is Nothing Then
+            NouveauType(2020, "OC", "DTOC", {"OCFM:0:1:0:0:0"}, org:="GDSAL", dept:=Departement.Alsace, code:="COOG")
+        End If
+        Dim typ2020 As TypeCotisation = TypeCotisation.Load(New Annee(2020), "OC", "GDSAL", Departement.Alsace, "COOG")
+        Dim typ As TypeCotisation = NouveauType(2021, "OC", "DTOC", {"FIOC:1:10:0:0:0", "REMI:0:-5:0:0:0"}, ", DtRechercheActifOC", ", '2021-01-01'", org:="GDSAL")
+        Dim solde As Cheptel = NouveauCheptel("67", "", "O", #1/1/2010#)
+        Dim impaye As Cheptel = NouveauCheptel("67", "", "O", #1/1/2010#)
+        For Each c In {(solde, 0D), (impaye, 30D)}
+            Dim id As Integer = CInt(Db.Exec("INSERT INTO ede.COT_COTISATION (IdTypeCotisation, CdPays, NumeroTiers, CdAnnee, FactureRestePayer, FactureAnnule) VALUES (@p0, 'FR', @p1, 2020, @p2, 0); SELECT LAST_INSERT_ID();",
+                                             typ2020.IdTypeCotisation, c.Item1.NumeroCheptel.Numero, c.Item2))
+            Db.Exec("INSERT INTO ede.COT_COTISATION_ARTICLE VALUES (@p0, 'OCFM', 42, 1, 0)", id)
+        Next
+
+        Extraire(typ, solde)
+        Extraire(typ, impaye)
+
+        Dim cots As CotisationCollection = Enregistrees(typ)
+        Dim remiSolde As CotisationArticle = cots.Single(Function(c) c.NumeroTiers.Equals(solde.NumeroCheptel)).ArticlesTous("REMI")
+        Assert.Equal(42D, remiSolde.NombreElement)
+        Assert.True(remiSolde.Selectionne)
+        Dim remiImpaye As CotisationArticle = cots.Single(Function(c) c.NumeroTiers.Equals(impaye.NumeroCheptel)).ArticlesTous("REMI")
+        Assert.Equal(0D, remiImpaye.NombreElement)
     End Sub
 
     <Fact>
