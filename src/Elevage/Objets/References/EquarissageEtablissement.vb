@@ -204,6 +204,7 @@ Namespace Elevage.Objets.References
             res = ExecuteNonQuery(
                     CommandType.StoredProcedure,
                     "ref.Action_EQUA_ETABLISSEMENT",
+                    paramMode,
                     paramId,
                     paramCodeDepartement,
                     paramNumeroTiers,
