@@ -152,6 +152,95 @@ Public Class StatsTests
 
 #End Region
 
+#Region " Effectifs par catégorie "
+
+    ''' <summary>
+    ''' A herd, a new extraction mode with three categories of milk bovines (cows, heifers, males)
+    ''' and its bovines on 30/06/2030: a cow born there, a heifer and a male in boarding ("P"),
+    ''' a cow gone before and a male come after the date. Returns the mode.
+    ''' </summary>
+    Private Shared Function InsererCheptelEtCategories(numero As String) As String
+        Dim mode As String = "T" & numero
+        Db.Exec("INSERT INTO ede.CHEPTEL (CpCheptel, NumCheptel, Denomination) VALUES ('FR', @p0, 'GAEC EFFECTIF')", numero)
+        Db.Exec("INSERT INTO ref.EFF_MODE_EXTRACTION VALUES (@p0, 'Mode de test')", mode)
+        Db.Exec("INSERT INTO ref.EFF_CATEGORIE (NomCourt, LimiteAgeDebut, LimiteAgeFin, Sexe, Race, EstVache, CdModeExtraction) VALUES " &
+                "('VL', 0, 999, '2', 1, 1, @p0), ('GEN', 0, 999, '2', 1, 0, @p0), ('MAL', 0, 999, '1', 1, 0, @p0)", mode)
+        For Each bov As String() In {New String() {"01", "2", "N", "2025-01-01", Nothing, "1"}, New String() {"02", "2", "P", "2029-01-01", Nothing, "0"},
+                                     New String() {"03", "1", "P", "2030-01-01", Nothing, "0"}, New String() {"04", "2", "N", "2025-01-01", "2030-03-01", "1"},
+                                     New String() {"05", "1", "A", "2030-08-01", Nothing, "0"}}
+            Db.Exec("INSERT INTO ede.BOVIN (CpBovin, NumBovin, Sexe, DtNaissance) VALUES ('FR', @p0, @p1, '2020-01-01')", numero & bov(0), bov(1))
+            Db.Exec("INSERT INTO ede.MVT_BOVIN VALUES ('FR', @p0, 'FR', @p1, @p2, @p3, @p4, 1, @p5, '2030-07-01')", numero, numero & bov(0), bov(3), bov(2), bov(4), CInt(bov(5)))
+        Next
+        Return mode
+    End Function
+
+    Private Shared Function NouvelEffectif(numero As String, mode As String) As Effectif
+        Dim eff As New Effectif()
+        eff.NumeroCheptel = New IdentifiantCheptel("FR", numero)
+        eff.DateEffectif = New DateOnly(2030, 6, 30)
+        eff.CodeModeExtraction = mode
+        Return eff
+    End Function
+
+    <Fact>
+    Public Sub Effectif_Calculate_EnregistreUnDetailParBovinDeChaqueCategorieEtLesDecomptes()
+        Dim numero As String = NouveauNumero("67")
+        Dim mode As String = InsererCheptelEtCategories(numero)
+        Dim eff As Effectif = NouvelEffectif(numero, mode)
+
+        eff.Calculate()
+
+        Dim relu As Effectif = Effectif.Load(New IdentifiantCheptel("FR", numero), New DateOnly(2030, 6, 30), mode)
+        Assert.Equal(eff.IdEffectif, relu.IdEffectif)
+        Assert.Equal(New DateOnly(2030, 7, 1), relu.DateMajFichierSource)
+        Assert.Equal({"01", "02", "03"}, relu.Bovins.Select(Function(b) b.NumeroBovin.Numero.Substring(8)).OrderBy(Function(n) n))
+        Assert.Equal({1, 1, 1}, eff.DecompteTout.Select(Function(c) c.NombreBovins))
+        Assert.True(eff.HasPension)
+        Assert.Equal(2, eff.DecomptePensionUniquement.Count)
+        Assert.Equal({"02", "03"}, eff.DecomptePensionUniquement.SelectMany(Function(c) c.Bovins).Select(Function(b) b.NumeroBovin.Numero.Substring(8)).OrderBy(Function(n) n))
+    End Sub
+
+    <Fact>
+    Public Sub Effectif_Calculate_UnTotalIncoherentAnnuleToutEtGardeLeCalculPrecedent()
+        Dim numero As String = NouveauNumero("67")
+        Dim mode As String = InsererCheptelEtCategories(numero)
+        Dim eff As Effectif = NouvelEffectif(numero, mode)
+        eff.Calculate()
+        Dim extraction As Date = Effectif.Load(eff.IdEffectif).DateExtraction
+        ' A beef bovine present at the date falls in no category of the mode.
+        Db.Exec("INSERT INTO ede.BOVIN (CpBovin, NumBovin, Sexe, DtNaissance) VALUES ('FR', @p0, '2', '2020-01-01')", numero & "06")
+        Db.Exec("INSERT INTO ede.MVT_BOVIN VALUES ('FR', @p0, 'FR', @p1, '2028-01-01', 'A', NULL, 2, 1, '2030-07-01')", numero, numero & "06")
+
+        eff.Calculate()
+
+        Assert.Contains(UserMessage.Messages.ToList(), Function(m) m.Contains("Total : 3") AndAlso m.Contains("Total : 4"))
+        Dim relu As Effectif = Effectif.Load(eff.IdEffectif)
+        Assert.Equal(3, relu.NombreBovins)
+        Assert.Equal(extraction, relu.DateExtraction)
+        Assert.Equal(3, eff.NombreBovins)
+    End Sub
+
+    <Fact>
+    Public Sub Effectif_LoadEtDelete_LitLesCalculsDuCheptelEtLeursDetailsPuisLesEfface()
+        Dim numero As String = NouveauNumero("67")
+        Dim mode As String = InsererCheptelEtCategories(numero)
+        Dim id As Integer = CInt(Db.Exec("INSERT INTO stats.EFF_PAR_CATEGORIE (NumCheptel, DtEffectif, DtMajFichierSource, DtExtraction, CdModeExtraction) VALUES (@p0, '2030-06-30', '2030-07-01', '2030-07-02 10:00', @p1); SELECT LAST_INSERT_ID()", numero, mode))
+        Dim idDetail As Integer = CInt(Db.Exec("INSERT INTO stats.EFF_PAR_CATEGORIE_DETAIL (CdEffectif, CpBovin, NumBovin, CauseEntree, CdCategorie) VALUES (@p0, 'FR', @p1, 'P', 1), (@p0, 'FR', @p2, 'N', 1); SELECT LAST_INSERT_ID()", id, numero & "01", numero & "02"))
+
+        Dim eff As Effectif = Assert.Single(EffectifCollection.Load(New IdentifiantCheptel("FR", numero)))
+        Assert.Equal(id, eff.IdEffectif)
+        Assert.Equal("Mode de test", eff.ModeExtractionLibelle)
+        Assert.Equal("GAEC EFFECTIF", eff.CheptelNomEleveur)
+        Assert.Equal(2, eff.NombreBovins)
+        Assert.Equal("P", EffectifDetailBovin.Load(idDetail).CauseEntree)
+
+        Assert.True(eff.Delete())
+        Assert.Null(Effectif.Load(id))
+        Assert.Null(EffectifDetailBovin.Load(idDetail))
+    End Sub
+
+#End Region
+
 #Region " Anomalies Octagri "
 
     ''' <summary>The statuses of db/stats.sql, in case the references were loaded again since.</summary>
