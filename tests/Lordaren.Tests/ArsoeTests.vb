@@ -82,7 +82,7 @@ Public Class ArsoeTests
     <Fact>
     Public Sub Secteur_GetSecteur_LitLeControleurEtCompareParNumero()
         Dim numero As String = "S" & NouveauNumero().Substring(6)
-        Db.Exec("INSERT INTO ede.SECTEUR_CL VALUES (@p0, @p1, 'MULLER', 'Jean')", numero, "12" & numero)
+        Db.Exec("REPLACE INTO ede.SECTEUR_CL VALUES (@p0, @p1, 'MULLER', 'Jean')", numero, "12" & numero)
 
         Dim sect As Secteur = Secteur.GetSecteur(numero)
 

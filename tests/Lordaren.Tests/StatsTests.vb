@@ -221,6 +221,19 @@ Public Class StatsTests
     End Sub
 
     <Fact>
+    Public Sub Effectif_Calculate_UnPremierCalculIncoherentNEnregistreRien()
+        Dim numero As String = NouveauNumero("67")
+        Dim mode As String = InsererCheptelEtCategories(numero)
+        Db.Exec("INSERT INTO ede.MVT_BOVIN VALUES ('FR', @p0, 'FR', @p1, '2028-01-01', 'A', NULL, 2, 1, '2030-07-01')", numero, numero & "06")
+        Dim eff As Effectif = NouvelEffectif(numero, mode)
+
+        eff.Calculate()
+
+        Assert.Null(Effectif.Load(New IdentifiantCheptel("FR", numero), New DateOnly(2030, 6, 30), mode))
+        Assert.Equal(DataState.NewNotPersistent, eff.DataState)
+    End Sub
+
+    <Fact>
     Public Sub Effectif_LoadEtDelete_LitLesCalculsDuCheptelEtLeursDetailsPuisLesEfface()
         Dim numero As String = NouveauNumero("67")
         Dim mode As String = InsererCheptelEtCategories(numero)

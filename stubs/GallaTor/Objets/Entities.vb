@@ -240,8 +240,18 @@ Namespace GallaTor.Objets.Core
             MyBase.OnPropertyChanged(propertyNames)
         End Sub
 
+        ''' <summary>
+        ''' Reads the entity again. One whose row is gone (its insert was rolled back) is new
+        ''' again, without key.
+        ''' </summary>
         Public Overrides Sub Reload()
-            MyBase.Reload()
+            Dim dRow As DataRow = ReloadDataRow
+            If dRow Is Nothing Then
+                _DataState = DataState.NewNotPersistent
+                _PrimaryKey = Nothing
+                Return
+            End If
+            FillEntityFromDataRow(dRow, 1)
             _DataState = DataState.Persistent
         End Sub
 
