@@ -87,7 +87,8 @@ Namespace Facturation.Objets
       _IdFacture = CInt(dRow("IdFacture"))
       _IdCotisation = CInt(dRow("IdCotisation"))
       _CodeOrganisme = dRow("CdOrganisme").ToString()
-      _NumeroTiers = New IdentifiantCheptel(dRow("CdPays").ToString(), dRow("NumeroTiers").ToString())
+      ' Le tiers facturé garde son type (éleveur, secteur ...).
+      _NumeroTiers = New IdentifiantCheptel(New IdentifiantTiers(dRow("NumeroTiers").ToString(), CType(CInt(dRow("TypeTiers")), Core.Entities.TypeTiersEnum)))
       _NumeroOrdre = CInt(dRow("NumeroOrdre"))
       _Destinataire1 = dRow("Destinataire1").ToString()
       _Destinataire2 = dRow("Destinataire2").ToString()

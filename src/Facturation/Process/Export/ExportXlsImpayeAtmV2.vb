@@ -91,7 +91,7 @@ echec:
             ' file.
             Dim copyNewModelNum As Integer = _Bord.Envois.Count + 1
             Dim copyNewModel As IO.FileInfo = newModele.CopyTo(
-                _CheminFichier.ToString & "\Liste CVO ATM Ruminants {0} - Département {1} - Version {2}.xls".ToFormatInvariant(
+                _CheminFichier.ToString & IO.Path.DirectorySeparatorChar & "Liste CVO ATM Ruminants {0} - Département {1} - Version {2}.xls".ToFormatInvariant(
                 _Bord.Campagne.Notation4Chiffres,
                 CInt(dept).ToNumberString,
                 copyNewModelNum.ToNumberString), True)
