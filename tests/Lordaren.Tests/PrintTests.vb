@@ -1,7 +1,12 @@
 Imports System.Diagnostics
 Imports System.IO
 Imports Lordaren.Elevage.Editions.Etats
+Imports GallaTor.Objets.Editions
+Imports GallaTor.Objets.References
+Imports GallaTor.Office.Interop
 Imports Lordaren.Elevage.Objets.Arsoe
+Imports Lordaren.Facturation.Editions.Etats
+Imports Lordaren.Facturation.Objets
 
 ''' <summary>Printed lists (to the CUPS queue PDF, which writes each job as a PDF file) and Word documents.</summary>
 Public Class PrintTests
@@ -113,6 +118,137 @@ Public Class PrintTests
         UserMessage.Messages.Clear()
         Call New ListeDeuxiemeRepereOvinCaprin(New BoucleOvinCaprinCollection(), "", TypeListeBoucleOvinCaprin.NumComplet).Print()
         Assert.Contains(UserMessage.Messages, Function(m) m.Contains("aucun élément"))
+    End Sub
+
+    <Fact>
+    Public Sub ListeCotisation_Imprime_LesFacturesEtLeBilanEnDernierePage()
+        Dim typCot As TypeCotisation = ExportTests.InsererTypeCotisation("BO")
+        Dim chept As Cheptel = InsererCheptel("68")
+        For i As Integer = 1 To 20
+            ExportTests.InsererFacture(typCot, chept, i, 100D, If(i <= 15, "P", "I"))
+        Next
+
+        Dim pages As List(Of String) = PagesImprimees(Sub() Call New ListeCotisation(typCot, FactureCollection.Load(typCot), "", 1).Print())
+
+        Assert.Equal(2, pages.Count)
+        Assert.Contains("Cotisation des tests", pages(0))
+        Assert.Contains("0020", pages(0))
+        Assert.Contains("Page 1 sur 2", pages(0))
+        Assert.DoesNotContain("TOTAL", pages(0))
+        Assert.Contains("TOTAL", pages(1))
+        Assert.Contains("Page 2 sur 2", pages(1))
+    End Sub
+
+    <Fact>
+    Public Sub ListeCotisationCompta_Imprime_LEnteteDeVersion()
+        Dim typCot As TypeCotisation = ExportTests.InsererTypeCotisation("BO")
+        Dim chept As Cheptel = InsererCheptel("68")
+        ExportTests.InsererFacture(typCot, chept, 1, 100D, "P")
+        Db.Exec("INSERT INTO ede.COT_VERSION_LISTE_COMPTA VALUES (@p0, 1, '2025-04-02 10:30:00'), (@p0, 2, '2025-05-01 09:00:00')", typCot.IdTypeCotisation)
+
+        Dim pages As List(Of String) = PagesImprimees(Sub() Call New ListeCotisationCompta(typCot, FactureCollection.Load(typCot), "",
+                                                                                             VersionListeCompta.Load(typCot, 1), VersionListeCompta.Load(typCot, 2)).Print())
+
+        Assert.Single(pages)
+        Assert.Contains("Version n°2", pages(0))
+        Assert.Contains("Annule et remplace la version n°1", pages(0))
+        Assert.Contains("0001", pages(0))
+        Assert.Contains("TOTAL", pages(0))
+    End Sub
+
+    <Fact>
+    Public Sub DocListeVerifN98FromCheptel_UnEtatParCheptel_AnnulePourUnStockVide()
+        Dim avecStock As Cheptel = InsererCheptel("68")
+        InsererStockN98(avecStock, 3, New Date(2024, 1, 10))
+        Dim sansStock As Cheptel = InsererCheptel("68")
+        Dim nb As Integer
+
+        Dim pages As List(Of String) = PagesImprimees(Sub() nb = New Elevage.Editions.Documents.DocListeVerifN98FromCheptel(1).Print({sansStock, avecStock}))
+
+        Assert.Equal(1, nb)
+        Assert.Single(pages)
+        Assert.Contains(avecStock.FormattedNumeroTiers, pages(0))
+        Assert.Contains(New DateOnly(2024, 1, 10).ToShortDateString(), pages(0))
+    End Sub
+
+    <Fact>
+    Public Sub DocListeVerifN98FromFacture_ImprimeLeStockDuCheptelDeLaCotisation()
+        Dim typCot As TypeCotisation = ExportTests.InsererTypeCotisation("BO")
+        Dim chept As Cheptel = InsererCheptel("67")
+        InsererStockN98(chept, 2, New Date(2024, 1, 10))
+        Dim cot As Cotisation = Facture.Load(ExportTests.InsererFacture(typCot, chept, 1, 100D, "I")).ComplementCotisation
+
+        Dim pages As List(Of String) = PagesImprimees(Sub() Call New Elevage.Editions.Documents.DocListeVerifN98FromFacture(1).Print({cot}))
+
+        Assert.Single(pages)
+        Assert.Contains(chept.FormattedNumeroTiers, pages(0))
+        Assert.Contains(chept.NumeroCheptel.Numero & "0002", pages(0))
+    End Sub
+
+    ''' <summary>A document of the detail of a herd's electronic tags ordered in 2025, as the derived documents write it.</summary>
+    Private NotInheritable Class DetailBouclesElec
+        Inherits Elevage.Editions.Documents.BaseDetailBoucleElecBovin(Of Cheptel)
+
+        Public Sub New(factN10 As Integer)
+            MyBase.New(Nothing, 1)
+            Me.FactN10 = factN10
+        End Sub
+
+        Private ReadOnly FactN10 As Integer
+
+        Protected Overrides Sub OnDocumentBeginWriteData(e As DocumentWriteDataEventArgs(Of Cheptel, WordDocument))
+            e.Cancel = Not WriteDocument(e, e.DataEntity, e.DataEntity.NumeroCheptel, New Periode(New Date(2025, 1, 1), New Date(2025, 12, 31)), FactN10, -1)
+        End Sub
+    End Class
+
+    Private Shared Sub InsererBoucleElec(chept As Cheptel, numero As String, typeBoucle As String, typeElec As String, commande As Date)
+        Db.Exec("INSERT INTO ede.BOUC_BOVIN (CpCheptel, NumCheptel, CpBovin, NumBovin, TypeBoucle, TypeElectronique, DtCommande) VALUES ('FR', @p0, 'FR', @p1, @p2, @p3, @p4)",
+                chept.NumeroCheptel.Numero, numero, typeBoucle, typeElec, commande)
+    End Sub
+
+    <Fact>
+    Public Sub DetailBoucleElecBovin_EcritChampsEtTableaux_RemisAZeroApresImpression()
+        Dim chept As Cheptel = InsererCheptel("68")
+        Dim autre As Cheptel = InsererCheptel("68")
+        Dim n As String = chept.NumeroCheptel.Numero
+        For Each suffixe As String In {"01", "02", "03", "07"}
+            InsererBoucleElec(chept, n & suffixe, "4", "HDX", New Date(2025, 3, 1))
+        Next
+        InsererBoucleElec(chept, n & "10", "4", "FDX", New Date(2025, 3, 1))
+        For Each suffixe As String In {"21", "22", "23"}
+            InsererBoucleElec(chept, n & suffixe, "8", "HDX", New Date(2025, 4, 1))
+        Next
+        InsererBoucleElec(chept, n & "30", "4", "HDX", New Date(2024, 3, 1))
+        InsererBoucleElec(autre, autre.NumeroCheptel.Numero & "01", "4", "HDX", New Date(2025, 5, 1))
+
+        Dim fichiers As List(Of String) = New DetailBouclesElec(-1).Print({chept, autre})
+
+        Assert.Equal(2, fichiers.Count)
+        Dim lignes As String() = IO.File.ReadAllLines(fichiers(0))
+        Assert.Contains("Cheptel: " & chept.FormattedNumeroTiers, lignes)
+        Assert.Contains("NomEleveur: EARL DES TESTS", lignes)
+        Assert.Contains("CPVille: 68000 COLMAR", lignes)
+        Assert.Contains("NbPairesN10: 5", lignes)
+        Assert.Contains("NbR2Elec: 3", lignes)
+        Dim fmt As Func(Of String, String) = Function(s) New IdentifiantBovin("FR", n & s).IdentifiantBovinFormatted
+        Dim cde As String = New DateOnly(2025, 3, 1).ToShortDateString()
+        Dim tabN10 As String() = lignes.SkipWhile(Function(l) l <> "[TabN10]").Skip(2).TakeWhile(Function(l) Not l.StartsWith("[")).ToArray()
+        Assert.Equal({String.Join(vbTab, fmt("01"), fmt("03"), "HDX", "3", cde), String.Join(vbTab, fmt("07"), fmt("07"), "HDX", "1", cde), String.Join(vbTab, fmt("10"), fmt("10"), "FDX", "1", cde)}, tabN10)
+        Dim tabR2 As String() = lignes.SkipWhile(Function(l) l <> "[TabR2Elec]").Skip(2).ToArray()
+        Assert.Equal(2, tabR2.Length)
+        Assert.StartsWith(String.Join(vbTab, fmt("21"), "HDX", New DateOnly(2025, 4, 1).ToShortDateString(), "", fmt("22")), tabR2(0))
+
+        lignes = IO.File.ReadAllLines(fichiers(1))
+        Assert.Contains("NbPairesN10: 1", lignes)
+        Assert.Single(lignes.SkipWhile(Function(l) l <> "[TabN10]").Skip(2).TakeWhile(Function(l) Not l.StartsWith("[")))
+        Assert.Single(lignes.SkipWhile(Function(l) l <> "[TabR2Elec]").Skip(2))
+
+        UserMessage.QuestionAnswer = UserMessageResponse.No
+        Try
+            Assert.Empty(New DetailBouclesElec(4).Print({chept}))
+        Finally
+            UserMessage.QuestionAnswer = UserMessageResponse.Yes
+        End Try
     End Sub
 
 End Class

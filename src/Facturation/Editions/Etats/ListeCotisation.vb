@@ -306,6 +306,7 @@ Namespace Facturation.Editions.Etats
                 MyBase.DrawLine(Drawing.Pens.Black, e.MarginBounds.Width - 280, yPos + 13.5F, e.MarginBounds.Width, yPos + 13.5F)
                 '**Colonnes**
                 MyBase.DrawLine(Drawing.Pens.Black, e.MarginBounds.Width - 380, yPos + _HLigne, e.MarginBounds.Width, yPos + _HLigne)
+                MyBase.DrawLine(Drawing.Pens.Black, e.MarginBounds.Width - 380, yPos + _HLigne + _HLigne, e.MarginBounds.Width, yPos + _HLigne + _HLigne)
                 MyBase.DrawLine(Drawing.Pens.Black, e.MarginBounds.Width - 380, yPos + _HLigne + _HLigne + _HLigne, e.MarginBounds.Width, yPos + _HLigne + _HLigne + _HLigne)
                 MyBase.DrawLine(Drawing.Pens.Black, e.MarginBounds.Width - 380, yPos + _HLigne + _HLigne + _HLigne + _HLigne, e.MarginBounds.Width, yPos + _HLigne + _HLigne + _HLigne + _HLigne)
                 MyBase.DrawLine(Drawing.Pens.Black, e.MarginBounds.Width - 380, yPos + _HLigne, e.MarginBounds.Width - 380, yPos + _HLigne + _HLigne + _HLigne + _HLigne)
@@ -325,11 +326,11 @@ Namespace Facturation.Editions.Etats
                                   MyBase.TxtAlignMiddleCenter)
                 MyBase.DrawString("Impayé",
                                   fInfo, Drawing.Brushes.Black,
-                                  New Drawing.RectangleF(e.MarginBounds.Width - 380, yPos + _HLigne + _HLigne + _HLigne, 100, _HLigne),
+                                  New Drawing.RectangleF(e.MarginBounds.Width - 380, yPos + _HLigne + _HLigne, 100, _HLigne),
                                   MyBase.TxtAlignMiddleCenter)
                 MyBase.DrawString("Total",
                                   fInfo, Drawing.Brushes.Black,
-                                  New Drawing.RectangleF(e.MarginBounds.Width - 380, yPos + _HLigne + _HLigne + _HLigne + _HLigne, 100, _HLigne),
+                                  New Drawing.RectangleF(e.MarginBounds.Width - 380, yPos + _HLigne + _HLigne + _HLigne, 100, _HLigne),
                                   MyBase.TxtAlignMiddleCenter)
 
                 MyBase.DrawString("Nb Cot.",
@@ -346,11 +347,11 @@ Namespace Facturation.Editions.Etats
                 ' the same pairing.
                 MyBase.DrawString((_Bilan.NombreFactureImpaye + _Bilan.NombreFactureAttente).ToNumberString,
                            fSimple, Drawing.Brushes.Black,
-                           New Drawing.RectangleF(e.MarginBounds.Width - 280, yPos + _HLigne + _HLigne + _HLigne, 80, _HLigne),
+                           New Drawing.RectangleF(e.MarginBounds.Width - 280, yPos + _HLigne + _HLigne, 80, _HLigne),
                            MyBase.TxtAlignMiddleCenter)
                 MyBase.DrawString((_Bilan.NombreFactureTotal).ToNumberString,
                            fInfo, Drawing.Brushes.Black,
-                           New Drawing.RectangleF(e.MarginBounds.Width - 280, yPos + _HLigne + _HLigne + _HLigne + _HLigne, 80, _HLigne),
+                           New Drawing.RectangleF(e.MarginBounds.Width - 280, yPos + _HLigne + _HLigne + _HLigne, 80, _HLigne),
                            MyBase.TxtAlignMiddleCenter)
                 MyBase.DrawString("Somme",
                                fInfo, Drawing.Brushes.Black,
@@ -362,11 +363,11 @@ Namespace Facturation.Editions.Etats
                            MyBase.TxtAlignMiddleRight)
                 MyBase.DrawString((_Bilan.SommeImpaye + _Bilan.SommeAttente).ToCurrencyString(2),
                            fSimple, Drawing.Brushes.Black,
-                           New Drawing.RectangleF(e.MarginBounds.Width - 200, yPos + _HLigne + _HLigne + _HLigne, 120, _HLigne),
+                           New Drawing.RectangleF(e.MarginBounds.Width - 200, yPos + _HLigne + _HLigne, 120, _HLigne),
                            MyBase.TxtAlignMiddleRight)
                 MyBase.DrawString((_Bilan.SommeTotal).ToCurrencyString(2),
                            fInfo, Drawing.Brushes.Black,
-                           New Drawing.RectangleF(e.MarginBounds.Width - 200, yPos + _HLigne + _HLigne + _HLigne + _HLigne, 120, _HLigne),
+                           New Drawing.RectangleF(e.MarginBounds.Width - 200, yPos + _HLigne + _HLigne + _HLigne, 120, _HLigne),
                            MyBase.TxtAlignMiddleRight)
             End Using
         End Sub
