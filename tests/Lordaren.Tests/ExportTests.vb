@@ -127,4 +127,57 @@ Public Class ExportTests
         Assert.Equal(1, sh.LastRowNum + 1)
     End Sub
 
+    ''' <summary>Entities filled from a table by the framework, through their private New(DataRow, Integer).</summary>
+    Private NotInheritable Class Entites(Of T As DataEntity)
+        Inherits BaseDataEntityCollection(Of T)
+
+        Public Shared Function Lire(sql As String, id As Integer) As Entites(Of T)
+            Dim coll As New Entites(Of T)()
+            coll.Fill(NewEdeDataWorker.NewInstance().GetDataTable(Nothing, CommandType.Text, sql, New Microsoft.Data.SqlClient.SqlParameter("@Id", id)))
+            Return coll
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub FactureElevage_DUnSecteur_DonneLeSecteurEtLeControleurDuCheptel()
+        Dim typCot As TypeCotisation = InsererTypeCotisation("BO")
+        Dim chept As Cheptel = PrintTests.InsererCheptel("68")
+        Dim secteur As String = "Z" & Guid.NewGuid().ToString("N").Substring(0, 2).ToUpperInvariant()
+        Db.Exec("INSERT IGNORE INTO ede.SECTEUR_CL VALUES (@p0, '99999', 'MEYER', 'Paul')", secteur)
+        Db.Exec("INSERT INTO ede.CHEPTEL_UNITE_LAITIERE VALUES ('FR', @p0, @p1, '2020-01-01', NULL)", chept.NumeroCheptel.Numero, secteur)
+        Dim controleur As String = Db.Exec("SELECT NomControleur FROM ede.SECTEUR_CL WHERE NumSecteur = @p0", secteur).ToString()
+        Dim idSecteur As Integer = InsererFacture(typCot, chept, 1, 10D, "I", typeTiers:=3)
+        Dim idEleveur As Integer = InsererFacture(typCot, chept, 2, 10D, "I")
+
+        Dim fact As FactureElevage = Entites(Of FactureElevage).Lire("SELECT * FROM ede.FAC_FACTURE WHERE IdFacture = @Id", idSecteur).Single()
+
+        Assert.Equal(secteur, fact.CheptelNumeroSecteurCL)
+        Assert.Equal(controleur, fact.CheptelNomControleurSecteurCL)
+        Assert.Equal(secteur, fact.Copy().CheptelNumeroSecteurCL)
+        Assert.Equal("", Entites(Of FactureElevage).Lire("SELECT * FROM ede.FAC_FACTURE WHERE IdFacture = @Id", idEleveur).Single().CheptelNumeroSecteurCL)
+    End Sub
+
+    <Fact>
+    Public Sub CotisationBovineForVerif_CompareLesNombresDeclareEtCalcule()
+        Dim typCot As TypeCotisation = InsererTypeCotisation("BO")
+        Dim chept As Cheptel = PrintTests.InsererCheptel("68")
+        Dim sql As String = "SELECT c.*, 12.4 AS NbBovinsCalcule, 12 AS NbBovinsCalculeArrondi, c.NombreBovins - 10 AS NbBovinsDtJour, 80 AS TauxNotifElectronique FROM ede.COT_COTISATION c WHERE c.IdCotisation = @Id"
+        Dim vide As Integer = CInt(Db.Exec("INSERT INTO ede.COT_COTISATION (IdTypeCotisation, CdPays, NumeroTiers, CdAnnee, NombreBovins) VALUES (@p0, 'FR', @p1, 2025, 10); SELECT LAST_INSERT_ID();", typCot.IdTypeCotisation, chept.NumeroCheptel.Numero))
+        Dim different As Integer = CInt(Db.Exec("INSERT INTO ede.COT_COTISATION (IdTypeCotisation, CdPays, NumeroTiers, CdAnnee, NombreBovins, FactureAnnule) VALUES (@p0, 'FR', @p1, 2025, 12, 1); SELECT LAST_INSERT_ID();", typCot.IdTypeCotisation, chept.NumeroCheptel.Numero))
+
+        Dim cot As CotisationBovineForVerif = Entites(Of CotisationBovineForVerif).Lire(sql, vide).Single()
+        Assert.Equal(12.4D, cot.NombreBovinsCalcule)
+        Assert.Equal(2.4D, cot.DifferenceBovins)
+        Assert.True(cot.EstAnomalieCheptelVide)
+        Assert.True(cot.EstAnomalieNombreDifferent)
+
+        cot = Entites(Of CotisationBovineForVerif).Lire(sql, different).Single().Copy()
+        Assert.Equal(2D, cot.NombreBovinsDateJour)
+        Assert.Equal(80D, cot.TauxNotifElectronique)
+        Assert.False(cot.EstAnomalieCheptelVide)
+        Assert.True(cot.EstAnomalieNombreDifferent)
+        cot.NombreBovins = 12.4D
+        Assert.True(cot.EstSansAnomalies)
+    End Sub
+
 End Class

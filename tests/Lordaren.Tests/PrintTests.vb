@@ -47,12 +47,13 @@ Public Class PrintTests
             If Directory.Exists(dossier) Then fichier = Directory.GetFiles(dossier, "*.pdf").FirstOrDefault(Function(f) Not avant.Contains(f))
         End While
         Assert.NotNull(fichier)
-        Dim texte As String = Nothing
-        While chrono.Elapsed.TotalSeconds < 60
+        ' The file is complete when the queue has no job left and its size no longer changes.
+        Dim taille As Long = -1
+        While chrono.Elapsed.TotalSeconds < 60 AndAlso (Outil("lpstat", "-o") <> "" OrElse New FileInfo(fichier).Length <> taille)
+            taille = New FileInfo(fichier).Length
             Threading.Thread.Sleep(300)
-            texte = Outil("pdftotext", "-layout """ & fichier & """ -")
-            If texte IsNot Nothing Then Exit While
         End While
+        Dim texte As String = Outil("pdftotext", "-layout """ & fichier & """ -")
         Return texte.Split(ChrW(12)).Where(Function(p) p.Trim().Length > 0).ToList()
     End Function
 
