@@ -179,6 +179,21 @@ Namespace Elevage.Editions
          End Get
       End Property
 
+      ''' <summary>
+      ''' Writes the history through ede.Action_EDI_HISTO ("I", "U" or "D"); an insert gives back the
+      ''' new IdEditHisto, a delete removes the follow-ups too.
+      ''' </summary>
+      Protected Overrides Function InternalSaveEntityToDatabase(ByVal mode As String) As Boolean
+         Dim link As EditLinkedObjectElevage = If(ExternalLink, New EditLinkedObjectElevage(0, LinkedObject.NoLink))
+         Dim sqlResult As QueryResult = ExecuteNonQuery(CommandType.StoredProcedure, "ede.Action_EDI_HISTO",
+            New SqlParameter("@MODE", mode), New SqlParameter("@IdEditHisto", Id),
+            New SqlParameter("@NumeroTiers", FillParameter(CodeExterne)), New SqlParameter("@TypeTiers", CType(_TypeTiers, Int32)),
+            New SqlParameter("@CdEdition", CodeModele), New SqlParameter("@TypeEdition", CType(TypeEdition, Int32)),
+            New SqlParameter("@ExtLinkID", link.Id), New SqlParameter("@ExtLinkType", CType(link.TypeObjet, Int32)),
+            New SqlParameter("@CdAnnee", FillParameter(_Annee?.Notation2Chiffres)), New SqlParameter("@CdOrganisme", FillParameter(CodeOrganisme)))
+         Return ProcessEntityWithUpdateResults(sqlResult)
+      End Function
+
       Protected Overrides Function DependanceUpdateAfterAdding() As Boolean
          ' After the insert, each suivi that is not deleted receives the new Id as its key before
          ' it is saved. The first failure returns False, and the remaining suivis are not saved.
