@@ -18,6 +18,7 @@ Namespace GallaTor.Objets.Editions
     <Serializable()>
     Public MustInherit Class BaseModeleEdition
         Inherits BaseEntity
+        Implements ICapaciteEdition
 
         Private _Id As Int32
         Private _Titre As String
@@ -53,26 +54,26 @@ Namespace GallaTor.Objets.Editions
             _TypePublipostage = If(typeName Is Nothing, Nothing, Type.GetType(typeName, True))
         End Sub
 
-        Public ReadOnly Property Id As Int32
+        Public ReadOnly Property Id As Int32 Implements ICapaciteEdition.Id
             Get
                 Return _Id
             End Get
         End Property
 
-        Public ReadOnly Property Titre As String
+        Public ReadOnly Property Titre As String Implements ICapaciteEdition.Titre
             Get
                 Return _Titre
             End Get
         End Property
 
-        Public ReadOnly Property ShowInList As Boolean
+        Public ReadOnly Property ShowInList As Boolean Implements ICapaciteEdition.ShowInList
             Get
                 Return _ShowInList
             End Get
         End Property
 
         ''' <summary>The mailing (a BasePublipostage) that this template loads.</summary>
-        Public ReadOnly Property TypePublipostage As Type
+        Public ReadOnly Property TypePublipostage As Type Implements ICapaciteEdition.TypePublipostage
             Get
                 Return _TypePublipostage
             End Get
