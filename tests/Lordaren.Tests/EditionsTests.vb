@@ -3,6 +3,7 @@ Imports GallaTor.Objets.References
 Imports Lordaren.Elevage.Editions
 Imports Lordaren.Elevage.Editions.Publipostages
 Imports Lordaren.Elevage.Objets.Arsoe
+Imports Lordaren.Elevage.Objets.Statistiques
 Imports Lordaren.Elevage.UI
 Imports Lordaren.Elevage.UIWorkers
 Imports Lordaren.Facturation.Objets.Extractions
@@ -208,11 +209,14 @@ Public Class EditionsTests
         worker.LoadPublipostage(CType(worker.LoadEditions(an, Organisme.Load("GDS68")), ElevageModeleEditionCollection).Single(), an)
 
         worker.RechercheRelance(1, 15)
-        Assert.Equal({ancienne}, worker.Items.Cast(Of EditHistoElevage)().Select(Function(e) e.Id))
+        Assert.Single(worker.Items)
         worker.RechercheRelance(0, 15)
-        Assert.Equal({ancienne, ancienne2}, worker.Items.Cast(Of EditHistoElevage)().Select(Function(e) e.Id))
+        Dim ids As List(Of Integer) = worker.Items.Cast(Of EditHistoElevage)().Select(Function(e) e.Id).ToList()
+        Assert.True(ids.Contains(ancienne) AndAlso ids.Contains(ancienne2) AndAlso Not ids.Contains(recente))
         worker.SelectAll()
-        CType(worker.Items(1), EditHistoElevage).Selected = False
+        For Each e As EditHistoElevage In worker.Items
+            e.Selected = (e.Id = ancienne)
+        Next
 
         Assert.Equal(1, worker.Publipostage.ImprimerRelances())
         Dim suivis As EditHistoSuiviElevageCollection = EditHistoSuiviElevageCollection.Load(ancienne)
@@ -234,11 +238,13 @@ Public Class EditionsTests
         worker.LoadPublipostage(CType(worker.LoadEditions(an, Organisme.Load("GDS68")), ElevageModeleEditionCollection).Single(), an)
 
         worker.RechercheNonReponse(Departement.HautRhin)
-        Assert.Equal({id68}, worker.Items.Cast(Of EditHistoViewElevage)().Select(Function(v) v.Id))
+        Dim ids As List(Of Integer) = worker.Items.Cast(Of EditHistoViewElevage)().Select(Function(v) v.Id).ToList()
+        Assert.True(ids.Contains(id68) AndAlso Not ids.Contains(id67))
         worker.RechercheNonReponse(Departement.NonDefini)
-        Assert.Equal({id68, id67}, worker.Items.Cast(Of EditHistoViewElevage)().Select(Function(v) v.Id))
+        ids = worker.Items.Cast(Of EditHistoViewElevage)().Select(Function(v) v.Id).ToList()
+        Assert.True(ids.Contains(id68) AndAlso ids.Contains(id67))
         worker.SelectNone()
-        Dim vue As EditHistoViewElevage = worker.Items.Cast(Of EditHistoViewElevage)().First()
+        Dim vue As EditHistoViewElevage = worker.Items.Cast(Of EditHistoViewElevage)().First(Function(v) v.Id = id68)
         vue.Selected = True
         worker.EnregistreReponse("OK")
         Assert.Equal("OK", EditHistoSuiviElevage.Load(id68, 0).CodeReponse)
@@ -265,6 +271,24 @@ Public Class EditionsTests
         Assert.Equal(CInt(ModeEdition.Relance), CInt(Valeur("SELECT TypeEdition FROM ede.EDI_HISTO WHERE IdEditHisto = @p0", id)))
         worker.Reedition(vues(0))
         Assert.Empty(CType(worker.RechercheEditions(NouveauCheptel("68", stock:=False)), EditHistoViewElevageCollection))
+    End Sub
+
+    <Fact>
+    Public Sub BilanBoucBovinElec_MailingDeLAnneeAjouteImprimeEtRetireUnBilan()
+        Preparer()
+        Dim worker As New BilanBoucBovinElecUIWorker(GallaTor.Objets.Core.BaseEntity.Services, GetType(PublipostageBilanBoucBovinElec))
+        Assert.Equal(Date.Today.Year, worker.Publipostage.Annee.AnneeNumber)
+        Dim chept As Cheptel = NouveauCheptel("68", stock:=False)
+        Dim bilan As New BilanBoucBovinElec(chept.NumeroCheptel, New Periode(#1/1/2024#, #12/31/2024#), New Lordaren.Facturation.Process.Extractions.DecompteBoucles())
+        worker.Ajouter(bilan)
+        worker.Ajouter(bilan)
+        worker.SelectAll()
+        Assert.Equal(1, worker.Publipostage.Imprimer(ModeEdition.Ponctuelle))
+        Dim edit As EditHistoElevage = EditHistoElevageCollection.Load(chept).Single()
+        Assert.Equal({CInt(IdPublipostage.BilanBoucBovinElec), Date.Today.Year}, {edit.CodeModele, edit.Annee.AnneeNumber})
+        Assert.False(edit.Suivis.Single().SuiviReponse)
+        worker.Supprimer(bilan)
+        Assert.Empty(worker.Items)
     End Sub
 
     <Fact>

@@ -2,6 +2,7 @@ Imports GallaTor.Objets.Editions
 Imports GallaTor.Objets.References
 Imports Lordaren.Elevage.Editions.Publipostages
 Imports Lordaren.Elevage.Objets.Arsoe
+Imports Lordaren.Elevage.Objets.Statistiques
 
 Namespace Elevage.Editions.GroupeDocuments
 
@@ -14,8 +15,9 @@ Namespace Elevage.Editions.GroupeDocuments
 
 		Private _Modele As ElevageModeleEdition
 
-		Protected Sub New(annee As Annee, comportementSuivi As SuiviBehaviour)
+		Protected Sub New(services As IServiceProvider, annee As Annee, comportementSuivi As SuiviBehaviour)
 			MyBase.New(annee, comportementSuivi)
+			Me.Services = services
 		End Sub
 
 		''' <summary>The template of CodeModele, read from the catalogue.</summary>
@@ -62,21 +64,41 @@ Namespace Elevage.Editions.GroupeDocuments
 			Return TryCast(CType(edit, EditHistoElevage).LinkedCheptel, TEntity)
 		End Function
 
+		Protected ReadOnly Property Services As IServiceProvider
+
 	End Class
 
 	''' <summary>The check list of a herd's N98 tag stock, to return: each print awaits a reply.</summary>
 	Public NotInheritable Class GroupeDocumentListeVerifN98
 		Inherits GroupeDocumentCheptel(Of Cheptel)
 
-		Public Sub New(annee As Annee)
-			MyBase.New(annee, SuiviBehaviour.SuiviReponse)
+		Public Sub New(services As IServiceProvider, annee As Annee)
+			MyBase.New(services, annee, SuiviBehaviour.SuiviReponse)
 		End Sub
 
 		''' <summary>Prints the list; nothing for a herd without N98 stock.</summary>
 		Protected Overrides Function ImprimerDocuments(entity As Cheptel) As Boolean
-			If entity.StockN98Disponible.Count = 0 Then Return False
-			Call New Etats.ListeStockN98(entity, String.Empty).Print()
-			Return True
+			Return New Documents.DocListeVerifN98FromCheptel(1).Print({entity}) > 0
+		End Function
+
+	End Class
+
+	''' <summary>The detail of the electronic tags of a bilan (template BilanBoucBovinElec), recorded without reply.</summary>
+	Public NotInheritable Class GroupeDocumentBilanBoucBovinElec
+		Inherits GroupeDocumentCheptel(Of BilanBoucBovinElec)
+
+		Public Sub New(services As IServiceProvider, annee As Annee)
+			MyBase.New(services, annee, SuiviBehaviour.Historique)
+			CodeModele = IdPublipostage.BilanBoucBovinElec
+		End Sub
+
+		Protected Overrides Function ImprimerDocuments(entity As BilanBoucBovinElec) As Boolean
+			Return New Documents.DocDetailBoucleElecBilan(Services, 1).Print({entity}).Count > 0
+		End Function
+
+		''' <summary>A bilan is computed over a period: its history does not give it back.</summary>
+		Protected Overrides Function LoadEntity(edit As IEditHisto) As BilanBoucBovinElec
+			Throw New NotSupportedException("Un bilan des boucles électroniques ne se réédite pas depuis l'historique.")
 		End Function
 
 	End Class

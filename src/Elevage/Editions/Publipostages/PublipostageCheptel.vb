@@ -16,7 +16,7 @@ Namespace Elevage.Editions.Publipostages
 
 		Public Sub New(services As IServiceProvider, annee As Annee)
 			MyBase.New(services, annee)
-			GroupesDocuments.Add(New GroupeDocumentListeVerifN98(annee))
+			GroupesDocuments.Add(New GroupeDocumentListeVerifN98(services, annee))
 		End Sub
 
 		Private ReadOnly Property IdModele As Integer
