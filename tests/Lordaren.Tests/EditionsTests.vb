@@ -9,7 +9,11 @@ Imports Lordaren.Elevage.UIWorkers
 Imports Lordaren.Facturation.Objets.Extractions
 Imports Lordaren.InterServices.Objets
 
-''' <summary>Edition history, follow-ups, templates, mailings and the edition screens' workers, on MariaDB.</summary>
+''' <summary>
+''' Edition history, follow-ups, templates, mailings and the edition screens' workers, on MariaDB. The
+''' mailings print to the PDF queue: not at the same time as PrintTests, which reads the queue's files.
+''' </summary>
+<Collection("Impressions")>
 Public Class EditionsTests
 
     ''' <summary>The service provider, and the organisme of the shipped templates (db/editions.sql).</summary>

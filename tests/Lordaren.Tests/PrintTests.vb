@@ -4,6 +4,7 @@ Imports Lordaren.Elevage.Editions.Etats
 Imports Lordaren.Elevage.Objets.Arsoe
 
 ''' <summary>Printed lists (to the CUPS queue PDF, which writes each job as a PDF file) and Word documents.</summary>
+<Collection("Impressions")>
 Public Class PrintTests
 
     Private Shared ReadOnly _Hasard As New Random()
