@@ -38,8 +38,6 @@ Namespace GallaTor.Objets.Editions
     ''' <summary>A history seen at one of its ranks.</summary>
     Public Interface IEditHistoView
         ReadOnly Property EditionHistorisee As IEditHisto
-        ReadOnly Property Rang As Byte
-        ReadOnly Property Modele As BaseModeleEdition
     End Interface
 
     ''' <summary>The object an edited document is about: an id in a table that TypeObjet names.</summary>
@@ -119,7 +117,7 @@ Namespace GallaTor.Objets.Editions
             End Get
         End Property
 
-        Public ReadOnly Property Rang As Byte Implements IEditHistoView.Rang
+        Public ReadOnly Property Rang As Byte
             Get
                 Return _Rang
             End Get
@@ -144,7 +142,7 @@ Namespace GallaTor.Objets.Editions
             End Get
         End Property
 
-        Public ReadOnly Property Modele As BaseModeleEdition Implements IEditHistoView.Modele
+        Public ReadOnly Property Modele As BaseModeleEdition
             Get
                 Return _EditHisto.Modele
             End Get
