@@ -9,6 +9,7 @@ Imports Lordaren.Facturation.Editions.Etats
 Imports Lordaren.Facturation.Objets
 
 ''' <summary>Printed lists (to the CUPS queue PDF, which writes each job as a PDF file) and Word documents.</summary>
+<Collection("Impressions")>
 Public Class PrintTests
 
     Private Shared ReadOnly _Hasard As New Random()
