@@ -666,12 +666,12 @@ BEGIN
   SELECT * FROM ede.SUIVI_APCA s WHERE s.Periode = p_Periode AND s.CdCritere = p_CdCritere;
 END //
 
--- Conventional ear tags (no electronic technology) placed from p_DtDebut to p_DtFin, per herd and type.
+-- Conventional ear tags (no electronic technology) attributed from p_DtDebut to p_DtFin, per herd and type.
 CREATE OR REPLACE PROCEDURE ede.sp_getcol_BILAN_BOUCLE_BOVIN_Conv(IN p_DtDebut DATE, IN p_DtFin DATE)
 BEGIN
-  SELECT b.CpCheptel, b.NumCheptel, b.TypeBoucle, '' AS TypeElectronique, SUM(b.NbBoucles) AS NombreBoucles
-  FROM ede.BOUCLE_BOVIN b
-  WHERE b.TypeElectronique IS NULL AND b.DtPose BETWEEN p_DtDebut AND p_DtFin
+  SELECT b.CpCheptel, b.NumCheptel, b.TypeBoucle, '' AS TypeElectronique, COUNT(*) AS NombreBoucles
+  FROM ede.BOUC_BOVIN b
+  WHERE b.TypeElectronique = '' AND b.DtAttribution BETWEEN p_DtDebut AND p_DtFin
   GROUP BY b.CpCheptel, b.NumCheptel, b.TypeBoucle
   ORDER BY b.CpCheptel, b.NumCheptel;
 END //

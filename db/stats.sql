@@ -1,12 +1,9 @@
 -- Statistics (issue 8): herd headcounts by category, UBE calculations, Octagri anomalies (schema
--- stats), and the Arsoe data they read (schema ede): bovine movements, ear tags placed, the herds'
--- Octagri enterprises. Other areas insert test rows into:
+-- stats), and the Arsoe data they read (schema ede): bovine movements, the herds' Octagri
+-- enterprises; ear tags are those of ede.BOUC_BOVIN (db/print.sql). Other areas insert test rows into:
 --   ede.MVT_BOVIN (CpCheptel, NumCheptel, CpBovin, NumBovin, DtEntree DATE, CauseEntree CHAR(1),
 --       DtSortie DATE NULL = present, TypeProduction INT, EstVache INT, DtChargement DATE = load of
 --       the Arsoe file); sex and birth date come from ede.BOVIN.
---   ede.BOUCLE_BOVIN (CpCheptel, NumCheptel, TypeBoucle CHAR(1) '4' classic / '8' electronic
---       notification, TypeElectronique 'HDX'/'FDX' or NULL for a conventional tag, NbBoucles INT,
---       DtPose DATE).
 -- Procedure parameters are named p_<name of the code's @parameter> (the data worker adds the prefix).
 
 DROP TABLE IF EXISTS ede.MVT_BOVIN;
@@ -22,16 +19,6 @@ CREATE TABLE ede.MVT_BOVIN (
   EstVache INT NOT NULL DEFAULT 0,
   DtChargement DATE NOT NULL,
   PRIMARY KEY (CpCheptel, NumCheptel, CpBovin, NumBovin, DtEntree)
-);
-
-DROP TABLE IF EXISTS ede.BOUCLE_BOVIN;
-CREATE TABLE ede.BOUCLE_BOVIN (
-  CpCheptel CHAR(2) NOT NULL,
-  NumCheptel CHAR(8) NOT NULL,
-  TypeBoucle CHAR(1) NOT NULL,
-  TypeElectronique VARCHAR(3) NULL,
-  NbBoucles INT NOT NULL,
-  DtPose DATE NOT NULL
 );
 
 DROP TABLE IF EXISTS ede.CHEPTEL_ENT_OCTAGRI;
@@ -151,12 +138,12 @@ BEGIN
   SELECT MAX(m.DtChargement) AS DtChargement FROM ede.MVT_BOVIN m;
 END //
 
--- Electronic ear tags placed from p_DtDebut to p_DtFin, per herd, type and technology.
+-- Electronic ear tags attributed from p_DtDebut to p_DtFin, per herd, type and technology.
 CREATE OR REPLACE PROCEDURE ede.sp_getcol_BILAN_BOUCLE_BOVIN_Elec(IN p_DtDebut DATE, IN p_DtFin DATE)
 BEGIN
-  SELECT b.CpCheptel, b.NumCheptel, b.TypeBoucle, b.TypeElectronique, SUM(b.NbBoucles) AS NombreBoucles
-  FROM ede.BOUCLE_BOVIN b
-  WHERE b.TypeElectronique IS NOT NULL AND b.DtPose BETWEEN p_DtDebut AND p_DtFin
+  SELECT b.CpCheptel, b.NumCheptel, b.TypeBoucle, b.TypeElectronique, COUNT(*) AS NombreBoucles
+  FROM ede.BOUC_BOVIN b
+  WHERE b.TypeElectronique <> '' AND b.DtAttribution BETWEEN p_DtDebut AND p_DtFin
   GROUP BY b.CpCheptel, b.NumCheptel, b.TypeBoucle, b.TypeElectronique
   ORDER BY b.CpCheptel, b.NumCheptel;
 END //

@@ -24,6 +24,15 @@ Public Module Db
         End SyncLock
     End Function
 
+    Private _Boucles As Integer
+
+    ''' <summary>Ear tags of a herd in ede.BOUC_BOVIN, attributed on the given date (technology "" = conventional).</summary>
+    Public Sub InsererBoucles(numero As String, typeBoucle As String, typeElectronique As String, nombre As Integer, attribution As Date)
+        Dim premier As Integer = Threading.Interlocked.Add(_Boucles, nombre) - nombre
+        Exec("INSERT INTO ede.BOUC_BOVIN (CpCheptel, NumCheptel, CpBovin, NumBovin, TypeBoucle, TypeElectronique, DtAttribution) " &
+             "SELECT 'FR', @p0, 'FR', CONCAT(@p0, LPAD(@p1 + seq, 4, '0')), @p2, @p3, @p4 FROM seq_1_to_" & nombre, numero, premier, typeBoucle, typeElectronique, attribution)
+    End Sub
+
     ''' <summary>Sets the service provider that entities resolve from, as a caller does.</summary>
     Public Sub UseServices()
         If GallaTor.Objets.Core.BaseEntity.Services IsNot Nothing Then Return

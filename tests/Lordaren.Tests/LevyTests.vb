@@ -142,8 +142,11 @@ Public Class LevyTests
         Dim chept As Cheptel = NouveauCheptel("67", "CPL", "B", #1/1/2000#)
         Dim num As String = chept.NumeroCheptel.Numero
         Dim veau As String = "67" & Hasard(100000000).ToString("00000000")
+        Db.InsererBoucles(num, "4", "", 5, #3/1/2023#)
+        Db.InsererBoucles(num, "8", "", 2, #4/1/2023#)
+        Db.InsererBoucles(num, "4", "HDX", 3, #5/1/2023#)
+        Db.InsererBoucles(num, "4", "FDX", 1, #5/1/2022#)
         Db.Exec("INSERT INTO ede.SUIVI_APCA VALUES ('FR', @p0, '202312', 'TBE003', 35.4);" &
-                "INSERT INTO ede.BOUCLE_BOVIN VALUES ('FR', @p0, '4', NULL, 5, '2023-03-01'), ('FR', @p0, '8', NULL, 2, '2023-04-01'), ('FR', @p0, '4', 'HDX', 3, '2023-05-01'), ('FR', @p0, '4', 'FDX', 1, '2022-05-01');" &
                 "INSERT INTO ede.STAT_TYPE_NOTIF VALUES ('FR', @p0, 2023, 0, 0, 7);" &
                 "INSERT INTO ede.ABO_NOTIF_ELEC VALUES ('FR', @p0, 'BOV', '2022-06-01', NULL);" &
                 "INSERT INTO ede.CONTRAT_CPB VALUES ('FR', @p0, '2020-01-01', NULL);" &

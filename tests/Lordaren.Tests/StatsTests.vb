@@ -136,8 +136,13 @@ Public Class StatsTests
     <Fact>
     Public Sub BilanBoucBovinElecCollection_Load_DecompteLesBouclesElectroniquesDuCheptelSurLaPeriode()
         Dim numero As String = NouveauNumero("67")
-        Db.Exec("INSERT INTO ede.BOUCLE_BOVIN VALUES ('FR', @p0, '4', 'HDX', 3, '2039-02-01'), ('FR', @p0, '4', 'HDX', 2, '2039-03-01'), ('FR', @p0, '4', 'FDX', 5, '2039-03-01'), " &
-                "('FR', @p0, '8', 'HDX', 7, '2039-04-01'), ('FR', @p0, '8', 'FDX', 11, '2039-05-01'), ('FR', @p0, '4', NULL, 13, '2039-05-01'), ('FR', @p0, '4', 'HDX', 17, '2040-01-01')", numero)
+        Db.InsererBoucles(numero, "4", "HDX", 3, #2/1/2039#)
+        Db.InsererBoucles(numero, "4", "HDX", 2, #3/1/2039#)
+        Db.InsererBoucles(numero, "4", "FDX", 5, #3/1/2039#)
+        Db.InsererBoucles(numero, "8", "HDX", 7, #4/1/2039#)
+        Db.InsererBoucles(numero, "8", "FDX", 11, #5/1/2039#)
+        Db.InsererBoucles(numero, "4", "", 13, #5/1/2039#)
+        Db.InsererBoucles(numero, "4", "HDX", 17, #1/1/2040#)
 
         Dim bilan As BilanBoucBovinElec = BilanBoucBovinElecCollection.Load(New Periode(#1/1/2039#, #12/31/2039#)).Single(Function(b) b.NumeroCheptel.Numero = numero)
 
