@@ -69,10 +69,6 @@ Namespace GallaTor.Data
         ''' <summary>Raised at the beginning, during and at the end of each table load.</summary>
         Public Event DataProcessing As EventHandler(Of DataProcessingEventArgs)
 
-        Protected Sub OnDataProcessing(sender As Object, e As DataProcessingEventArgs)
-            RaiseEvent DataProcessing(sender, e)
-        End Sub
-
         Public MustOverride Sub BeginTransaction()
         Public MustOverride Sub CommitTransaction()
         Public MustOverride Sub RollbackTransaction()

@@ -5,24 +5,13 @@ Imports System.Runtime.CompilerServices
 Namespace GallaTor.Objets.References
 
     ''' <summary>
-    ''' Département français ; la valeur est le numéro du département (BasRhin = 67, HautRhin = 68). Seuls les
-    ''' départements du Grand Est et voisins sont nommés : un autre numéro reste une valeur valide sans nom.
+    ''' Département français ; la valeur est le numéro du département (BasRhin = 67, HautRhin = 68). Seuls ceux
+    ''' que src nomme ont un nom : un autre numéro reste une valeur valide sans nom.
     ''' </summary>
     Public Enum Departement
         NonDefini = 0
-        Ardennes = 8
-        Aube = 10
-        Doubs = 25
-        Marne = 51
-        HauteMarne = 52
-        MeurtheEtMoselle = 54
-        Meuse = 55
-        Moselle = 57
         BasRhin = 67
         HautRhin = 68
-        HauteSaone = 70
-        Vosges = 88
-        TerritoireDeBelfort = 90
         ''' <summary>Les deux départements alsaciens ensemble (67 et 68).</summary>
         Alsace = 6768
     End Enum
@@ -40,19 +29,8 @@ Namespace GallaTor.Objets.References
         Public Function ToDepartementString(dept As Departement) As String
             Select Case dept
                 Case Departement.NonDefini : Return String.Empty
-                Case Departement.Ardennes : Return "Ardennes"
-                Case Departement.Aube : Return "Aube"
-                Case Departement.Doubs : Return "Doubs"
-                Case Departement.Marne : Return "Marne"
-                Case Departement.HauteMarne : Return "Haute-Marne"
-                Case Departement.MeurtheEtMoselle : Return "Meurthe-et-Moselle"
-                Case Departement.Meuse : Return "Meuse"
-                Case Departement.Moselle : Return "Moselle"
                 Case Departement.BasRhin : Return "Bas-Rhin"
                 Case Departement.HautRhin : Return "Haut-Rhin"
-                Case Departement.HauteSaone : Return "Haute-Saône"
-                Case Departement.Vosges : Return "Vosges"
-                Case Departement.TerritoireDeBelfort : Return "Territoire de Belfort"
                 Case Departement.Alsace : Return "Alsace"
                 Case Else : Return CInt(dept).ToString("00", CultureInfo.InvariantCulture)
             End Select

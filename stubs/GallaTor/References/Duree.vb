@@ -9,8 +9,6 @@ Namespace GallaTor.Objets.References
     Public Enum FormatDuree
         ''' <summary>En toutes lettres : "1 jour 2 heures 30 minutes", "- 45 minutes", "0 minute".</summary>
         Complet = 0
-        ''' <summary>En heures et minutes totales : "26:30", "-0:45".</summary>
-        Abrege = 1
     End Enum
 
     ''' <summary>
@@ -89,9 +87,6 @@ Namespace GallaTor.Objets.References
         Public Function GetLibelle(format As FormatDuree) As String
             Dim signe As String = If(_Value < TimeSpan.Zero, "-", String.Empty)
             Dim absolu As TimeSpan = _Value.Duration()
-            If format = FormatDuree.Abrege Then
-                Return String.Format(CultureInfo.InvariantCulture, "{0}{1}:{2:00}", signe, CLng(Math.Floor(absolu.TotalHours)), absolu.Minutes)
-            End If
             Dim texte As New StringBuilder()
             Ajouter(texte, absolu.Days, "jour")
             Ajouter(texte, absolu.Hours, "heure")

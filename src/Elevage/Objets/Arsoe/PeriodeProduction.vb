@@ -25,12 +25,6 @@ Namespace Elevage.Objets.Arsoe
             End Get
         End Property
 
-        Public ReadOnly Property DateDebutProduction As DateOnly
-            Get
-                Return _DateDebutProduction
-            End Get
-        End Property
-
         ''' <summary>DateOnly.MinValue (Nothing) while the period is open.</summary>
         Public ReadOnly Property DateFinProduction As DateOnly
             Get
