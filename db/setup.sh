@@ -1,8 +1,8 @@
 #!/usr/bin/env bash
 # Installs and starts what the library and its tests need on a clean Debian machine (MariaDB as the
 # stand-in for SQL Server, cupsd with a PDF queue as the printer, libgdiplus and fonts for
-# System.Drawing, poppler-utils to read the printed PDF files back), then loads the database from db/*.sql: the schemas, the tables, views and
-# procedures of each area, then the example data set (db/zz-data.sql).
+# System.Drawing, poppler-utils to read the printed PDF files back), then loads the database from
+# db/*.sql: the tables, views and procedures of each area, then the example data set (db/zz-data.sql).
 set -euo pipefail
 cd "$(dirname "$0")"
 
