@@ -11,19 +11,19 @@ Namespace GallaTor.Objets.Editions
         Public Property Etat As BaseEtat
     End Class
 
+    ''' <summary>The data of one entity written into an état.</summary>
     Public Class EtatWriteDataEventArgs(Of T As BaseEntity)
-        Inherits EventArgs
+        Inherits DocumentWriteDataEventArgs(Of T, BaseEtat)
 
         Public Sub New(dataEntity As T, etat As BaseEtat)
-            Me.DataEntity = dataEntity
-            Me.Etat = etat
+            MyBase.New(dataEntity, etat)
         End Sub
 
-        Public ReadOnly Property DataEntity As T
         Public ReadOnly Property Etat As BaseEtat
-        ''' <summary>Set to skip the printing of this entity.</summary>
-        Public Property Cancel As Boolean
-        Public Property Handled As Boolean
+            Get
+                Return Document
+            End Get
+        End Property
     End Class
 
     ''' <summary>

@@ -1,5 +1,6 @@
 ' Stand-in for the GallaTor framework (GallaTor.Objets.Editions), outside code that no registry
-' serves, written from its callers: the data of one entity written into an office document.
+' serves, written from its callers: the data of one entity written into a document (an office
+' document, or an état through EtatWriteDataEventArgs).
 
 Imports GallaTor.Objets.Core
 
