@@ -153,10 +153,7 @@ Namespace NetOffice.ExcelApi
         Friend ReadOnly Property Workbook As Workbook
         Friend ReadOnly Property Sheet As ISheet
 
-        Public Property Name As String
-            Get
-                Return Me.Sheet.SheetName
-            End Get
+        Public WriteOnly Property Name As String
             Set(value As String)
                 Me.Workbook.Book.SetSheetName(Me.Workbook.Book.GetSheetIndex(Me.Sheet), value)
             End Set
@@ -212,12 +209,8 @@ Namespace NetOffice.ExcelApi
             Me._Sheet.Workbook.Restyle(cell, change, modify)
         End Sub
 
-        ''' <summary>Value of the first cell. A text starting with "'" is stored as text, without the "'".</summary>
-        Public Property Value2 As Object
-            Get
-                Dim cell As ICell = Me.GetCells().First()
-                Return If(cell.CellType = CellType.Numeric, CObj(cell.NumericCellValue), cell.ToString())
-            End Get
+        ''' <summary>Value of every cell. A text starting with "'" is stored as text, without the "'".</summary>
+        Public WriteOnly Property Value2 As Object
             Set(value As Object)
                 For Each cell As ICell In Me.GetCells()
                     Select Case True
