@@ -216,11 +216,6 @@ BEGIN
   ORDER BY c.IdCotisation DESC LIMIT 1;
 END //
 
-CREATE OR REPLACE PROCEDURE ede.sp_getcol_COT_COTISATION_Type(IN p_IdTypeCotisation INT)
-BEGIN
-  SELECT * FROM ede.COT_COTISATION c WHERE c.IdTypeCotisation = p_IdTypeCotisation ORDER BY c.NumeroTiers, c.IdCotisation;
-END //
-
 CREATE OR REPLACE PROCEDURE ede.Action_COT_COTISATION(IN p_MODE CHAR(1), IN p_IdCotisation INT, IN p_IdTypeCotisation INT,
   IN p_CdPays CHAR(2), IN p_NumeroTiers CHAR(8), IN p_CdAnnee SMALLINT, IN p_AnneeRecensementOC SMALLINT,
   IN p_AdherantNotificationElectronique TINYINT(1),

@@ -44,9 +44,11 @@ Public Class LevyTests
         Return TypeCotisation.Load(New Annee(annee), espece, org, dept, code)
     End Function
 
-    ''' <summary>The levies saved for the type, read back with their articles.</summary>
-    Private Shared Function Enregistrees(typ As TypeCotisation) As CotisationCollection
-        Return CotisationCollection.Load(typ, Nothing)
+    ''' <summary>The levies saved for the type, each read back with its articles through Cotisation.Load.</summary>
+    Private Shared Function Enregistrees(typ As TypeCotisation) As List(Of Cotisation)
+        Dim nums As Object = Db.Exec("SELECT GROUP_CONCAT(NumeroTiers ORDER BY NumeroTiers) FROM ede.COT_COTISATION WHERE IdTypeCotisation = @p0", typ.IdTypeCotisation)
+        If TypeOf nums Is DBNull Then Return New List(Of Cotisation)
+        Return CStr(nums).Split(","c).Select(Function(n) Cotisation.Load(New IdentifiantCheptel("FR", n), typ)).ToList()
     End Function
 
     ''' <summary>Takes the herds of a bulk test out of ede.CHEPTEL, so that later bulk runs in the department don't see them.</summary>
@@ -243,7 +245,7 @@ Public Class LevyTests
         Extraire(typ, solde)
         Extraire(typ, impaye)
 
-        Dim cots As CotisationCollection = Enregistrees(typ)
+        Dim cots As List(Of Cotisation) = Enregistrees(typ)
         Dim remiSolde As CotisationArticle = cots.Single(Function(c) c.NumeroTiers.Equals(solde.NumeroCheptel)).ArticlesTous("REMI")
         Assert.Equal(42D, remiSolde.NombreElement)
         Assert.True(remiSolde.Selectionne)
