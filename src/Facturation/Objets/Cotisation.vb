@@ -254,8 +254,8 @@ Namespace Facturation.Objets
 
     ''' <summary>
     ''' Passe la facture en prélèvement automatique ("P") quand le tiers a un mandat actif auprès de
-    ''' l'organisme à la date de valeur ; avec appliquerRemise, les articles remisables prennent
-    ''' alors le taux de remise de la prestation.
+    ''' l'organisme à la date de valeur. L'extracteur passe appliquerRemise à False et remise
+    ''' lui-même les articles, créés après : seul ce cas est écrit.
     ''' </summary>
     Public Sub DeterminerPrelevementAuto(appliquerRemise As Boolean)
       If CInt(NewEdeDataWorker.NewInstance.ExecuteScalar(CommandType.StoredProcedure, "ede.sp_getCount_COT_PRELEVEMENT_AUTO_Actif",
@@ -263,11 +263,6 @@ Namespace Facturation.Objets
           New SqlParameter("@CdOrganisme", CodeOrganismePrestation),
           New SqlParameter("@DtValeur", DateValeur))) > 0 Then
         TypeFacture = "P"
-      End If
-      If appliquerRemise AndAlso TypeFacture = "P" Then
-        For Each art As CotisationArticle In _Articles.Where(Function(a) a.TarifArticle.Remisable)
-          art.TauxRemise = Prestation.TauxRemisePrelAuto
-        Next
       End If
     End Sub
 
