@@ -12,13 +12,6 @@ Namespace Facturation.Objets
       End Get
     End Property
 
-    ''' <summary>La cotisation d'identifiant donné, ou Nothing.</summary>
-    Friend Shared Function LoadId(idCotisation As Integer) As Cotisation
-      Dim dRow As DataRow = NewEdeDataWorker.NewInstance.GetDataRow(CommandType.StoredProcedure, "ede.sp_get_COT_COTISATION_Id",
-          New SqlParameter("@IdCotisation", idCotisation))
-      Return If(dRow Is Nothing, Nothing, New Cotisation(dRow, 1))
-    End Function
-
   End Class
 
 End Namespace

@@ -146,10 +146,20 @@ Namespace Facturation.Objets
 
     Protected Overrides ReadOnly Property ReloadDataRow As DataRow
       Get
-        Return NewEdeDataWorker.NewInstance.GetDataRow(CommandType.StoredProcedure, "ede.sp_get_COT_COTISATION_Id",
-            New SqlParameter("@IdCotisation", DatabasePrimaryKeyValue))
+        Return ReadData(CInt(DatabasePrimaryKeyValue))
       End Get
     End Property
+
+    Private Shared Function ReadData(idCotisation As Integer) As DataRow
+      Return NewEdeDataWorker.NewInstance.GetDataRow(CommandType.StoredProcedure, "ede.sp_get_COT_COTISATION_Id",
+          New SqlParameter("@IdCotisation", idCotisation))
+    End Function
+
+    ''' <summary>La cotisation d'identifiant donné, ou Nothing.</summary>
+    Friend Shared Function LoadId(idCotisation As Integer) As Cotisation
+      Dim dRow As DataRow = ReadData(idCotisation)
+      Return If(dRow Is Nothing, Nothing, New Cotisation(dRow, 1))
+    End Function
 
     Public Overrides Sub Reload()
       _IsDataReloading = True
