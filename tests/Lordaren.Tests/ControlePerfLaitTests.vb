@@ -6,7 +6,6 @@ Imports Lordaren.Elevage.Objets.ControlePerfLait
 Public Class ControlePerfLaitTests
     Implements IDisposable
 
-    Private Shared ReadOnly Hasard As New Random()
     Private ReadOnly _Nettoyage As New List(Of Action)
 
     Public Sub New()
@@ -23,7 +22,7 @@ Public Class ControlePerfLaitTests
 
     ''' <summary>Un secteur neuf (numéro aléatoire) dont le contrôleur a pour code "12" + numéro.</summary>
     Private Function NouveauSecteur() As Secteur
-        Dim num As String = String.Concat(Enumerable.Range(0, 3).Select(Function(i) "ABCDEFGHJKLMNPQRSTUVWXYZ0123456789"(Hasard.Next(34))))
+        Dim num As String = String.Concat(Enumerable.Range(0, 3).Select(Function(i) "ABCDEFGHJKLMNPQRSTUVWXYZ0123456789"(Random.Shared.Next(34))))
         Db.Exec("INSERT INTO ede.SECTEUR_CL VALUES (@p0, @p1, 'MULLER', 'Jean')", num, "12" & num)
         _Nettoyage.Add(Sub()
                            Db.Exec("DELETE FROM ede.SECTEUR_CL WHERE NumSecteur = @p0", num)
@@ -72,7 +71,7 @@ Public Class ControlePerfLaitTests
     <Fact>
     Public Sub BilanActiviteCL_ChargeUnMoisEtLesCinqListes()
         Dim sect As Secteur = NouveauSecteur()
-        Dim an As Integer = Hasard.Next(1950, 2010)
+        Dim an As Integer = Random.Shared.Next(1950, 2010)
         Activite(sect, "TA", an, 3, 90, 2)
         Activite(sect, "TB", an, 3, 30, 1)
         Activite(sect, "TA", an + 1, 1, 60, 1)
@@ -96,7 +95,7 @@ Public Class ControlePerfLaitTests
     <Fact>
     Public Sub BilanAnnuelActiviteCL_CalculeDureesCumulsEtSoldes()
         Dim sect As Secteur = NouveauSecteur()
-        Dim an As Integer = Hasard.Next(1950, 2010)
+        Dim an As Integer = Random.Shared.Next(1950, 2010)
         JourneeDeReference(an, an)
         TauxActivite(sect, an, an, 0.5D)
         Activite(sect, "TA", an, 1, 600, 2)
@@ -122,7 +121,7 @@ Public Class ControlePerfLaitTests
     <Fact>
     Public Sub BilanAnnuelActiviteCL_AjoutDUneListe_LaisseChaqueBilanMensuelIntact()
         Dim sect As Secteur = NouveauSecteur()
-        Dim an As Integer = Hasard.Next(1950, 2010)
+        Dim an As Integer = Random.Shared.Next(1950, 2010)
         JourneeDeReference(an, an)
         TauxActivite(sect, an, an, 0.5D)
         Activite(sect, "TA", an, 1, 600, 2)
@@ -171,7 +170,7 @@ Public Class ControlePerfLaitTests
     Public Sub BilanAnnuelActiviteCLCollection_RegroupeParControleurOuParAnnee()
         Dim s1 As Secteur = NouveauSecteur()
         Dim s2 As Secteur = NouveauSecteur()
-        Dim an As Integer = Hasard.Next(1950, 2010)
+        Dim an As Integer = Random.Shared.Next(1950, 2010)
         JourneeDeReference(an, an + 1)
         TauxActivite(s1, an, an + 1, 0.5D)
         TauxActivite(s2, an, an + 1, 0.5D)
@@ -270,7 +269,7 @@ Public Class ControlePerfLaitTests
 
     <Fact>
     Public Sub RefTpsTravailJour_CreeChargeParIdParDateEtListe()
-        Dim an As Integer = Hasard.Next(2200, 2900)
+        Dim an As Integer = Random.Shared.Next(2200, 2900)
         Dim r As New RefTpsTravailJour With {.DateDebutValidite = New Date(an, 1, 1), .DateFinValidite = New Date(an, 12, 31),
                                              .TpsTravailJour = New Duree(0, 7, 30, 0), .Commentaire = "test"}
         Assert.True(r.SaveToDatabase())
@@ -293,7 +292,7 @@ Public Class ControlePerfLaitTests
 
     <Fact>
     Public Sub RefTpsTravailJour_RefuseChevauchementEtFinAvantDebut()
-        Dim an As Integer = Hasard.Next(2200, 2900)
+        Dim an As Integer = Random.Shared.Next(2200, 2900)
         Dim r As New RefTpsTravailJour With {.DateDebutValidite = New Date(an, 1, 1), .DateFinValidite = New Date(an, 12, 31), .TpsTravailJour = New Duree(0, 7, 0, 0)}
         Assert.True(r.SaveToDatabase())
         Dim id As Integer = r.IdTpsTravailJour

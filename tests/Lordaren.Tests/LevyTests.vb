@@ -6,17 +6,9 @@ Imports Lordaren.Facturation.Process.Extractions
 ''' <summary>The yearly levy extraction (CotisationAnnuelleExtractor) on MariaDB: each selection path, one herd and in bulk, and its rules.</summary>
 Public Class LevyTests
 
-    Private Shared ReadOnly _Hasard As New Random()
-
-    Private Shared Function Hasard(max As Integer) As Integer
-        SyncLock _Hasard
-            Return _Hasard.Next(0, max)
-        End SyncLock
-    End Function
-
     ''' <summary>A herd of the department unique to the test (order number below 900), producing the species from the given date.</summary>
     Private Shared Function NouveauCheptel(dept As String, categorie As String, espece As String, depuis As Date, Optional typeExploitation As String = "10", Optional numero As String = Nothing) As Cheptel
-        If numero Is Nothing Then numero = dept & Hasard(1000).ToString("000") & Hasard(900).ToString("000")
+        If numero Is Nothing Then numero = dept & Random.Shared.Next(1000).ToString("000") & Random.Shared.Next(900).ToString("000")
         Db.Exec("INSERT INTO ede.CHEPTEL (CpCheptel, NumCheptel, Denomination, Destinataire1, AdresseVoie, CodePostal, Commune, CategorieCheptelBovin) " &
                 "VALUES ('FR', @p0, 'EARL TEST', 'EARL TEST', '1 rue du Pré', @p1, 'VILLAGE', @p2);" &
                 "INSERT INTO ede.CHEPTEL_PERIODE_PRODUCTION VALUES ('FR', @p0, @p3, @p4, NULL);" &
@@ -32,7 +24,7 @@ Public Class LevyTests
                                         Optional org As String = Nothing, Optional dept As Departement = Departement.BasRhin, Optional code As String = Nothing) As TypeCotisation
         If org Is Nothing Then org = "L" & Guid.NewGuid().ToString("N").Substring(0, 4).ToUpperInvariant()
         If code Is Nothing Then code = Guid.NewGuid().ToString("N").Substring(0, 8)
-        Dim idPrest As Integer = 100000 + Hasard(900000000)
+        Dim idPrest As Integer = 100000 + Random.Shared.Next(900000000)
         Db.Exec("INSERT IGNORE INTO dbo.ORGANISME VALUES (@p0, 'Organisme test', 0); INSERT INTO ede.COT_PRESTATION VALUES (@p1, 'Prestation', 5);", org, idPrest)
         Dim id As Integer = CInt(Db.Exec("INSERT INTO ede.COT_TYPE_COTISATION (CdAnnee, CdEspece, CdModeSelection, CdOrganisme, CdDepartement, CdTypeCotisation, LibTypeCotisation, IdPrestation" & colonnes & ") " &
                                          "VALUES (@p0, @p1, @p2, @p3, @p6, @p4, 'Cotisation test', @p5" & valeurs & "); SELECT LAST_INSERT_ID();", annee, espece, mode, org, code, idPrest, CInt(dept)))
@@ -143,7 +135,7 @@ Public Class LevyTests
                                                 ", NbBovinsArrondi, MontantCvoForfaitHT, AvecFactBouclesN98", ", 1, 30, 1")
         Dim chept As Cheptel = NouveauCheptel("67", "CPL", "B", #1/1/2000#)
         Dim num As String = chept.NumeroCheptel.Numero
-        Dim veau As String = "67" & Hasard(100000000).ToString("00000000")
+        Dim veau As String = "67" & Random.Shared.Next(100000000).ToString("00000000")
         Db.InsererBoucles(num, "4", "", 5, #3/1/2023#)
         Db.InsererBoucles(num, "8", "", 2, #4/1/2023#)
         Db.InsererBoucles(num, "4", "HDX", 3, #5/1/2023#)
@@ -258,7 +250,7 @@ Public Class LevyTests
         Dim typ As TypeCotisation = NouveauType(2024, "OC", "DTOC", {"FIOC:1:10:0:0:0"}, ", DtRechercheActifOC", ", '2024-01-01'")
         Dim agricole As Cheptel = NouveauCheptel("68", "", "C", #1/1/2010#)
         Dim autre As Cheptel = NouveauCheptel("68", "", "O", #1/1/2010#, typeExploitation:="20")
-        Dim service As Cheptel = NouveauCheptel("68", "", "O", #1/1/2010#, numero:="68" & Hasard(1000).ToString("000") & "9" & Hasard(100).ToString("00"))
+        Dim service As Cheptel = NouveauCheptel("68", "", "O", #1/1/2010#, numero:="68" & Random.Shared.Next(1000).ToString("000") & "9" & Random.Shared.Next(100).ToString("00"))
         Dim cesse As Cheptel = NouveauCheptel("68", "", "O", #1/1/2025#)
 
         Try
@@ -277,7 +269,7 @@ Public Class LevyTests
     Public Sub ListeVolaille_UnCheptel_DetailleParFamilleEtCompteLesCaissesDeCoupDur()
         Dim typ As TypeCotisation = NouveauType(2024, "VO", "LIAV", {"FIVO:1:25:0:0:0", "CVOV:0:0.01:0:0:0", "CDVO:0:3:0:0:0"},
                                                 ", AvecDetailVolaille, AvecCaisseCoupDurVolaille, ForcerDtValeur, DtValeurForcee", ", 1, 1, 1, '2024-06-30'")
-        Dim cat As String = "T" & Hasard(1000000).ToString("000000")
+        Dim cat As String = "T" & Random.Shared.Next(1000000).ToString("000000")
         Db.Exec("INSERT INTO ref.CVO_CATEGORIE_VOLAILLE VALUES (@p0, 'Poulets', 1), (@p1, 'Dindes', 0)", cat & "P", cat & "D")
         Dim chept As Cheptel = NouveauCheptel("67", "", "V", #1/1/2010#)
         Db.Exec("INSERT INTO ede.CVO_LISTE_VOLAILLE VALUES ('FR', @p0, '2024-02-01', @p1, 1500), ('FR', @p0, '2024-07-01', @p1, 1000), ('FR', @p0, '2024-03-01', @p2, 400), ('FR', @p0, '2023-12-01', @p2, 999)",
@@ -298,7 +290,7 @@ Public Class LevyTests
     <Fact>
     Public Sub ListeVolaille_Masse_IgnoreUnCheptelDeCategorieInconnue()
         Dim typ As TypeCotisation = NouveauType(2024, "VO", "LIAV", {"FIVO:1:25:0:0:0"})
-        Dim cat As String = "T" & Hasard(1000000).ToString("000000")
+        Dim cat As String = "T" & Random.Shared.Next(1000000).ToString("000000")
         Db.Exec("INSERT INTO ref.CVO_CATEGORIE_VOLAILLE VALUES (@p0, 'Poulets', 0)", cat)
         Dim connu As Cheptel = NouveauCheptel("68", "", "V", #1/1/2010#)
         Dim inconnu As Cheptel = NouveauCheptel("68", "", "V", #1/1/2010#)

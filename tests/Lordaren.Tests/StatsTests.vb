@@ -8,13 +8,9 @@ Imports NPOI.XSSF.UserModel
 
 Public Class StatsTests
 
-    Private Shared ReadOnly _Hasard As New Random()
-
     ''' <summary>A herd number of the department unique to the test.</summary>
     Private Shared Function NouveauNumero(dept As String) As String
-        SyncLock _Hasard
-            Return dept & _Hasard.Next(0, 1000000).ToString("000000")
-        End SyncLock
+        Return dept & Random.Shared.Next(1000000).ToString("000000")
     End Function
 
     Private Shared Sub InsererCalculUbe(numero As String, cdAnnee As String, cotisationBovine As Decimal)
