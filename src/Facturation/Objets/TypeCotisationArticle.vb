@@ -6,7 +6,7 @@ Namespace Facturation.Objets
   <Serializable()>
   Public NotInheritable Class TypeCotisationArticle
 
-    Private Sub New(dRow As DataRow)
+    Friend Sub New(dRow As DataRow)
       CodeModeDecompte = dRow("CdModeDecompte").ToString
       Libelle = dRow("LibArticle").ToString
       QuantiteFixe = CDec(dRow("QuantiteFixe"))
@@ -29,10 +29,6 @@ Namespace Facturation.Objets
     Public ReadOnly Property Facultatif As Boolean
     Public ReadOnly Property FacultatifActiveDefaut As Boolean
 
-    Friend Shared Function FromRows(dt As DataTable) As List(Of TypeCotisationArticle)
-      Return dt.Rows.Cast(Of DataRow).Select(Function(r) New TypeCotisationArticle(r)).ToList()
-    End Function
-
   End Class
 
   ''' <summary>Articles d'un type de cotisation, dans leur ordre.</summary>
@@ -42,8 +38,10 @@ Namespace Facturation.Objets
 
     Friend Shared Function Load(typCot As TypeCotisation) As TypeCotisationArticleCollection
       Dim coll As New TypeCotisationArticleCollection
-      coll.AddRange(TypeCotisationArticle.FromRows(NewEdeDataWorker.NewInstance.GetDataTable(Nothing, CommandType.StoredProcedure, "ede.sp_getcol_COT_TYPE_COTISATION_ARTICLE",
-          New SqlParameter("@IdTypeCotisation", typCot.IdTypeCotisation))))
+      For Each dRow As DataRow In NewEdeDataWorker.NewInstance.GetDataTable(Nothing, CommandType.StoredProcedure, "ede.sp_getcol_COT_TYPE_COTISATION_ARTICLE",
+          New SqlParameter("@IdTypeCotisation", typCot.IdTypeCotisation)).Rows
+        coll.Add(New TypeCotisationArticle(dRow))
+      Next
       Return coll
     End Function
 
