@@ -316,9 +316,10 @@ Namespace Facturation.Objets
       End Get
     End Property
 
+    ''' <summary>L'organisme de la prestation ; seul son code est enregistré.</summary>
     Public Property Organisme As Organisme
       Get
-        Return If(_TypeCotisation?.CodeOrganisme = CodeOrganismePrestation, _TypeCotisation.Organisme, Organisme.Load(CodeOrganismePrestation))
+        Return Organisme.Load(CodeOrganismePrestation)
       End Get
       Set(value As Organisme)
         CodeOrganismePrestation = value?.IdOrganisme
