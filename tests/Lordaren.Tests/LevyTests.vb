@@ -5,14 +5,25 @@ Imports Lordaren.Facturation.Process.Extractions
 
 ''' <summary>The yearly levy extraction (CotisationAnnuelleExtractor) on MariaDB: each selection path, one herd and in bulk, and its rules.</summary>
 Public Class LevyTests
+    Implements IDisposable
+
+    Private ReadOnly _Cheptels As New List(Of String)
+
+    ''' <summary>Takes the test's herds out of ede.CHEPTEL, so that later bulk runs in the department don't see them.</summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each num As String In _Cheptels
+            Db.Exec("DELETE FROM ede.CHEPTEL WHERE CpCheptel = 'FR' AND NumCheptel = @p0; DELETE FROM ede.CHEPTEL_PERIODE_PRODUCTION WHERE CpCheptel = 'FR' AND NumCheptel = @p0", num)
+        Next
+    End Sub
 
     ''' <summary>A herd of the department unique to the test (order number below 900), producing the species from the given date.</summary>
-    Private Shared Function NouveauCheptel(dept As String, categorie As String, espece As String, depuis As Date, Optional typeExploitation As String = "10", Optional numero As String = Nothing) As Cheptel
+    Private Function NouveauCheptel(dept As String, categorie As String, espece As String, depuis As Date, Optional typeExploitation As String = "10", Optional numero As String = Nothing) As Cheptel
         If numero Is Nothing Then numero = dept & Random.Shared.Next(1000).ToString("000") & Random.Shared.Next(900).ToString("000")
         Db.Exec("INSERT INTO ede.CHEPTEL (CpCheptel, NumCheptel, Denomination, Destinataire1, AdresseVoie, CodePostal, Commune, CategorieCheptelBovin) " &
                 "VALUES ('FR', @p0, 'EARL TEST', 'EARL TEST', '1 rue du Pré', @p1, 'VILLAGE', @p2);" &
                 "INSERT INTO ede.CHEPTEL_PERIODE_PRODUCTION VALUES ('FR', @p0, @p3, @p4, NULL);" &
                 "INSERT INTO ede.CHEPTEL_INFO VALUES ('FR', @p0, @p5, 0);", numero, dept & "000", categorie, espece, depuis, typeExploitation)
+        _Cheptels.Add(numero)
         Return Cheptel.Load(New IdentifiantCheptel("FR", numero))
     End Function
 
@@ -42,13 +53,6 @@ Public Class LevyTests
         If TypeOf nums Is DBNull Then Return New List(Of Cotisation)
         Return CStr(nums).Split(","c).Select(Function(n) Cotisation.Load(New IdentifiantCheptel("FR", n), typ)).ToList()
     End Function
-
-    ''' <summary>Takes the herds of a bulk test out of ede.CHEPTEL, so that later bulk runs in the department don't see them.</summary>
-    Private Shared Sub Retirer(chepts As IEnumerable(Of Cheptel))
-        For Each c As Cheptel In chepts
-            Db.Exec("DELETE FROM ede.CHEPTEL WHERE CpCheptel = 'FR' AND NumCheptel = @p0; DELETE FROM ede.CHEPTEL_PERIODE_PRODUCTION WHERE CpCheptel = 'FR' AND NumCheptel = @p0", c.NumeroCheptel.Numero)
-        Next
-    End Sub
 
     Private Shared Function Extraire(typ As TypeCotisation, chept As Cheptel, Optional allowDoublon As Boolean = False) As CotisationCollection
         UserMessage.QuestionAnswer = UserMessageResponse.Yes
@@ -116,15 +120,12 @@ Public Class LevyTests
         Dim second As Cheptel = NouveauCheptel("68", "CPLV", "B", #1/1/2000#)
         EditionLivreBovin(premier, 2007, 12)
         EditionLivreBovin(second, 2007, 13)
-        Try
-            Assert.Equal(2, ExtraireMasse(typ, "68").Count)
 
-            Assert.Equal({premier.NumeroCheptel.Numero, second.NumeroCheptel.Numero}.OrderBy(Function(n) n), Enregistrees(typ).Select(Function(c) c.NumeroTiers.Numero))
-            Assert.Equal({12D, 13D}, Enregistrees(typ).Select(Function(c) c.ArticlesTous("LB").NombreElement).OrderBy(Function(n) n))
-            Assert.Contains(UserMessage.Messages, Function(m) m.Contains(sansEdition.FormattedNumeroTiers))
-        Finally
-            Retirer({sansEdition, vide, premier, second})
-        End Try
+        Assert.Equal(2, ExtraireMasse(typ, "68").Count)
+
+        Assert.Equal({premier.NumeroCheptel.Numero, second.NumeroCheptel.Numero}.OrderBy(Function(n) n), Enregistrees(typ).Select(Function(c) c.NumeroTiers.Numero))
+        Assert.Equal({12D, 13D}, Enregistrees(typ).Select(Function(c) c.ArticlesTous("LB").NombreElement).OrderBy(Function(n) n))
+        Assert.Contains(UserMessage.Messages, Function(m) m.Contains(sansEdition.FormattedNumeroTiers))
     End Sub
 
     ''' <summary>APCA follow-up of December 2023 for a 2024 levy, ear tags of 2023, notification subscription and CPB calves.</summary>
@@ -171,7 +172,7 @@ Public Class LevyTests
     End Sub
 
     <Fact>
-    Public Sub SuiviApca_Masse_NeGardeQueLesCheptelsDansLesLimitesDuNombreDeBovins()
+    Public Sub SuiviApca_Masse_NeGardeQueLesCheptelsDansLesLimitesEtSArreteAuNombreMaximum()
         Dim typ As TypeCotisation = NouveauType(2024, "BO", "SQ", {"SQ:0:1.5:0:0:0"}, ", HasLimiteNbBovins, MinNbBovins, MaxNbBovins", ", 1, 10, 50")
         Dim valeurs As Decimal() = {9.5D, 10D, 50D, 50.5D}
         Dim chepts As New List(Of Cheptel)
@@ -182,15 +183,13 @@ Public Class LevyTests
         Next
         Dim sansSuivi As Cheptel = NouveauCheptel("68", "CPL", "B", #1/1/2000#)
 
-        Try
-            ExtraireMasse(typ, "68")
+        ExtraireMasse(typ, "68")
 
-            Dim nums As List(Of String) = Enregistrees(typ).Select(Function(c) c.NumeroTiers.Numero).OrderBy(Function(n) n).ToList()
-            Assert.Equal({chepts(1).NumeroCheptel.Numero, chepts(2).NumeroCheptel.Numero}.OrderBy(Function(n) n), nums)
-            Assert.Contains(UserMessage.Messages, Function(m) m.Contains(sansSuivi.FormattedNumeroTiers))
-        Finally
-            Retirer(chepts.Append(sansSuivi))
-        End Try
+        Dim nums As List(Of String) = Enregistrees(typ).Select(Function(c) c.NumeroTiers.Numero).OrderBy(Function(n) n).ToList()
+        Assert.Equal({chepts(1).NumeroCheptel.Numero, chepts(2).NumeroCheptel.Numero}.OrderBy(Function(n) n), nums)
+        Assert.Contains(UserMessage.Messages, Function(m) m.Contains(sansSuivi.FormattedNumeroTiers))
+        ' With a maximum of one breeder, the bulk run stops after the first levy.
+        Assert.Single(ExtraireMasse(NouveauType(2024, "BO", "SQ", {"SQ:0:1.5:0:0:0"}), "68", 1))
     End Sub
 
     <Fact>
@@ -249,20 +248,16 @@ Public Class LevyTests
     Public Sub RecensementOC_Masse_IgnoreLesEtablissementsDeServiceEtLesExploitationsNonAgricoles()
         Dim typ As TypeCotisation = NouveauType(2024, "OC", "DTOC", {"FIOC:1:10:0:0:0"}, ", DtRechercheActifOC", ", '2024-01-01'")
         Dim agricole As Cheptel = NouveauCheptel("68", "", "C", #1/1/2010#)
-        Dim autre As Cheptel = NouveauCheptel("68", "", "O", #1/1/2010#, typeExploitation:="20")
-        Dim service As Cheptel = NouveauCheptel("68", "", "O", #1/1/2010#, numero:="68" & Random.Shared.Next(1000).ToString("000") & "9" & Random.Shared.Next(100).ToString("00"))
-        Dim cesse As Cheptel = NouveauCheptel("68", "", "O", #1/1/2025#)
+        NouveauCheptel("68", "", "O", #1/1/2010#, typeExploitation:="20")     ' not a farm
+        NouveauCheptel("68", "", "O", #1/1/2010#, numero:="68" & Random.Shared.Next(1000).ToString("000") & "9" & Random.Shared.Next(100).ToString("00"))     ' service establishment
+        NouveauCheptel("68", "", "O", #1/1/2025#)     ' producing only after the search date
 
-        Try
-            ExtraireMasse(typ, "68")
+        ExtraireMasse(typ, "68")
 
-            Dim cot As Cotisation = Enregistrees(typ).Single()
-            Assert.Equal(agricole.NumeroCheptel.Numero, cot.NumeroTiers.Numero)
-            ' Without a census, the new CVO forfait applies.
-            Assert.True(cot.AvecNewForfaitCvoOC)
-        Finally
-            Retirer({agricole, autre, service, cesse})
-        End Try
+        Dim cot As Cotisation = Enregistrees(typ).Single()
+        Assert.Equal(agricole.NumeroCheptel.Numero, cot.NumeroTiers.Numero)
+        ' Without a census, the new CVO forfait applies.
+        Assert.True(cot.AvecNewForfaitCvoOC)
     End Sub
 
     <Fact>
@@ -297,14 +292,10 @@ Public Class LevyTests
         Db.Exec("INSERT INTO ede.CVO_LISTE_VOLAILLE VALUES ('FR', @p0, '2024-02-01', @p2, 100), ('FR', @p1, '2024-02-01', @p3, 100)",
                 connu.NumeroCheptel.Numero, inconnu.NumeroCheptel.Numero, cat, cat & "X")
 
-        Try
-            ExtraireMasse(typ, "68")
+        ExtraireMasse(typ, "68")
 
-            Assert.Equal(connu.NumeroCheptel.Numero, Enregistrees(typ).Single().NumeroTiers.Numero)
-            Assert.Contains(UserMessage.Messages, Function(m) m.Contains(cat & "X"))
-        Finally
-            Retirer({connu, inconnu})
-        End Try
+        Assert.Equal(connu.NumeroCheptel.Numero, Enregistrees(typ).Single().NumeroTiers.Numero)
+        Assert.Contains(UserMessage.Messages, Function(m) m.Contains(cat & "X"))
     End Sub
 
     <Fact>
