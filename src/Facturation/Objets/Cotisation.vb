@@ -146,10 +146,20 @@ Namespace Facturation.Objets
 
     Protected Overrides ReadOnly Property ReloadDataRow As DataRow
       Get
-        Return NewEdeDataWorker.NewInstance.GetDataRow(CommandType.StoredProcedure, "ede.sp_get_COT_COTISATION_Id",
-            New SqlParameter("@IdCotisation", DatabasePrimaryKeyValue))
+        Return ReadData(CInt(DatabasePrimaryKeyValue))
       End Get
     End Property
+
+    Private Shared Function ReadData(idCotisation As Integer) As DataRow
+      Return NewEdeDataWorker.NewInstance.GetDataRow(CommandType.StoredProcedure, "ede.sp_get_COT_COTISATION_Id",
+          New SqlParameter("@IdCotisation", idCotisation))
+    End Function
+
+    ''' <summary>La cotisation d'identifiant donné, ou Nothing.</summary>
+    Friend Shared Function LoadId(idCotisation As Integer) As Cotisation
+      Dim dRow As DataRow = ReadData(idCotisation)
+      Return If(dRow Is Nothing, Nothing, New Cotisation(dRow, 1))
+    End Function
 
     Public Overrides Sub Reload()
       _IsDataReloading = True
@@ -254,8 +264,8 @@ Namespace Facturation.Objets
 
     ''' <summary>
     ''' Passe la facture en prélèvement automatique ("P") quand le tiers a un mandat actif auprès de
-    ''' l'organisme à la date de valeur ; avec appliquerRemise, les articles remisables prennent
-    ''' alors le taux de remise de la prestation.
+    ''' l'organisme à la date de valeur. L'extracteur passe appliquerRemise à False et remise
+    ''' lui-même les articles, créés après : seul ce cas est écrit.
     ''' </summary>
     Public Sub DeterminerPrelevementAuto(appliquerRemise As Boolean)
       If CInt(NewEdeDataWorker.NewInstance.ExecuteScalar(CommandType.StoredProcedure, "ede.sp_getCount_COT_PRELEVEMENT_AUTO_Actif",
@@ -263,11 +273,6 @@ Namespace Facturation.Objets
           New SqlParameter("@CdOrganisme", CodeOrganismePrestation),
           New SqlParameter("@DtValeur", DateValeur))) > 0 Then
         TypeFacture = "P"
-      End If
-      If appliquerRemise AndAlso TypeFacture = "P" Then
-        For Each art As CotisationArticle In _Articles.Where(Function(a) a.TarifArticle.Remisable)
-          art.TauxRemise = Prestation.TauxRemisePrelAuto
-        Next
       End If
     End Sub
 
@@ -311,9 +316,10 @@ Namespace Facturation.Objets
       End Get
     End Property
 
+    ''' <summary>L'organisme de la prestation ; seul son code est enregistré.</summary>
     Public Property Organisme As Organisme
       Get
-        Return If(_TypeCotisation?.CodeOrganisme = CodeOrganismePrestation, _TypeCotisation.Organisme, Organisme.Load(CodeOrganismePrestation))
+        Return Organisme.Load(CodeOrganismePrestation)
       End Get
       Set(value As Organisme)
         CodeOrganismePrestation = value?.IdOrganisme
