@@ -68,44 +68,8 @@ Namespace GallaTor.Extensions
     Public Module NumberExtensions
 
         <Extension()>
-        Public Function ToNumberInvariantString(value As Byte) As String
-            Return value.ToString(CultureInfo.InvariantCulture)
-        End Function
-
-        <Extension()>
-        Public Function ToNumberInvariantString(value As Short) As String
-            Return value.ToString(CultureInfo.InvariantCulture)
-        End Function
-
-        <Extension()>
-        Public Function ToNumberInvariantString(value As Long) As String
-            Return value.ToString(CultureInfo.InvariantCulture)
-        End Function
-
-        <Extension()>
         Public Function ToNumberString(value As Byte) As String
             Return value.ToString("N0", CultureInfo.CurrentCulture)
-        End Function
-
-        <Extension()>
-        Public Function ToNumberString(value As Short) As String
-            Return value.ToString("N0", CultureInfo.CurrentCulture)
-        End Function
-
-        <Extension()>
-        Public Function ToNumberString(value As Long) As String
-            Return value.ToString("N0", CultureInfo.CurrentCulture)
-        End Function
-
-        ''' <summary>Nombre avec séparateur de milliers et autant de décimales que la valeur en porte.</summary>
-        <Extension()>
-        Public Function ToNumberString(value As Decimal) As String
-            Return value.ToString("#,##0.############################", CultureInfo.CurrentCulture)
-        End Function
-
-        <Extension()>
-        Public Function ToNumberFixedString(value As Long, nombreChiffres As Integer) As String
-            Return value.ToString("D" & nombreChiffres.ToString(CultureInfo.InvariantCulture), CultureInfo.InvariantCulture)
         End Function
 
         ''' <summary>Montant en euros avec decimales décimales, culture courante ("1 234,50 €").</summary>
@@ -114,19 +78,9 @@ Namespace GallaTor.Extensions
             Return value.ToString("N" & decimales.ToString(CultureInfo.InvariantCulture), CultureInfo.CurrentCulture) & " €"
         End Function
 
-        <Extension()>
-        Public Function ToCurrencyString(value As Double, decimales As Integer) As String
-            Return CDec(value).ToCurrencyString(decimales)
-        End Function
-
         ''' <summary>Arrondi commercial (0,5 s'arrondit en s'éloignant de zéro) à decimales décimales.</summary>
         <Extension()>
         Public Function Arrondi(value As Decimal, decimales As Integer) As Decimal
-            Return Math.Round(value, decimales, MidpointRounding.AwayFromZero)
-        End Function
-
-        <Extension()>
-        Public Function Arrondi(value As Double, decimales As Integer) As Double
             Return Math.Round(value, decimales, MidpointRounding.AwayFromZero)
         End Function
 
