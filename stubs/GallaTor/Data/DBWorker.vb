@@ -57,7 +57,6 @@ Namespace GallaTor.Data
         Public Property RowsAffected As Integer
         ''' <summary>First value of the first row that the command returned, if any (a new id).</summary>
         Public Property ReturnValue As Object
-        Public Property [Error] As Exception
     End Class
 
     ''' <summary>

@@ -187,7 +187,6 @@ Namespace GallaTor.Data.SqlServer
                 result.Success = True
             Catch ex As DbException
                 Report(cmdText, ex)
-                result.Error = ex
             End Try
             Return result
         End Function

@@ -262,8 +262,6 @@ Namespace GallaTor.Objets.Core
 
 #Region "Validation"
 
-        Public Event Validating As EventHandler(Of ValidatingEventArgs)
-
         Public Function Validate() As Boolean
             Dim e As New ValidatingEventArgs()
             OnValidating(e)
@@ -271,7 +269,6 @@ Namespace GallaTor.Objets.Core
         End Function
 
         Protected Overridable Sub OnValidating(e As ValidatingEventArgs)
-            RaiseEvent Validating(Me, e)
         End Sub
 
 #End Region

@@ -6,15 +6,11 @@ Namespace GallaTor.UI.Core
 
     Public Enum MessageQuestionType
         YesNo
-        YesNoCancel
-        OkCancel
     End Enum
 
     Public Enum UserMessageResponse
         Yes
         No
-        Cancel
-        Ok
     End Enum
 
     Public Module UserMessage
