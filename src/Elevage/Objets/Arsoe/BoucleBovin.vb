@@ -107,12 +107,10 @@ Namespace Elevage.Objets.Arsoe
 		Public Shared Function LoadElec(chep As IdentifiantCheptel, debut As DateOnly, fin As DateOnly, typeBoucle As String, typeElectronique As String) As BoucleBovinCollection
 			Dim coll As New BoucleBovinCollection()
 			coll.Fill(NewEdeDataWorker.NewInstance().GetDataTable(Nothing, CommandType.StoredProcedure, "ede.sp_getcol_BOUC_BOVIN_Elec",
-																   New SqlParameter("@CpCheptel", chep.CodePays),
-																   New SqlParameter("@NumCheptel", chep.Numero),
-																   New SqlParameter("@DtDebut", debut.ToDateTime(TimeOnly.MinValue)),
+																   Cheptel.ParametresCheptel(chep).Concat({New SqlParameter("@DtDebut", debut.ToDateTime(TimeOnly.MinValue)),
 																   New SqlParameter("@DtFin", fin.ToDateTime(TimeOnly.MinValue)),
 																   New SqlParameter("@TypeBoucle", typeBoucle),
-																   New SqlParameter("@TypeElectronique", typeElectronique)))
+																   New SqlParameter("@TypeElectronique", typeElectronique)}).ToArray()))
 			Return coll
 		End Function
 
@@ -139,9 +137,7 @@ Namespace Elevage.Objets.Arsoe
 		''' <summary>Tags of the herd still available (not put on an animal).</summary>
 		Friend Shared Function LoadStockDisponible(chep As IdentifiantCheptel) As BoucleNaissBovinCollection
 			Dim coll As New BoucleNaissBovinCollection()
-			coll.Fill(NewEdeDataWorker.NewInstance().GetDataTable(Nothing, CommandType.StoredProcedure, "ede.sp_getcol_BOUC_BOVIN_StockN98",
-																   New SqlParameter("@CpCheptel", chep.CodePays),
-																   New SqlParameter("@NumCheptel", chep.Numero)))
+			coll.Fill(NewEdeDataWorker.NewInstance().GetDataTable(Nothing, CommandType.StoredProcedure, "ede.sp_getcol_BOUC_BOVIN_StockN98", Cheptel.ParametresCheptel(chep)))
 			Return coll
 		End Function
 

@@ -7,11 +7,6 @@ Namespace Elevage.Objets.Arsoe
 
         <NonSerialized()> Private _InfoCheptel As InfoCheptel
 
-        ''' <summary>Les paramètres SQL @CpCheptel et @NumCheptel du cheptel.</summary>
-        Friend Function ParametresCheptel() As SqlParameter()
-            Return {New SqlParameter("@CpCheptel", NumeroCheptel.CodePays), New SqlParameter("@NumCheptel", NumeroCheptel.Numero)}
-        End Function
-
         ''' <summary>Type d'exploitation et adhésion au contrôle laitier, lus une fois.</summary>
         Public ReadOnly Property InfoCheptel As InfoCheptel
             Get

@@ -1,5 +1,3 @@
-Imports Microsoft.Data.SqlClient
-
 Namespace Elevage.Objets.Arsoe
 
 	Partial Public Class Cheptel
@@ -14,9 +12,7 @@ Namespace Elevage.Objets.Arsoe
 		''' <summary>The herd's current sheep/goat indicatif, or Nothing.</summary>
 		Public ReadOnly Property IndicatifOvinCaprinActif As IndicatifOvinCaprin
 			Get
-				Dim num As Object = NewEdeDataWorker.NewInstance().ExecuteScalar(CommandType.StoredProcedure, "ede.sp_get_CHEPTEL_INDICATIF_OC_Actif",
-																				 New SqlParameter("@CpCheptel", Me.NumeroCheptel.CodePays),
-																				 New SqlParameter("@NumCheptel", Me.NumeroCheptel.Numero))
+				Dim num As Object = NewEdeDataWorker.NewInstance().ExecuteScalar(CommandType.StoredProcedure, "ede.sp_get_CHEPTEL_INDICATIF_OC_Actif", Me.ParametresCheptel())
 				Return If(num Is Nothing OrElse IsDBNull(num), Nothing, New IndicatifOvinCaprin(num.ToString()))
 			End Get
 		End Property

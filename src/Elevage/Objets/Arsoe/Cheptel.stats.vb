@@ -1,5 +1,4 @@
 Imports Lordaren.Octagri.Objets
-Imports Microsoft.Data.SqlClient
 
 Namespace Elevage.Objets.Arsoe
 
@@ -8,9 +7,7 @@ Namespace Elevage.Objets.Arsoe
         ''' <summary>The Octagri enterprise linked to the herd; Nothing when it has none.</summary>
         Public ReadOnly Property EntrepriseOctagri As EntrepriseOctagri
             Get
-                Dim dRow As DataRow = NewEdeDataWorker.NewInstance().GetDataRow(CommandType.StoredProcedure, "ede.sp_get_CHEPTEL_ENT_OCTAGRI",
-                                                                                New SqlParameter("@CpCheptel", NumeroCheptel.CodePays),
-                                                                                New SqlParameter("@NumCheptel", NumeroCheptel.Numero))
+                Dim dRow As DataRow = NewEdeDataWorker.NewInstance().GetDataRow(CommandType.StoredProcedure, "ede.sp_get_CHEPTEL_ENT_OCTAGRI", ParametresCheptel())
                 Return If(dRow Is Nothing, Nothing, New EntrepriseOctagri(dRow("CodeOctagri").ToString(), dRow("ExternalTableId").ToString()))
             End Get
         End Property

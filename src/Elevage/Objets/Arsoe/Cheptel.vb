@@ -234,10 +234,18 @@ Namespace Elevage.Objets.Arsoe
 
 #Region " Chargement "
 
+        ''' <summary>The SQL parameters @CpCheptel and @NumCheptel of a herd number.</summary>
+        Friend Shared Function ParametresCheptel(numero As IdentifiantCheptel) As SqlParameter()
+            Return {New SqlParameter("@CpCheptel", numero.CodePays), New SqlParameter("@NumCheptel", numero.Numero)}
+        End Function
+
+        ''' <summary>The SQL parameters @CpCheptel and @NumCheptel of the herd.</summary>
+        Friend Function ParametresCheptel() As SqlParameter()
+            Return ParametresCheptel(NumeroCheptel)
+        End Function
+
         Private Shared Function ReadData(numero As IdentifiantCheptel) As DataRow
-            Return NewEdeDataWorker.NewInstance().GetDataRow(CommandType.StoredProcedure, "ede.sp_get_CHEPTEL",
-                                                             New SqlParameter("@CpCheptel", numero.CodePays),
-                                                             New SqlParameter("@NumCheptel", numero.Numero))
+            Return NewEdeDataWorker.NewInstance().GetDataRow(CommandType.StoredProcedure, "ede.sp_get_CHEPTEL", ParametresCheptel(numero))
         End Function
 
         ''' <summary>The herd, or Nothing for an unknown or invalid number. The identifier's kind of tiers is kept.</summary>

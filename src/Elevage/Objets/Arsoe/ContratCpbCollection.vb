@@ -1,3 +1,5 @@
+Imports Microsoft.Data.SqlClient
+
 Namespace Elevage.Objets.Arsoe
 
     ''' <summary>Contrat de contrôle des performances bouchères (CPB) d'un cheptel.</summary>
@@ -21,7 +23,7 @@ Namespace Elevage.Objets.Arsoe
         Public Shared Function LoadActif(chept As Cheptel) As ContratCpbCollection
             Dim coll As New ContratCpbCollection
             For Each dRow As DataRow In NewEdeDataWorker.NewInstance().GetDataTable(Nothing, CommandType.StoredProcedure, "ede.sp_getcol_CONTRAT_CPB_Actif",
-                    chept.ParametresCheptel().Append(New Microsoft.Data.SqlClient.SqlParameter("@DtRech", Date.Today)).ToArray()).Rows
+                    chept.ParametresCheptel().Append(New SqlParameter("@DtRech", Date.Today)).ToArray()).Rows
                 coll.Add(New ContratCpb(dRow))
             Next
             Return coll

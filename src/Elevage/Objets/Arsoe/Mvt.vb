@@ -62,8 +62,7 @@ Namespace Elevage.Objets.Arsoe
 
         Private Shared Function Load(procedure As String, chept As Cheptel, dt As DateOnly, ParamArray parameters As SqlParameter()) As MvtCollection
             Dim dtbl As DataTable = NewEdeDataWorker.NewInstance().GetDataTable(Nothing, CommandType.StoredProcedure, procedure,
-                {New SqlParameter("@CpCheptel", chept.NumeroCheptel.CodePays), New SqlParameter("@NumCheptel", chept.NumeroCheptel.Numero),
-                 New SqlParameter("@DtEffectif", dt)}.Concat(parameters).ToArray())
+                chept.ParametresCheptel().Append(New SqlParameter("@DtEffectif", dt)).Concat(parameters).ToArray())
             If dtbl Is Nothing Then Return Nothing
             Dim coll As New MvtCollection()
             For Each dRow As DataRow In dtbl.Rows

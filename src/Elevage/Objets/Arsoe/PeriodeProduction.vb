@@ -1,5 +1,3 @@
-Imports Microsoft.Data.SqlClient
-
 Namespace Elevage.Objets.Arsoe
 
     ''' <summary>
@@ -43,8 +41,7 @@ Namespace Elevage.Objets.Arsoe
         ''' <summary>The periods of a herd, oldest first.</summary>
         Friend Shared Function LoadCheptel(numero As IdentifiantCheptel) As List(Of PeriodeProduction)
             Dim dtbl As DataTable = NewEdeDataWorker.NewInstance().GetDataTable(Nothing, CommandType.StoredProcedure, "ede.sp_getcol_CHEPTEL_PERIODE_PRODUCTION_Cheptel",
-                                                                                New SqlParameter("@CpCheptel", numero.CodePays),
-                                                                                New SqlParameter("@NumCheptel", numero.Numero))
+                                                                                Cheptel.ParametresCheptel(numero))
             Dim periodes As New List(Of PeriodeProduction)
             If dtbl IsNot Nothing Then
                 For Each dRow As DataRow In dtbl.Rows
