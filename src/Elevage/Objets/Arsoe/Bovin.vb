@@ -4,7 +4,7 @@ Namespace Elevage.Objets.Arsoe
 
     ''' <summary>A bovine as ede.BOVIN holds it: sex, birth date and breed types.</summary>
     <Serializable()>
-    Partial Public Class Bovin
+    Public Class Bovin
 
         Private ReadOnly _NumeroBovin As IdentifiantBovin
         Private ReadOnly _Sexe As Sexe
@@ -13,7 +13,7 @@ Namespace Elevage.Objets.Arsoe
         Private ReadOnly _TypeRacialMereIpg As TypeRacial
         Private ReadOnly _TypeRacialSujet As TypeRacial
 
-        Private Sub New(dRow As DataRow)
+        Friend Sub New(dRow As DataRow)
             _NumeroBovin = New IdentifiantBovin(dRow("CpBovin").ToString(), dRow("NumBovin").ToString())
             _Sexe = CType(CInt(dRow("Sexe").ToString()), Sexe)
             If Not dRow.IsNull("DtNaissance") Then _DateNaissance = DateOnly.FromDateTime(CDate(dRow("DtNaissance")))

@@ -3,14 +3,6 @@ Imports Microsoft.Data.SqlClient
 
 Namespace Elevage.Objets.Arsoe
 
-    Partial Public Class Bovin
-
-        Friend Shared Function FromRow(dRow As DataRow) As Bovin
-            Return New Bovin(dRow)
-        End Function
-
-    End Class
-
     ''' <summary>Bovins.</summary>
     Public NotInheritable Class BovinCollection
         Inherits List(Of Bovin)
@@ -19,10 +11,8 @@ Namespace Elevage.Objets.Arsoe
         Public Shared Function LoadVeauxCBP(numero As IdentifiantCheptel, annee As Annee) As BovinCollection
             Dim coll As New BovinCollection
             For Each dRow As DataRow In NewEdeDataWorker.NewInstance().GetDataTable(Nothing, CommandType.StoredProcedure, "ede.sp_getcol_BOVIN_VeauxCpb",
-                    New SqlParameter("@CpCheptel", numero.CodePays),
-                    New SqlParameter("@NumCheptel", numero.Numero),
-                    New SqlParameter("@CdAnnee", annee.AnneeNumber)).Rows
-                coll.Add(Bovin.FromRow(dRow))
+                    Cheptel.ParametresCheptel(numero).Append(New SqlParameter("@CdAnnee", annee.AnneeNumber)).ToArray()).Rows
+                coll.Add(New Bovin(dRow))
             Next
             Return coll
         End Function
