@@ -1,3 +1,4 @@
+Imports GallaTor.Objets.References
 Imports Microsoft.Data.SqlClient
 
 Namespace Elevage.Objets.References
@@ -5,26 +6,11 @@ Namespace Elevage.Objets.References
     ''' <summary>A miscellaneous reference entry (ref.EDE_DIVERS): a value and its label under a category code.</summary>
     <Serializable()>
     Public Class RefEdeDivers
-
-        Private ReadOnly _ValRef As String
-        Private ReadOnly _LibRef As String
+        Inherits BaseRefDivers
 
         Friend Sub New(dRow As DataRow)
-            _ValRef = dRow("ValRef").ToString()
-            _LibRef = dRow("LibRef").ToString()
+            MyBase.New(dRow("ValRef").ToString(), dRow("LibRef").ToString())
         End Sub
-
-        Public ReadOnly Property ValRef As String
-            Get
-                Return _ValRef
-            End Get
-        End Property
-
-        Public ReadOnly Property LibRef As String
-            Get
-                Return _LibRef
-            End Get
-        End Property
 
     End Class
 
