@@ -19,12 +19,12 @@ Namespace Core.Objets
         End Sub
 
         Protected Sub New(regleAffichage As RegleAutorisationEntite, regleAjout As RegleAutorisationEntite, regleModification As RegleAutorisationEntite, regleSuppression As RegleAutorisationEntite)
-            SetRegles(regleAffichage, regleAjout, regleModification, regleSuppression)
+            _Regles = {regleAffichage, regleAjout, regleModification, regleSuppression}
         End Sub
 
         Protected Sub New(regleAffichage As RegleAutorisationEntite, regleAjout As RegleAutorisationEntite, regleModification As RegleAutorisationEntite, regleSuppression As RegleAutorisationEntite, dRow As DataRow, rowPosition As Integer)
             MyBase.New(dRow, rowPosition)
-            SetRegles(regleAffichage, regleAjout, regleModification, regleSuppression)
+            _Regles = {regleAffichage, regleAjout, regleModification, regleSuppression}
         End Sub
 
         Protected Sub New(dRow As DataRow, rowPosition As Integer)
@@ -46,16 +46,13 @@ Namespace Core.Objets
         Protected Overrides Sub InternalSerializeOwnedData(writer As SerializationWriter, context As Object)
             MyBase.InternalSerializeOwnedData(writer, context)
             writer.WriteOptimized(_CodeOrganisme)
-            For Each regle As RegleAutorisationEntite In If(Regles, New RegleAutorisationEntite(3) {})
-                writer.WriteOptimized(CInt(regle))
-            Next
+            writer.WriteObject(_Regles)
         End Sub
 
         Protected Overrides Sub InternalDeserializeOwnedData(reader As SerializationReader, context As Object)
             MyBase.InternalDeserializeOwnedData(reader, context)
             _CodeOrganisme = reader.ReadOptimizedString
-            SetRegles(CType(reader.ReadOptimizedInt32, RegleAutorisationEntite), CType(reader.ReadOptimizedInt32, RegleAutorisationEntite),
-                      CType(reader.ReadOptimizedInt32, RegleAutorisationEntite), CType(reader.ReadOptimizedInt32, RegleAutorisationEntite))
+            _Regles = CType(reader.ReadObject, RegleAutorisationEntite())
         End Sub
 
 #End Region ' Sérialisation binaire
@@ -67,10 +64,6 @@ Namespace Core.Objets
 
         ''' <summary>Rules in the constructor's order: display, add, modify, delete.</summary>
         Public ReadOnly Property Regles As RegleAutorisationEntite()
-
-        Private Sub SetRegles(regleAffichage As RegleAutorisationEntite, regleAjout As RegleAutorisationEntite, regleModification As RegleAutorisationEntite, regleSuppression As RegleAutorisationEntite)
-            _Regles = {regleAffichage, regleAjout, regleModification, regleSuppression}
-        End Sub
 
         Public Property CodeOrganisme As String
             Get
