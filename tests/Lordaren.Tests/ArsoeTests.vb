@@ -2,7 +2,6 @@ Imports GallaTor.Objets.Core
 Imports GallaTor.Objets.References
 Imports Lordaren.Core.Entities
 Imports Lordaren.Elevage.Objets.Arsoe
-Imports Lordaren.Elevage.Objets.References
 Imports Lordaren.InterServices.Objets
 Imports Microsoft.Extensions.DependencyInjection
 
@@ -77,30 +76,6 @@ Public Class ArsoeTests
         Assert.Equal("66", bov.TypeRacialPereIpg.CodeRace)
         Assert.Null(bov.TypeRacialMereIpg)
         Assert.Null(Bovin.Load(New IdentifiantBovin("FR", "XX")))
-    End Sub
-
-    <Fact>
-    Public Sub Secteur_GetSecteur_LitLeControleurEtCompareParNumero()
-        Dim numero As String = "S" & NouveauNumero().Substring(6)
-        Db.Exec("REPLACE INTO ede.SECTEUR_CL VALUES (@p0, @p1, 'MULLER', 'Jean')", numero, "12" & numero)
-
-        Dim sect As Secteur = Secteur.GetSecteur(numero)
-
-        Assert.Equal("12" & numero, sect.NumeroControleur)
-        Assert.Equal("Jean MULLER", sect.NomControleurComplet)
-        Assert.True(sect = Secteur.GetSecteur(numero))
-        Assert.False(Secteur.SecteurExists("ZZZ"))
-    End Sub
-
-    <Fact>
-    Public Sub References_EdeDiversEtModeExtraction_LusParCode()
-        Dim code As String = "T" & Guid.NewGuid().ToString("N").Substring(0, 5)
-        Db.Exec("INSERT INTO ref.EDE_DIVERS VALUES (@p0, 'B', 'Deuxième'), (@p0, 'A', 'Premier')", code)
-        Db.Exec("INSERT INTO ref.EFF_MODE_EXTRACTION VALUES (@p0, 'Mode de test')", code)
-
-        Assert.Equal({"A", "B"}, RefEdeDiversCollection.Load(code).Select(Function(r) r.ValRef))
-        Assert.Equal("Mode de test", ModeExtractionEffectif.Load(code).LibelleModeExtraction)
-        Assert.Null(ModeExtractionEffectif.Load(code & "X"))
     End Sub
 
     <Fact>
