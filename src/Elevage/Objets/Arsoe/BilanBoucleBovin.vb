@@ -50,7 +50,7 @@ Namespace Elevage.Objets.Arsoe
 
     ''' <summary>Ear tags placed over a period, per herd, type and technology.</summary>
     <Serializable()>
-    Partial Public Class BilanBoucleBovinCollection
+    Public Class BilanBoucleBovinCollection
         Inherits List(Of BilanBoucleBovin)
 
         ''' <summary>The rows of a procedure taking the period's first and last days.</summary>
@@ -70,6 +70,11 @@ Namespace Elevage.Objets.Arsoe
         ''' <summary>Electronic ear tags placed from debut to fin, per herd, type and technology.</summary>
         Public Shared Function LoadBilanElec(debut As DateOnly, fin As DateOnly, handler As EventHandler(Of DataProcessingEventArgs)) As BilanBoucleBovinCollection
             Return LoadBilan("ede.sp_getcol_BILAN_BOUCLE_BOVIN_Elec", debut, fin, handler)
+        End Function
+
+        ''' <summary>Boucles conventionnelles posées de debut à fin, par cheptel et type.</summary>
+        Public Shared Function LoadBilanConv(debut As DateOnly, fin As DateOnly, handler As EventHandler(Of DataProcessingEventArgs)) As BilanBoucleBovinCollection
+            Return LoadBilan("ede.sp_getcol_BILAN_BOUCLE_BOVIN_Conv", debut, fin, handler)
         End Function
 
     End Class

@@ -116,7 +116,7 @@ Namespace Elevage.Objets.Arsoe
 
     ''' <summary>Conventional cattle tags (N98) delivered to a herd.</summary>
     <Serializable()>
-    Partial Public Class BoucleNaissBovinCollection
+    Public Class BoucleNaissBovinCollection
         Inherits BaseDataEntityCollection(Of BoucleBovin)
 
         Protected Sub New()
@@ -146,6 +146,14 @@ Namespace Elevage.Objets.Arsoe
                 Return Me.Where(Function(b) b.DateAttribution < limite).Count()
             End Get
         End Property
+
+        ''' <summary>Boucles N98 (conventionnelles) du cheptel commandées entre deux dates.</summary>
+        Public Shared Function Load(chept As Cheptel, debut As DateOnly, fin As DateOnly) As BoucleNaissBovinCollection
+            Dim coll As New BoucleNaissBovinCollection()
+            coll.Fill(NewEdeDataWorker.NewInstance().GetDataTable(Nothing, CommandType.StoredProcedure, "ede.sp_getcol_BOUC_BOVIN_N98_Periode",
+                chept.ParametresCheptel().Concat({New SqlParameter("@DtDebut", debut), New SqlParameter("@DtFin", fin)}).ToArray()))
+            Return coll
+        End Function
 
     End Class
 

@@ -7,7 +7,8 @@ Namespace Elevage.Objets.Arsoe
     ''' first two being the department of birth). Equal when country and number are.
     ''' </summary>
     <Serializable()>
-    Partial Public Class IdentifiantBovin
+    Public Class IdentifiantBovin
+        Implements IComparable
 
         Private ReadOnly _CodePays As String
         Private ReadOnly _Numero As String
@@ -56,6 +57,22 @@ Namespace Elevage.Objets.Arsoe
 
         Public Overrides Function GetHashCode() As Integer
             Return ToString().GetHashCode()
+        End Function
+
+        ''' <summary>The number as a number (0 when it is not numeric).</summary>
+        Public ReadOnly Property NumeroNational As Long
+            Get
+                Dim n As Long
+                Long.TryParse(Me.Numero, n)
+                Return n
+            End Get
+        End Property
+
+        ''' <summary>By country, then by number.</summary>
+        Public Function CompareTo(obj As Object) As Integer Implements IComparable.CompareTo
+            Dim other As IdentifiantBovin = DirectCast(obj, IdentifiantBovin)
+            Dim c As Integer = String.CompareOrdinal(Me.CodePays, other.CodePays)
+            Return If(c <> 0, c, String.CompareOrdinal(Me.Numero, other.Numero))
         End Function
 
     End Class

@@ -10,7 +10,7 @@ Namespace Elevage.Objets.Arsoe
     ''' characters are the department. Two identifiers are equal when country and number are.
     ''' </summary>
     <Serializable()>
-    Partial Public Class IdentifiantCheptel
+    Public Class IdentifiantCheptel
         Inherits IdentifiantTiers
 
         Private ReadOnly _CodePays As String
@@ -66,6 +66,23 @@ Namespace Elevage.Objets.Arsoe
         Public Overrides Function GetHashCode() As Integer
             Return (If(_CodePays, String.Empty) & If(Numero, String.Empty)).GetHashCode()
         End Function
+
+        ''' <summary>
+        ''' Établissement de services (marché, centre de rassemblement, négociant) et non élevage :
+        ''' son numéro d'ordre dans la commune va de 900 à 999.
+        ''' </summary>
+        Public ReadOnly Property IsCheptelServiceElevage As Boolean
+            Get
+                Return IsValid AndAlso Numero(5) = "9"c
+            End Get
+        End Property
+
+        ''' <summary>Number of the holder of the herd: the herd's number.</summary>
+        Public ReadOnly Property NumeroDetenteur As String
+            Get
+                Return Me.Numero
+            End Get
+        End Property
 
     End Class
 
