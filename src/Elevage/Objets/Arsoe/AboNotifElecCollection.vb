@@ -1,3 +1,4 @@
+Imports GallaTor.TimeDateHelpers
 Imports Microsoft.Data.SqlClient
 
 Namespace Elevage.Objets.Arsoe
@@ -11,7 +12,7 @@ Namespace Elevage.Objets.Arsoe
 
         Friend Sub New(dRow As DataRow)
             CodeService = dRow("CdService").ToString()
-            DateDebut = DateOnly.FromDateTime(CDate(dRow("DtDebut")))
+            DateDebut = DateOnlyHelper.FromDB(dRow, "DtDebut")
         End Sub
 
         Public ReadOnly Property CodeService As String

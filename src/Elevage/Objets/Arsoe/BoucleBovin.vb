@@ -1,5 +1,6 @@
 Imports System.Runtime.Serialization
 Imports GallaTor.Objets.Core
+Imports GallaTor.TimeDateHelpers
 Imports Microsoft.Data.SqlClient
 
 Namespace Elevage.Objets.Arsoe
@@ -29,8 +30,8 @@ Namespace Elevage.Objets.Arsoe
             ArgumentNullException.ThrowIfNull(dRow)
             _Bovin = New IdentifiantBovin(dRow("CpBovin").ToString(), dRow("NumBovin").ToString())
             _TypeElectronique = dRow("TypeElectronique").ToString()
-            _DateCommande = If(dRow.IsNull("DtCommande"), DateOnly.MinValue, DateOnly.FromDateTime(CDate(dRow("DtCommande"))))
-            _DateAttribution = If(dRow.IsNull("DtAttribution"), DateOnly.MinValue, DateOnly.FromDateTime(CDate(dRow("DtAttribution"))))
+            _DateCommande = DateOnlyHelper.FromDB(dRow, "DtCommande")
+            _DateAttribution = DateOnlyHelper.FromDB(dRow, "DtAttribution")
         End Sub
 
         Protected Overrides ReadOnly Property ReloadDataRow As DataRow

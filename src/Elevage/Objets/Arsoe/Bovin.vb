@@ -1,3 +1,4 @@
+Imports GallaTor.TimeDateHelpers
 Imports Microsoft.Data.SqlClient
 
 Namespace Elevage.Objets.Arsoe
@@ -16,7 +17,7 @@ Namespace Elevage.Objets.Arsoe
         Friend Sub New(dRow As DataRow)
             _NumeroBovin = New IdentifiantBovin(dRow("CpBovin").ToString(), dRow("NumBovin").ToString())
             _Sexe = CType(CInt(dRow("Sexe").ToString()), Sexe)
-            If Not dRow.IsNull("DtNaissance") Then _DateNaissance = DateOnly.FromDateTime(CDate(dRow("DtNaissance")))
+            _DateNaissance = DateOnlyHelper.FromDB(dRow, "DtNaissance")
             _TypeRacialPereIpg = TypeRacial.FromCode(dRow("CdRacePere"))
             _TypeRacialMereIpg = TypeRacial.FromCode(dRow("CdRaceMere"))
             _TypeRacialSujet = TypeRacial.FromCode(dRow("CdRace"))

@@ -1,3 +1,4 @@
+Imports GallaTor.TimeDateHelpers
 Imports Microsoft.Data.SqlClient
 
 Namespace Elevage.Objets.Arsoe
@@ -6,8 +7,8 @@ Namespace Elevage.Objets.Arsoe
     Public NotInheritable Class ContratCpb
 
         Friend Sub New(dRow As DataRow)
-            DateDebut = DateOnly.FromDateTime(CDate(dRow("DtDebut")))
-            If Not dRow.IsNull("DtFin") Then DateFin = DateOnly.FromDateTime(CDate(dRow("DtFin")))
+            DateDebut = DateOnlyHelper.FromDB(dRow, "DtDebut")
+            DateFin = DateOnlyHelper.FromDB(dRow, "DtFin")
         End Sub
 
         Public ReadOnly Property DateDebut As DateOnly

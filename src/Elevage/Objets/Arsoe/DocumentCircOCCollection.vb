@@ -1,3 +1,4 @@
+Imports GallaTor.TimeDateHelpers
 Imports Microsoft.Data.SqlClient
 
 Namespace Elevage.Objets.Arsoe
@@ -6,7 +7,7 @@ Namespace Elevage.Objets.Arsoe
     Public NotInheritable Class DocumentCircOC
 
         Friend Sub New(dRow As DataRow)
-            DateDocument = DateOnly.FromDateTime(CDate(dRow("DtDocument")))
+            DateDocument = DateOnlyHelper.FromDB(dRow, "DtDocument")
             TypeDocument = dRow("CdTypeDocument").ToString()
         End Sub
 

@@ -1,3 +1,5 @@
+Imports GallaTor.TimeDateHelpers
+
 Namespace Elevage.Objets.Arsoe
 
     ''' <summary>
@@ -13,8 +15,8 @@ Namespace Elevage.Objets.Arsoe
 
         Private Sub New(dRow As DataRow)
             _Espece = dRow("Espece").ToString()
-            _DateDebutProduction = DateOnly.FromDateTime(CDate(dRow("DtDebutProduction")))
-            If Not dRow.IsNull("DtFinProduction") Then _DateFinProduction = DateOnly.FromDateTime(CDate(dRow("DtFinProduction")))
+            _DateDebutProduction = DateOnlyHelper.FromDB(dRow, "DtDebutProduction")
+            _DateFinProduction = DateOnlyHelper.FromDB(dRow, "DtFinProduction")
         End Sub
 
         Public ReadOnly Property Espece As String
