@@ -143,7 +143,7 @@ Namespace Elevage.Objets.Arsoe
         ''' <summary>Tags delivered more than 2 years ago.</summary>
         Public ReadOnly Property NombreBouclesPlus2Ans As Integer
             Get
-                Dim limite As DateOnly = DateOnly.FromDateTime(Date.Today).AddYears(-2)
+                Dim limite As DateOnly = DateOnlyHelper.Now.AddYears(-2)
                 Return Me.Where(Function(b) b.DateAttribution < limite).Count()
             End Get
         End Property

@@ -1,4 +1,5 @@
 Imports GallaTor.Objets.References
+Imports GallaTor.TimeDateHelpers
 Imports Microsoft.Data.SqlClient
 
 Namespace Elevage.Objets.Arsoe
@@ -41,7 +42,7 @@ Namespace Elevage.Objets.Arsoe
         ''' <summary>Le cheptel est abonné ce jour à la notification électronique des bovins ou des ovins.</summary>
         Public ReadOnly Property EstAbonneNotifElec As Boolean
             Get
-                Dim abos As AboNotifElecCollection = AboNotifElecCollection.LoadActif(Me, DateOnly.FromDateTime(Date.Today))
+                Dim abos As AboNotifElecCollection = AboNotifElecCollection.LoadActif(Me, DateOnlyHelper.Now)
                 Return abos.EstAbonneBovins OrElse abos.EstAbonneOvins
             End Get
         End Property

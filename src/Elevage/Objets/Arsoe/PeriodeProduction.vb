@@ -35,7 +35,7 @@ Namespace Elevage.Objets.Arsoe
         ''' <summary>Started, and open or ending today or later.</summary>
         Public ReadOnly Property EstActif As Boolean
             Get
-                Dim today As DateOnly = DateOnly.FromDateTime(Date.Today)
+                Dim today As DateOnly = DateOnlyHelper.Now
                 Return _DateDebutProduction <= today AndAlso (_DateFinProduction = Nothing OrElse _DateFinProduction >= today)
             End Get
         End Property
