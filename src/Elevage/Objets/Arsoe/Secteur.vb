@@ -7,7 +7,7 @@ Namespace Elevage.Objets.Arsoe
     ''' sectors are equal when their numbers are.
     ''' </summary>
     <Serializable()>
-    Partial Public Class Secteur
+    Public Class Secteur
 
         Private ReadOnly _NumeroSecteur As String
         Private ReadOnly _NumeroControleur As String
