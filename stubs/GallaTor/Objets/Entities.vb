@@ -2,7 +2,6 @@
 ' registry serves: only the members that src/ calls, written from its callers.
 Imports System.ComponentModel
 Imports System.Data.Common
-Imports System.Reflection
 Imports System.Runtime.Serialization
 Imports GallaTor.Data
 Imports GallaTor.Data.SqlServer
