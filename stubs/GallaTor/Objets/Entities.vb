@@ -2,7 +2,6 @@
 ' registry serves: only the members that src/ calls, written from its callers.
 Imports System.ComponentModel
 Imports System.Data.Common
-Imports System.Reflection
 Imports System.Runtime.Serialization
 Imports GallaTor.Data
 Imports GallaTor.Data.SqlServer
@@ -262,8 +261,6 @@ Namespace GallaTor.Objets.Core
 
 #Region "Validation"
 
-        Public Event Validating As EventHandler(Of ValidatingEventArgs)
-
         Public Function Validate() As Boolean
             Dim e As New ValidatingEventArgs()
             OnValidating(e)
@@ -271,7 +268,6 @@ Namespace GallaTor.Objets.Core
         End Function
 
         Protected Overridable Sub OnValidating(e As ValidatingEventArgs)
-            RaiseEvent Validating(Me, e)
         End Sub
 
 #End Region

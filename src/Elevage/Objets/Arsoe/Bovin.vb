@@ -1,10 +1,11 @@
+Imports GallaTor.TimeDateHelpers
 Imports Microsoft.Data.SqlClient
 
 Namespace Elevage.Objets.Arsoe
 
     ''' <summary>A bovine as ede.BOVIN holds it: sex, birth date and breed types.</summary>
     <Serializable()>
-    Partial Public Class Bovin
+    Public Class Bovin
 
         Private ReadOnly _NumeroBovin As IdentifiantBovin
         Private ReadOnly _Sexe As Sexe
@@ -13,10 +14,10 @@ Namespace Elevage.Objets.Arsoe
         Private ReadOnly _TypeRacialMereIpg As TypeRacial
         Private ReadOnly _TypeRacialSujet As TypeRacial
 
-        Private Sub New(dRow As DataRow)
+        Friend Sub New(dRow As DataRow)
             _NumeroBovin = New IdentifiantBovin(dRow("CpBovin").ToString(), dRow("NumBovin").ToString())
             _Sexe = CType(CInt(dRow("Sexe").ToString()), Sexe)
-            If Not dRow.IsNull("DtNaissance") Then _DateNaissance = DateOnly.FromDateTime(CDate(dRow("DtNaissance")))
+            _DateNaissance = DateOnlyHelper.FromDB(dRow, "DtNaissance")
             _TypeRacialPereIpg = TypeRacial.FromCode(dRow("CdRacePere"))
             _TypeRacialMereIpg = TypeRacial.FromCode(dRow("CdRaceMere"))
             _TypeRacialSujet = TypeRacial.FromCode(dRow("CdRace"))

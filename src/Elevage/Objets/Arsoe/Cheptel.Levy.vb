@@ -1,4 +1,5 @@
 Imports GallaTor.Objets.References
+Imports GallaTor.TimeDateHelpers
 Imports Microsoft.Data.SqlClient
 
 Namespace Elevage.Objets.Arsoe
@@ -6,11 +7,6 @@ Namespace Elevage.Objets.Arsoe
     Partial Public Class Cheptel
 
         <NonSerialized()> Private _InfoCheptel As InfoCheptel
-
-        ''' <summary>Les paramètres SQL @CpCheptel et @NumCheptel du cheptel.</summary>
-        Friend Function ParametresCheptel() As SqlParameter()
-            Return {New SqlParameter("@CpCheptel", NumeroCheptel.CodePays), New SqlParameter("@NumCheptel", NumeroCheptel.Numero)}
-        End Function
 
         ''' <summary>Type d'exploitation et adhésion au contrôle laitier, lus une fois.</summary>
         Public ReadOnly Property InfoCheptel As InfoCheptel
@@ -46,7 +42,7 @@ Namespace Elevage.Objets.Arsoe
         ''' <summary>Le cheptel est abonné ce jour à la notification électronique des bovins ou des ovins.</summary>
         Public ReadOnly Property EstAbonneNotifElec As Boolean
             Get
-                Dim abos As AboNotifElecCollection = AboNotifElecCollection.LoadActif(Me, DateOnly.FromDateTime(Date.Today))
+                Dim abos As AboNotifElecCollection = AboNotifElecCollection.LoadActif(Me, DateOnlyHelper.Now)
                 Return abos.EstAbonneBovins OrElse abos.EstAbonneOvins
             End Get
         End Property

@@ -1,11 +1,14 @@
+Imports GallaTor.TimeDateHelpers
+Imports Microsoft.Data.SqlClient
+
 Namespace Elevage.Objets.Arsoe
 
     ''' <summary>Contrat de contrôle des performances bouchères (CPB) d'un cheptel.</summary>
     Public NotInheritable Class ContratCpb
 
         Friend Sub New(dRow As DataRow)
-            DateDebut = DateOnly.FromDateTime(CDate(dRow("DtDebut")))
-            If Not dRow.IsNull("DtFin") Then DateFin = DateOnly.FromDateTime(CDate(dRow("DtFin")))
+            DateDebut = DateOnlyHelper.FromDB(dRow, "DtDebut")
+            DateFin = DateOnlyHelper.FromDB(dRow, "DtFin")
         End Sub
 
         Public ReadOnly Property DateDebut As DateOnly
@@ -21,7 +24,7 @@ Namespace Elevage.Objets.Arsoe
         Public Shared Function LoadActif(chept As Cheptel) As ContratCpbCollection
             Dim coll As New ContratCpbCollection
             For Each dRow As DataRow In NewEdeDataWorker.NewInstance().GetDataTable(Nothing, CommandType.StoredProcedure, "ede.sp_getcol_CONTRAT_CPB_Actif",
-                    chept.ParametresCheptel().Append(New Microsoft.Data.SqlClient.SqlParameter("@DtRech", Date.Today)).ToArray()).Rows
+                    chept.ParametresCheptel().Append(New SqlParameter("@DtRech", Date.Today)).ToArray()).Rows
                 coll.Add(New ContratCpb(dRow))
             Next
             Return coll

@@ -1,4 +1,4 @@
-Imports Microsoft.Data.SqlClient
+Imports GallaTor.TimeDateHelpers
 
 Namespace Elevage.Objets.Arsoe
 
@@ -15,8 +15,8 @@ Namespace Elevage.Objets.Arsoe
 
         Private Sub New(dRow As DataRow)
             _Espece = dRow("Espece").ToString()
-            _DateDebutProduction = DateOnly.FromDateTime(CDate(dRow("DtDebutProduction")))
-            If Not dRow.IsNull("DtFinProduction") Then _DateFinProduction = DateOnly.FromDateTime(CDate(dRow("DtFinProduction")))
+            _DateDebutProduction = DateOnlyHelper.FromDB(dRow, "DtDebutProduction")
+            _DateFinProduction = DateOnlyHelper.FromDB(dRow, "DtFinProduction")
         End Sub
 
         Public ReadOnly Property Espece As String
@@ -35,7 +35,7 @@ Namespace Elevage.Objets.Arsoe
         ''' <summary>Started, and open or ending today or later.</summary>
         Public ReadOnly Property EstActif As Boolean
             Get
-                Dim today As DateOnly = DateOnly.FromDateTime(Date.Today)
+                Dim today As DateOnly = DateOnlyHelper.Now
                 Return _DateDebutProduction <= today AndAlso (_DateFinProduction = Nothing OrElse _DateFinProduction >= today)
             End Get
         End Property
@@ -43,8 +43,7 @@ Namespace Elevage.Objets.Arsoe
         ''' <summary>The periods of a herd, oldest first.</summary>
         Friend Shared Function LoadCheptel(numero As IdentifiantCheptel) As List(Of PeriodeProduction)
             Dim dtbl As DataTable = NewEdeDataWorker.NewInstance().GetDataTable(Nothing, CommandType.StoredProcedure, "ede.sp_getcol_CHEPTEL_PERIODE_PRODUCTION_Cheptel",
-                                                                                New SqlParameter("@CpCheptel", numero.CodePays),
-                                                                                New SqlParameter("@NumCheptel", numero.Numero))
+                                                                                Cheptel.ParametresCheptel(numero))
             Dim periodes As New List(Of PeriodeProduction)
             If dtbl IsNot Nothing Then
                 For Each dRow As DataRow In dtbl.Rows
