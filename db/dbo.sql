@@ -1,4 +1,4 @@
--- Schema dbo: organismes, and the checks shared by several areas.
+-- Schema dbo: organismes (the dbo checks of an area are in its own script).
 -- Procedure parameters are named p_<name of the code's @parameter> (the data worker adds the prefix).
 DROP TABLE IF EXISTS dbo.ORGANISME;
 CREATE TABLE dbo.ORGANISME (

@@ -2,6 +2,7 @@ Imports System.Reflection
 Imports System.Runtime.Serialization
 Imports GallaTor.FastSerializer
 Imports GallaTor.Objets.Core
+Imports GallaTor.TimeDateHelpers
 Imports Lordaren.InterServices.Objets
 Imports Microsoft.Data.SqlClient
 
@@ -102,7 +103,7 @@ Namespace Facturation.Objets
       _CodeStatut = dRow("CdStatut").ToString()
       _LibelleModePaiement = dRow("LibModePaiement").ToString()
       _NumeroTitre = If(dRow.IsNull("NumeroTitre"), 0, CInt(dRow("NumeroTitre")))
-      _DateTitre = If(dRow.IsNull("DtTitre"), DateOnly.MinValue, DateOnly.FromDateTime(CDate(dRow("DtTitre"))))
+      _DateTitre = DateOnlyHelper.FromDB(dRow, "DtTitre")
       _DateValeur = DateOnly.FromDateTime(CDate(dRow("DtValeur")))
       _Annule = CBool(dRow("Annule"))
       _Tiers = Nothing

@@ -1,4 +1,5 @@
 Imports GallaTor.Objets.References
+Imports GallaTor.TimeDateHelpers
 Imports Lordaren.InterServices.Objets
 Imports Microsoft.Data.SqlClient
 
@@ -40,7 +41,7 @@ Namespace Facturation.Objets
       TauxMinRemiseNotifElectronique = CDec(dRow("TauxMinRemiseNotifElec"))
       If Not dRow.IsNull("DtRechercheActifOC") Then DateRechercheActifOC = CDate(dRow("DtRechercheActifOC"))
       ForcerDateValeur = CBool(dRow("ForcerDtValeur"))
-      If Not dRow.IsNull("DtValeurForcee") Then DateValeurForcee = DateOnly.FromDateTime(CDate(dRow("DtValeurForcee")))
+      DateValeurForcee = DateOnlyHelper.FromDB(dRow, "DtValeurForcee")
       AvecFactBouclesNaisBovin = CBool(dRow("AvecFactBouclesNaisBovin"))
       AvecFactBouclesN98 = CBool(dRow("AvecFactBouclesN98"))
       AvecFactBouclesN10 = CBool(dRow("AvecFactBouclesN10"))

@@ -53,6 +53,16 @@ Namespace GallaTor.Data
 
     ''' <summary>Outcome of a command that changes data.</summary>
     Public Class QueryResult
+
+        Public Sub New()
+        End Sub
+
+        ''' <summary>The outcome of a command that reports its affected rows (negative: failed).</summary>
+        Public Sub New(rowsAffected As Int32)
+            Me.RowsAffected = rowsAffected
+            Success = rowsAffected >= 0
+        End Sub
+
         Public Property Success As Boolean
         Public Property RowsAffected As Integer
         ''' <summary>First value of the first row that the command returned, if any (a new id).</summary>

@@ -547,34 +547,3 @@ Namespace GallaTor.Objets.Editions.SqlServer
     End Class
 
 End Namespace
-
-Namespace GallaTor.Data
-
-    Partial Public Class QueryResult
-
-        Public Sub New()
-        End Sub
-
-        ''' <summary>The outcome of a command that reports its affected rows (negative: failed).</summary>
-        Public Sub New(rowsAffected As Int32)
-            Me.RowsAffected = rowsAffected
-            Success = rowsAffected >= 0
-        End Sub
-
-    End Class
-
-End Namespace
-
-Namespace GallaTor.Objets.Core
-
-    Partial Public MustInherit Class BaseDataEntityCollection(Of T As DataEntity)
-
-        ''' <summary>Adds one entity built by the caller, as row position of total rows of the load uid.</summary>
-        Public Sub Fill(clearBefore As Boolean, item As T, position As Integer, total As Integer, uid As Guid)
-            If clearBefore Then ClearItems()
-            Add(item)
-        End Sub
-
-    End Class
-
-End Namespace

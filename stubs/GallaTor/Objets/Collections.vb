@@ -133,6 +133,12 @@ Namespace GallaTor.Objets.Core
             If raise Then ResetBindings()
         End Sub
 
+        ''' <summary>Adds one entity built by the caller, as row position of total rows of the load uid.</summary>
+        Public Sub Fill(clearBefore As Boolean, item As T, position As Integer, total As Integer, uid As Guid)
+            If clearBefore Then ClearItems()
+            Add(item)
+        End Sub
+
         ''' <summary>Relays the worker's progress events to the handler while the collection loads.</summary>
         Public Shared Sub ConnectDataProcessingEvents(collection As Object, worker As DBWorker, handler As EventHandler(Of DataProcessingEventArgs))
             If worker IsNot Nothing AndAlso handler IsNot Nothing Then AddHandler worker.DataProcessing, handler
