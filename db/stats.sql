@@ -237,6 +237,21 @@ BEGIN
   DELETE FROM stats.CALCUL_UBE WHERE CdAnnee = p_CdAnnee AND LEFT(NumCheptel, 2) = LPAD(p_Departement, 2, '0');
 END //
 
+-- Imported UBE calculations: mode I, U or D on the herd and year.
+CREATE OR REPLACE PROCEDURE stats.Action_CALCUL_UBE(IN p_MODE CHAR(1), IN p_CpCheptel CHAR(2), IN p_NumCheptel CHAR(8), IN p_CdAnnee CHAR(2),
+  IN p_CotisationBovine DECIMAL(12,2), IN p_CotisationOvine DECIMAL(12,2), IN p_CotisationCaprine DECIMAL(12,2), IN p_NbJoursVache INT, IN p_NbJoursMale INT, IN p_NbJoursGenisse INT, IN p_UbeVache DECIMAL(12,3), IN p_UbeAutresBovins DECIMAL(12,3), IN p_NbOvinsLait INT, IN p_NbOvinsViande INT, IN p_NbOvinsEngrais INT, IN p_UbeOvinsRepro DECIMAL(12,3), IN p_UbeOvinsEngrais DECIMAL(12,3), IN p_NbCaprinsLait INT, IN p_NbCaprinsViande INT, IN p_NbCaprinsEngrais INT, IN p_UbeCaprinsRepro DECIMAL(12,3), IN p_UbeCaprinsEngrais DECIMAL(12,3))
+BEGIN
+  IF p_MODE = 'I' THEN
+    INSERT INTO stats.CALCUL_UBE (CpCheptel, NumCheptel, CdAnnee, CotisationBovine, CotisationOvine, CotisationCaprine, NbJoursVache, NbJoursMale, NbJoursGenisse, UbeVache, UbeAutresBovins, NbOvinsLait, NbOvinsViande, NbOvinsEngrais, UbeOvinsRepro, UbeOvinsEngrais, NbCaprinsLait, NbCaprinsViande, NbCaprinsEngrais, UbeCaprinsRepro, UbeCaprinsEngrais)
+    VALUES (p_CpCheptel, p_NumCheptel, p_CdAnnee, p_CotisationBovine, p_CotisationOvine, p_CotisationCaprine, p_NbJoursVache, p_NbJoursMale, p_NbJoursGenisse, p_UbeVache, p_UbeAutresBovins, p_NbOvinsLait, p_NbOvinsViande, p_NbOvinsEngrais, p_UbeOvinsRepro, p_UbeOvinsEngrais, p_NbCaprinsLait, p_NbCaprinsViande, p_NbCaprinsEngrais, p_UbeCaprinsRepro, p_UbeCaprinsEngrais);
+  ELSEIF p_MODE = 'U' THEN
+    UPDATE stats.CALCUL_UBE SET CotisationBovine = p_CotisationBovine, CotisationOvine = p_CotisationOvine, CotisationCaprine = p_CotisationCaprine, NbJoursVache = p_NbJoursVache, NbJoursMale = p_NbJoursMale, NbJoursGenisse = p_NbJoursGenisse, UbeVache = p_UbeVache, UbeAutresBovins = p_UbeAutresBovins, NbOvinsLait = p_NbOvinsLait, NbOvinsViande = p_NbOvinsViande, NbOvinsEngrais = p_NbOvinsEngrais, UbeOvinsRepro = p_UbeOvinsRepro, UbeOvinsEngrais = p_UbeOvinsEngrais, NbCaprinsLait = p_NbCaprinsLait, NbCaprinsViande = p_NbCaprinsViande, NbCaprinsEngrais = p_NbCaprinsEngrais, UbeCaprinsRepro = p_UbeCaprinsRepro, UbeCaprinsEngrais = p_UbeCaprinsEngrais
+    WHERE CpCheptel = p_CpCheptel AND NumCheptel = p_NumCheptel AND CdAnnee = p_CdAnnee;
+  ELSEIF p_MODE = 'D' THEN
+    DELETE FROM stats.CALCUL_UBE WHERE CpCheptel = p_CpCheptel AND NumCheptel = p_NumCheptel AND CdAnnee = p_CdAnnee;
+  END IF;
+END //
+
 -- Octagri anomalies of the herds.
 CREATE OR REPLACE PROCEDURE stats.sp_get_V_ANO_CHEP_OCTAGRI(IN p_Cheptel CHAR(8), IN p_CodeEntOctagri CHAR(10), IN p_Synchro TINYINT UNSIGNED)
 BEGIN

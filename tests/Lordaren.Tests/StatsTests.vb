@@ -112,10 +112,17 @@ Public Class StatsTests
         InsererCalculUbe(numero, "47", 1D)
         InsererCalculUbe(autre, "47", 1D)
         InsererCalculUbe(numero, "46", 1D)
+        ube.Annee = New Annee(2047)
         Assert.True(ube.DeleteCalculUbe(New Annee(2047), CType(29, Departement)))
         Assert.Null(CalculUbe.Load(New IdentifiantCheptel("FR", numero), New Annee(2047)))
         Assert.NotNull(CalculUbe.Load(New IdentifiantCheptel("FR", numero), New Annee(2046)))
         Assert.NotNull(CalculUbe.Load(New IdentifiantCheptel("FR", autre), New Annee(2047)))
+
+        Assert.True(col.SaveToDatabase())
+        Dim stocke As CalculUbe = CalculUbe.Load(New IdentifiantCheptel("FR", numero), New Annee(2047))
+        Assert.Equal(150.25D, stocke.CotisationBovine)
+        Assert.Equal(200, stocke.NombreJoursMale)
+        Assert.Equal(0.9D, stocke.UbeCaprinsEngraissement)
     End Sub
 
     <Fact>
@@ -251,6 +258,14 @@ Public Class StatsTests
         Assert.True(eff.Delete())
         Assert.Null(Effectif.Load(id))
         Assert.Null(EffectifDetailBovin.Load(idDetail))
+
+        Dim autre As String = NouveauNumero("67")
+        Db.Exec("INSERT INTO ede.CHEPTEL (CpCheptel, NumCheptel, Denomination) VALUES ('FR', @p0, 'AUTRE')", autre)
+        Db.Exec("INSERT INTO ede.CFG_ADHESION (Cheptel, NumCFG, DtAdhesion) VALUES (@p0, '1234567', '2001-02-03')", numero)
+        Dim nouveau As New Effectif With {.NumeroCheptel = New IdentifiantCheptel("FR", numero)}
+        Assert.Equal("01 234 567", nouveau.NumeroCfgFormatted)
+        nouveau.NumeroCheptel = New IdentifiantCheptel("FR", autre)
+        Assert.Equal("", nouveau.NumeroCfgFormatted)
     End Sub
 
 #End Region

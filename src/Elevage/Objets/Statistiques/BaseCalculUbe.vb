@@ -276,6 +276,42 @@ Public MustInherit Class BaseCalculUbe
 
 #End Region
 
+#Region "Enregistrement"
+
+    ''' <summary>Enregistrement du calcul d'UBE dans la base, selon le mode de mise à jour.</summary>
+    ''' <param name="mode">Mode de mise à jour (I, U ou D).</param>
+    Protected Overrides Function InternalSaveEntityToDatabase(mode As String) As Boolean
+
+        '//Exécution de la requête.
+        Dim QryResult As QueryResult = ExecuteNonQuery(CommandType.StoredProcedure, "stats.Action_CALCUL_UBE",
+            New SqlParameter("@MODE", FillParameter(mode)),
+            New SqlParameter("@CpCheptel", FillParameter(_NumeroCheptel.CodePays)),
+            New SqlParameter("@NumCheptel", FillParameter(_NumeroCheptel.Numero)),
+            New SqlParameter("@CdAnnee", FillParameter(_Annee.Notation2Chiffres)),
+            New SqlParameter("@CotisationBovine", FillParameter(_CotisationBovine)),
+            New SqlParameter("@CotisationOvine", FillParameter(_CotisationOvine)),
+            New SqlParameter("@CotisationCaprine", FillParameter(_CotisationCaprine)),
+            New SqlParameter("@NbJoursVache", FillParameter(_NbJoursVache)),
+            New SqlParameter("@NbJoursMale", FillParameter(_NbJoursMale)),
+            New SqlParameter("@NbJoursGenisse", FillParameter(_NbJoursGenisse)),
+            New SqlParameter("@UbeVache", FillParameter(_UbeVache)),
+            New SqlParameter("@UbeAutresBovins", FillParameter(_UbeAutresBovins)),
+            New SqlParameter("@NbOvinsLait", FillParameter(_NbOvinsLait)),
+            New SqlParameter("@NbOvinsViande", FillParameter(_NbOvinsViande)),
+            New SqlParameter("@NbOvinsEngrais", FillParameter(_NbOvinsEngrais)),
+            New SqlParameter("@UbeOvinsRepro", FillParameter(_UbeOvinsRepro)),
+            New SqlParameter("@UbeOvinsEngrais", FillParameter(_UbeOvinsEngrais)),
+            New SqlParameter("@NbCaprinsLait", FillParameter(_NbCaprinsLait)),
+            New SqlParameter("@NbCaprinsViande", FillParameter(_NbCaprinsViande)),
+            New SqlParameter("@NbCaprinsEngrais", FillParameter(_NbCaprinsEngrais)),
+            New SqlParameter("@UbeCaprinsRepro", FillParameter(_UbeCaprinsRepro)),
+            New SqlParameter("@UbeCaprinsEngrais", FillParameter(_UbeCaprinsEngrais)))
+        Return ProcessEntityWithUpdateResults(QryResult)
+
+    End Function
+
+#End Region
+
 #Region "Propriétés publiques d'accès aux données"
 
     ''' <summary>Identifiant de l'entité métier.</summary>

@@ -328,6 +328,7 @@ Namespace Elevage.Objets.Statistiques
                     OnPropertyChanging("Cheptel", "CheptelNomEleveur")
                     _Cheptel = Cheptel.Load(New IdentifiantCheptel(value))
                     _NumeroCheptel = If(_Cheptel Is Nothing, Nothing, _Cheptel.NumeroCheptel)
+                    _Loaded_AdhesionsCfg = False
                     OnPropertyChanged("Cheptel", "CheptelNomEleveur")
                 End If
             End Set
