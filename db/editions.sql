@@ -33,9 +33,9 @@ CREATE TABLE ede.EDI_HISTO_SUIVI (
   PRIMARY KEY (CdEditHisto, Rang)
 );
 
+-- One row per history; the procedures that give one row per follow-up join EDI_HISTO_SUIVI themselves.
 CREATE VIEW ede.V_EDI_HISTO AS
-  SELECT h.*, s.Rang, s.DtHeEdition, s.SuiviReponse, s.CdReponse, s.DtReponse
-  FROM ede.EDI_HISTO h JOIN ede.EDI_HISTO_SUIVI s ON s.CdEditHisto = h.IdEditHisto;
+  SELECT h.* FROM ede.EDI_HISTO h;
 
 DROP TABLE IF EXISTS ede.EDI_MODELE;
 CREATE TABLE ede.EDI_MODELE (
@@ -124,7 +124,7 @@ END //
 
 CREATE OR REPLACE PROCEDURE ede.sp_getmax_EDI_HISTO_SUIVI(IN p_CdEditHisto INT)
 BEGIN
-  SELECT MAX(Rang) FROM ede.EDI_HISTO_SUIVI WHERE CdEditHisto = p_CdEditHisto;
+  SELECT Rang FROM ede.EDI_HISTO_SUIVI WHERE CdEditHisto = p_CdEditHisto ORDER BY Rang DESC LIMIT 1;
 END //
 
 CREATE OR REPLACE PROCEDURE ede.sp_get_EDI_HISTO_SUIVI(IN p_CdEditHisto INT, IN p_Rang TINYINT UNSIGNED)
@@ -139,21 +139,25 @@ END //
 
 CREATE OR REPLACE PROCEDURE ede.sp_get_V_EDI_HISTO(IN p_IdEditHisto INT, IN p_Rang TINYINT UNSIGNED)
 BEGIN
-  SELECT * FROM ede.V_EDI_HISTO WHERE IdEditHisto = p_IdEditHisto AND Rang = p_Rang;
+  SELECT h.*, s.Rang, s.DtHeEdition, s.SuiviReponse, s.CdReponse, s.DtReponse
+  FROM ede.V_EDI_HISTO h JOIN ede.EDI_HISTO_SUIVI s ON s.CdEditHisto = h.IdEditHisto
+  WHERE h.IdEditHisto = p_IdEditHisto AND s.Rang = p_Rang;
 END //
 
 CREATE OR REPLACE PROCEDURE ede.sp_getcol_V_EDI_HISTO_ExtLink(IN p_ExtLinkID INT, IN p_ExtLinkType INT)
 BEGIN
-  SELECT * FROM ede.V_EDI_HISTO WHERE ExtLinkID = p_ExtLinkID AND ExtLinkType = p_ExtLinkType ORDER BY IdEditHisto, Rang;
+  SELECT h.*, s.Rang, s.DtHeEdition, s.SuiviReponse, s.CdReponse, s.DtReponse
+  FROM ede.V_EDI_HISTO h JOIN ede.EDI_HISTO_SUIVI s ON s.CdEditHisto = h.IdEditHisto
+  WHERE h.ExtLinkID = p_ExtLinkID AND h.ExtLinkType = p_ExtLinkType ORDER BY h.IdEditHisto, s.Rang;
 END //
 
 -- Follow-ups of the year that await a reply and were edited up to DtLimite (idEdit 0 = any template).
 CREATE OR REPLACE PROCEDURE ede.sp_cherche_edit_non_reponse(IN p_DtLimite DATETIME, IN p_idEdit INT, IN p_CdAnnee CHAR(2))
 BEGIN
-  SELECT IdEditHisto, Rang FROM ede.V_EDI_HISTO
-  WHERE SuiviReponse = 1 AND DtReponse IS NULL AND DtHeEdition <= p_DtLimite
-    AND (p_idEdit = 0 OR CdEdition = p_idEdit) AND CdAnnee = p_CdAnnee
-  ORDER BY DtHeEdition, IdEditHisto;
+  SELECT h.IdEditHisto, s.Rang FROM ede.V_EDI_HISTO h JOIN ede.EDI_HISTO_SUIVI s ON s.CdEditHisto = h.IdEditHisto
+  WHERE s.SuiviReponse = 1 AND s.DtReponse IS NULL AND s.DtHeEdition <= p_DtLimite
+    AND (p_idEdit = 0 OR h.CdEdition = p_idEdit) AND h.CdAnnee = p_CdAnnee
+  ORDER BY s.DtHeEdition, h.IdEditHisto;
 END //
 
 CREATE OR REPLACE PROCEDURE ede.sp_get_EDI_MODELE(IN p_IdEdition INT)

@@ -110,6 +110,10 @@ Public Class EditionsTests
         Dim edit As EditHistoElevage = EditHistoElevage.Load(id)
         Assert.Equal(2, edit.EditHistoViewCollection.Count)
         Assert.Equal(DataState.Persistent, edit.DataState)
+
+        Assert.Single(EditHistoElevageCollection.Load(IdPublipostage.ListeVerifN98, ModeEdition.Masse), Function(e) e.Id = id)
+        Assert.Equal({0, 1}, EditHistoViewElevageCollection.Load(IdPublipostage.ListeVerifN98, ModeEdition.Masse).Where(Function(v) v.Id = id).Select(Function(v) CInt(v.Rang)).OrderBy(Function(r) r))
+        Assert.Equal(0, New EditHistoSuiviElevage() With {.CodeEditHisto = InsererEdition(chept, New Annee(2042))}.RangMaximum)
     End Sub
 
     <Fact>
