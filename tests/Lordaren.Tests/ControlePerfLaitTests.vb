@@ -116,6 +116,8 @@ Public Class ControlePerfLaitTests
         Assert.Equal(2100 - th.Sum(), Minutes(b.AnneeSolde))
         Assert.Equal(2100 - th(0) - th(1) - th(2), Minutes(b.MarsCumulSolde))
         Assert.Equal(2100 - th.Sum(), Minutes(b.AnneeCumulSolde))
+        Dim copie As BilanAnnuelActiviteCL = b.Copy()
+        Assert.Equal({900, 1200, 2100}, {Minutes(copie.JanvierDuree), Minutes(copie.MarsDuree), Minutes(copie.MarsCumul)})
     End Sub
 
     <Fact>
@@ -213,6 +215,7 @@ Public Class ControlePerfLaitTests
         Assert.Equal({"22", "21", "21", "21", "19", "20", "23", "21", "21", "23", "19", "21"},
                      {info.Janvier, info.Fevrier, info.Mars, info.Avril, info.Mai, info.Juin, info.Juillet, info.Aout, info.Septembre, info.Octobre, info.Novembre, info.Decembre})
         Assert.Equal("252", info.InfoAnnee)
+        Assert.Equal("21", info.Copy().Fevrier)
     End Sub
 
     <Fact>

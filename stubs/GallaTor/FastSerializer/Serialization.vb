@@ -28,6 +28,7 @@ Namespace GallaTor.FastSerializer
         [Char]
         Array
         [SByte]
+        Dictionary
     End Enum
 
     ''' <summary>Writes values in a fixed order; SerializationReader reads them back in the same order.</summary>
@@ -64,7 +65,7 @@ Namespace GallaTor.FastSerializer
         End Sub
 
         Public Sub WriteOptimized(value As Short)
-            _Writer.Write(value)
+            _Writer.Write7BitEncodedInt(value)
         End Sub
 
         Public Sub WriteOptimized(value As Decimal)
@@ -79,7 +80,7 @@ Namespace GallaTor.FastSerializer
             _Writer.Write(value.DayNumber)
         End Sub
 
-        ''' <summary>Writes any value: Nothing, a primitive, an enum, an array, or a serializable object.</summary>
+        ''' <summary>Writes any value: Nothing, a primitive, an enum, an array, a dictionary, or a serializable object.</summary>
         Public Sub WriteObject(value As Object)
             If value Is Nothing OrElse TypeOf value Is DBNull OrElse TypeOf value Is [Delegate] Then
                 Tag(ObjectTag.Nothing)
@@ -126,6 +127,16 @@ Namespace GallaTor.FastSerializer
                     _Writer.Write(arr.Length)
                     For Each item As Object In arr
                         WriteObject(item)
+                    Next
+                ElseIf TypeOf value Is IDictionary Then
+                    ' A dictionary carries its type, its count, then each key and value.
+                    Dim dict As IDictionary = DirectCast(value, IDictionary)
+                    Tag(ObjectTag.Dictionary)
+                    _Writer.Write(t.AssemblyQualifiedName)
+                    _Writer.Write(dict.Count)
+                    For Each entry As DictionaryEntry In dict
+                        WriteObject(entry.Key)
+                        WriteObject(entry.Value)
                     Next
                 ElseIf TypeOf value Is ISerializable Then
                     Dim info As New SerializationInfo(t, New FormatterConverter())
@@ -196,7 +207,7 @@ Namespace GallaTor.FastSerializer
         End Function
 
         Public Function ReadOptimizedInt16() As Short
-            Return _Reader.ReadInt16()
+            Return CShort(_Reader.Read7BitEncodedInt())
         End Function
 
         Public Function ReadOptimizedDecimal() As Decimal
@@ -240,6 +251,15 @@ Namespace GallaTor.FastSerializer
                         arr.SetValue(ReadObject(), i)
                     Next
                     Return arr
+                Case ObjectTag.Dictionary
+                    Dim t As Type = Type.GetType(_Reader.ReadString(), True)
+                    Dim dict As IDictionary = DirectCast(Activator.CreateInstance(t, True), IDictionary)
+                    Dim count As Integer = _Reader.ReadInt32()
+                    For i As Integer = 1 To count
+                        Dim key As Object = ReadObject()
+                        dict.Add(key, ReadObject())
+                    Next
+                    Return dict
                 Case ObjectTag.Serializable
                     Dim t As Type = Type.GetType(_Reader.ReadString(), True)
                     Dim info As New SerializationInfo(t, New FormatterConverter())

@@ -176,7 +176,7 @@ Public Class CheptelAnoOctagri
             _Cheptel = CType(.ReadObject(), IdentifiantCheptel)
             _CodeEntOctagri = .ReadOptimizedString()
             _IdEntOctagri = .ReadOptimizedString()
-            _Synchro = CByte(.ReadOptimizedInt16())
+            _Synchro = .ReadByte()
             _CodeAnomalie = CType(.ReadOptimizedInt32(), TiersOctagriCheckResultType)
             _LibelleAnomalie = .ReadOptimizedString()
             _DtAnomalie = .ReadOptimizedDateTime()
