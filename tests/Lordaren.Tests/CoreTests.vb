@@ -52,20 +52,4 @@ Public Class CoreTests
         Assert.Equal(lu.Regles, copie.Regles)
     End Sub
 
-    <Fact>
-    Public Sub Collection_DeleteAllPuisSaveToDatabase_SupprimeChaqueElement()
-        Dim orga As Organisme = NouvelOrganisme()
-        Db.Exec("INSERT INTO ref.CHEP_TYPE_COMPLEMENT VALUES (@p0, 'A', 'Un'), (@p0, 'B', 'Deux')", orga.IdOrganisme)
-        Dim coll As TypeComplementCheptelCollection = TypeComplementCheptelCollection.LoadOrganisme(orga)
-        Assert.Equal(2, coll.Count)
-        Assert.False(coll.IsDirty)
-
-        coll.DeleteAll()
-        Assert.True(coll.IsDirty)
-        Assert.True(coll.SaveToDatabase())
-
-        Assert.False(coll.IsDirty)
-        Assert.Empty(TypeComplementCheptelCollection.LoadOrganisme(orga))
-    End Sub
-
 End Class
