@@ -133,6 +133,10 @@ Public Class CheptelTests
         Assert.True(CheptelAsda.Load(id).AsdaRouge)
         Assert.DoesNotContain(CheptelAsdaCollection.Load(True), Function(a) a.IdGdsCheptelAsda = id)
 
+        Dim autre As Cheptel = NouveauCheptel()
+        lu.NumeroCheptel = autre.NumeroCheptel
+        Assert.Equal(autre.NumeroCheptel, lu.Cheptel.NumeroCheptel)
+
         Assert.True(lu.Delete())
         Assert.Null(CheptelAsda.Load(id))
     End Sub

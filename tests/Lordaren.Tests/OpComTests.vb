@@ -3,6 +3,7 @@ Imports System.Drawing
 Imports System.IO
 Imports System.IO.Abstractions
 Imports Lordaren.Elevage.Objets.OpCom
+Imports Lordaren.Elevage.Objets.Arsoe
 
 ''' <summary>Fichiers de mouvements OpCom : recherche, import, statuts, archivage, icône.</summary>
 Public Class OpComTests
@@ -84,21 +85,25 @@ Public Class OpComTests
     Public Sub MvtOpComCollection_ImporteLesFichiersChoisisEtMarqueLeursStatuts()
         Fichier("2024", "S05", "E1.csv", 29, 1)      ' lundi 29 janvier, jeudi 1er février
         Fichier("2024", "S05", "S1.csv", 30, 10)     ' le 10 n'est pas dans la semaine
-        Fichier("2024", "S06", "E2.csv", 5)
+        File.AppendAllText(Fichier("2024", "S06", "E2.csv", 5), Environment.NewLine)
+        File.WriteAllText(Path.Combine(_Racine, "2024", "S06", "S2.csv"), "FR 12345678;x;FR87654321;M1;FR1234567890;FR11223344")
         Dim fichiers As FichierOpComCollection = Trouver()
         fichiers(0).Selected = True
         fichiers(1).Selected = True
+        fichiers(3).Selected = True
         Dim vus As New List(Of StatutFichierOpCom)
         AddHandler fichiers(0).PropertyChanged, Sub(s, e) If e.PropertyName = "Statut" Then vus.Add(fichiers(0).Statut)
 
         Dim mvts As MvtOpComCollection = MvtOpComCollection.Load(fichiers, 0)
 
         Assert.Equal({StatutFichierOpCom.EnCours, StatutFichierOpCom.Traite}, vus)
-        Assert.Equal({StatutFichierOpCom.Traite, StatutFichierOpCom.EnErreur, StatutFichierOpCom.NonTraite}, fichiers.Select(Function(f) f.Statut))
+        Assert.Equal({StatutFichierOpCom.Traite, StatutFichierOpCom.EnErreur, StatutFichierOpCom.NonTraite, StatutFichierOpCom.EnErreur}, fichiers.Select(Function(f) f.Statut))
         Assert.Equal(1, fichiers.NombreFichiersTraites)
-        Assert.Equal(1, fichiers.NombreFichiersEnErreur)
+        Assert.Equal(2, fichiers.NombreFichiersEnErreur)
         Assert.All(fichiers, Sub(f) Assert.False(f.Selected))
         Assert.Equal({New Date(2024, 1, 29), New Date(2024, 2, 1)}, mvts.Select(Function(m) m.DateMouvement))
+        fichiers(2).Selected = True
+        Assert.Equal({New Date(2024, 2, 5)}, MvtOpComCollection.Load(fichiers, 0).Select(Function(m) m.DateMouvement))
         Assert.Equal("FR12345678", mvts(0).OpCom.CodePays & mvts(0).OpCom.Numero)
         Assert.Equal("FR1234567890", mvts(0).Bovin.CodePays & mvts(0).Bovin.Numero)
         Assert.Equal(TypeMouvementOpCom.Entree, mvts(0).TypeMouvement)
@@ -138,6 +143,31 @@ Public Class OpComTests
         Assert.Equal(StatutFichierOpCom.NonTraite, fichiers(0).Statut)
         Assert.False(fichiers(1).Archiver())
         Assert.True(File.Exists(nonTraite))
+
+        Dim sansExtension As String = Fichier("2024", "S05", "E2", 30)
+        fichiers = FichierOpComCollection.Load(Racine(), "E2", "S2", FindFilesOpComMode.StructureAnneeSemaine)
+        fichiers(0).Selected = True
+        MvtOpComCollection.Load(fichiers, 0)
+        Assert.True(fichiers(0).Archiver())
+        Assert.True(File.Exists(sansExtension & ".old"))
+    End Sub
+
+    <Fact>
+    Public Sub MvtOpCom_IdentiteEntiteMetier_DistingueLesBovinsSansCentreNiCulture()
+        Dim opCom As New IdentifiantCheptel("FR", "12345678")
+        Dim client As New IdentifiantCheptel("FR", "87654321")
+        Dim premier As New MvtOpCom(opCom, client, "EARL", New Date(2024, 1, 29), TypeMouvementOpCom.Entree, New IdentifiantBovin("FR", "1234567890"), Nothing)
+        Dim second As New MvtOpCom(opCom, client, "EARL", New Date(2024, 1, 29), TypeMouvementOpCom.Entree, New IdentifiantBovin("FR", "1234567891"), Nothing)
+        Dim culture As Globalization.CultureInfo = Globalization.CultureInfo.CurrentCulture
+
+        Dim identite As String = premier.IdentiteEntiteMetier
+        Globalization.CultureInfo.CurrentCulture = New Globalization.CultureInfo(If(culture.Name = "fr-FR", "en-US", "fr-FR"))
+        Try
+            Assert.Equal(identite, premier.IdentiteEntiteMetier)
+        Finally
+            Globalization.CultureInfo.CurrentCulture = culture
+        End Try
+        Assert.NotEqual(identite, second.IdentiteEntiteMetier)
     End Sub
 
     <Fact>

@@ -262,6 +262,7 @@ Public Class StatsTests
         Dim autre As String = NouveauNumero("67")
         Db.Exec("INSERT INTO ede.CHEPTEL (CpCheptel, NumCheptel, Denomination) VALUES ('FR', @p0, 'AUTRE')", autre)
         Db.Exec("INSERT INTO ede.CFG_ADHESION (Cheptel, NumCFG, DtAdhesion) VALUES (@p0, '1234567', '2001-02-03')", numero)
+        Assert.Equal("", New Effectif().IdentifiantTiers)
         Dim nouveau As New Effectif With {.NumeroCheptel = New IdentifiantCheptel("FR", numero)}
         Assert.Equal("01 234 567", nouveau.NumeroCfgFormatted)
         nouveau.NumeroCheptel = New IdentifiantCheptel("FR", autre)
@@ -316,7 +317,7 @@ Public Class StatsTests
     <Fact>
     Public Sub CheptelAnoOctagri_Copy_RestitueChaqueChamp_SansEntrepriseLeCodeEstVide()
         Dim numero As String = NouveauNumero("67")
-        Db.Exec("INSERT INTO ede.CHEPTEL (CpCheptel, NumCheptel, Denomination) VALUES ('FR', @p0, 'EARL COPIE')", numero)
+        Db.Exec("INSERT INTO ede.CHEPTEL (CpCheptel, NumCheptel, Denomination, Commune) VALUES ('FR', @p0, 'EARL COPIE', 'COLMAR')", numero)
         Db.Exec("INSERT INTO ede.CHEPTEL_PERIODE_PRODUCTION VALUES ('FR', @p0, 'O', '2001-01-01', NULL)", numero)
         InsererStatuts()
         Dim ano As New CheptelAnoOctagri(Cheptel.Load(New IdentifiantCheptel("FR", numero)), New TiersOctagriCheckResult(TiersOctagriCheckResultType.EntrepriseAbsente, "Pas d'entreprise"))
@@ -332,6 +333,13 @@ Public Class StatsTests
         Assert.Equal("D", copie.Statut)
         Assert.True(copie.EstOvins)
         Assert.False(copie.EstBovins)
+        Assert.Equal({"EARL COPIE", "COLMAR"}, {copie.NomEleveur, copie.CommuneEleveur})
+
+        ' A herd with no production period keeps its breeder's name and commune.
+        Dim sansPeriode As String = NouveauNumero("67")
+        Db.Exec("INSERT INTO ede.CHEPTEL (CpCheptel, NumCheptel, Denomination, Commune) VALUES ('FR', @p0, 'EARL SANS PERIODE', 'COLMAR')", sansPeriode)
+        ano = New CheptelAnoOctagri(Cheptel.Load(New IdentifiantCheptel("FR", sansPeriode)), New TiersOctagriCheckResult(TiersOctagriCheckResultType.EntrepriseAbsente, "Pas d'entreprise"))
+        Assert.Equal({"EARL SANS PERIODE", "COLMAR"}, {ano.NomEleveur, ano.CommuneEleveur})
     End Sub
 
 #End Region

@@ -319,17 +319,20 @@ Namespace Elevage.Editions
          ' the collection is not reloaded here.
          If LoadingSuiviEncours OrElse LoadedSuivis Then Exit Sub
          BeginLoadingSuivi()
-         If Suivis IsNot Nothing Then
-            ' The handler is taken off the old collection before it is replaced, so that list no
-            ' longer raises "Suivis" on this entity. A new delegate with the same target and
-            ' method removes the existing one.
-            RemoveHandler CType(Suivis, Global.System.ComponentModel.IBindingList).ListChanged, New ListChangedEventHandler(AddressOf HandleSubCollectionsListChanged)
-         End If
-         InternalSetSuivis(EditHistoSuiviElevageCollection.Load(Id))
-         ' The new collection is wired so that its list changes surface as a "Suivis" property
-         ' change.
-         AddHandler CType(Suivis, Global.System.ComponentModel.IBindingList).ListChanged, New ListChangedEventHandler(AddressOf HandleSubCollectionsListChanged)
-         EndLoadingSuivi()
+         Try
+            If Suivis IsNot Nothing Then
+               ' The handler is taken off the old collection before it is replaced, so that list no
+               ' longer raises "Suivis" on this entity. A new delegate with the same target and
+               ' method removes the existing one.
+               RemoveHandler CType(Suivis, Global.System.ComponentModel.IBindingList).ListChanged, New ListChangedEventHandler(AddressOf HandleSubCollectionsListChanged)
+            End If
+            InternalSetSuivis(EditHistoSuiviElevageCollection.Load(Id))
+            ' The new collection is wired so that its list changes surface as a "Suivis" property
+            ' change.
+            AddHandler CType(Suivis, Global.System.ComponentModel.IBindingList).ListChanged, New ListChangedEventHandler(AddressOf HandleSubCollectionsListChanged)
+         Finally
+            EndLoadingSuivi()
+         End Try
       End Sub
 
 

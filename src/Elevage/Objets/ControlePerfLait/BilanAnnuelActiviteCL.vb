@@ -829,10 +829,13 @@ Namespace Elevage.Objets.ControlePerfLait
                 ' An empty or Nothing collection leaves the object untouched and triggers no
                 ' recalculation.
                 _BLockRecalcul = True
-                For Each bilan In bilans
-                    Add(bilan)
-                Next
-                _BLockRecalcul = False
+                Try
+                    For Each bilan In bilans
+                        Add(bilan)
+                    Next
+                Finally
+                    _BLockRecalcul = False
+                End Try
                 Recalcul()
             End If
         End Sub

@@ -24,6 +24,10 @@ Public NotInheritable Class InfoAnneeCL
 			MyBase.New()
 		End Sub
 
+		Private Sub New(ByVal info As SerializationInfo, ByVal context As StreamingContext)
+			MyBase.New(info, context)
+		End Sub
+
 	End Class
 
 #Region " Attributs "

@@ -39,6 +39,7 @@ Namespace Elevage.Objets.DictionarySpecialized
 
         Protected Sub New(ByVal info As SerializationInfo, ByVal context As StreamingContext)
             Call MyBase.New(info, context)
+            Me._Code = info.GetString("Code")
         End Sub
 
 #End Region
@@ -48,6 +49,7 @@ Namespace Elevage.Objets.DictionarySpecialized
         <Security.SecurityCritical()>
         Public Overrides Sub GetObjectData(ByVal info As SerializationInfo, ByVal context As StreamingContext)
             Call MyBase.GetObjectData(info, context)
+            Call info.AddValue("Code", Me._Code)
         End Sub
 
 #End Region

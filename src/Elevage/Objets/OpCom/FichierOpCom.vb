@@ -237,7 +237,7 @@ Namespace Elevage.Objets.OpCom
         Public Function Archiver() As Boolean
             If _Statut <> StatutFichierOpCom.Traite Then Return False
             Dim strNewFileName As String = _Fichier.FullName
-            strNewFileName = strNewFileName.Replace(_Fichier.Extension, ".old")
+            strNewFileName = IO.Path.ChangeExtension(strNewFileName, ".old")
             ' File.Move throws if the target already exists. The status then stays Traite.
             IO.File.Move(_Fichier.FullName, strNewFileName)
             _Statut = StatutFichierOpCom.NonTraite

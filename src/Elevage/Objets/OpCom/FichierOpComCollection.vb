@@ -123,8 +123,8 @@ Public NotInheritable Class FichierOpComCollection
 
         ' AllDirectories searches every subfolder. A file matching both patterns is added twice,
         ' once as Entree and once as Sortie.
-        Dim entreFiles As String() = Directory.GetFiles(rootDir.ToString(), entreFilePattern, SearchOption.AllDirectories)
-        Dim sortieFiles As String() = Directory.GetFiles(rootDir.ToString(), sortieFilePattern, SearchOption.AllDirectories)
+        Dim entreFiles As String() = rootDir.FileSystem.Directory.GetFiles(rootDir.FullName, entreFilePattern, SearchOption.AllDirectories)
+        Dim sortieFiles As String() = rootDir.FileSystem.Directory.GetFiles(rootDir.FullName, sortieFilePattern, SearchOption.AllDirectories)
 
         ' Suivi de progression.
         Dim nb As Integer = 0

@@ -34,7 +34,7 @@ Public NotInheritable Class MvtOpCom
 
     ''' <summary>
     ''' No argument is checked. The Formatted properties accept missing identifiers, but
-    ''' IdentiteEntiteMetier does not.
+    ''' IdentiteEntiteMetier needs OpCom and Client.
     ''' </summary>
     Public Sub New(opCom As IdentifiantCheptel, client As IdentifiantCheptel, denominationClient As String, _
                    dtMvt As DateTime, typeMvt As TypeMouvementOpCom, bov As IdentifiantBovin, _
@@ -243,11 +243,9 @@ Public NotInheritable Class MvtOpCom
     ''' <summary>Identité métier composée.</summary>
     Public Overrides ReadOnly Property IdentiteEntiteMetier() As String
         Get
-            ' This needs OpCom, Client and CentreRassemblement to be set, since it reads them
-            ' directly. The bovine is not part of the identity, so two movements that differ only
-            ' by bovine get the same identity. ToShortDateString uses the current culture, so the
-            ' text depends on it.
-            Return "{0}-{1}-{2}-{3}-{4}".ToFormatInvariant(_OpCom.IdentifiantTiersFormatted, _Client.IdentifiantTiersFormatted, _DateMouvement.ToShortDateString(), _TypeMouvement, _CentreRassemblement.IdentifiantTiersFormatted)
+            ' This needs OpCom and Client to be set, since it reads them directly. A missing centre
+            ' gives an empty part. The date is written in the invariant culture.
+            Return "{0}-{1}-{2:d}-{3}-{4}-{5}".ToFormatInvariant(_OpCom.IdentifiantTiersFormatted, _Client.IdentifiantTiersFormatted, _DateMouvement, _TypeMouvement, CentreRassemblementFormatted, BovinFormatted)
         End Get
     End Property
 

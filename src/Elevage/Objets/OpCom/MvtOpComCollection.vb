@@ -90,15 +90,16 @@ Public NotInheritable Class MvtOpComCollection
                 End If
 
 
-                ' Only OpComImportException is caught here. Any other exception ends the whole
-                ' load and leaves this file in status EnCours and still selected.
+                ' A malformed line (a non-numeric day, a short identifier, a wrong field count) or
+                ' an empty file marks only this file EnErreur, like a day outside its week.
                 Try
                     file.SetStatut(StatutFichierOpCom.EnCours)
                     ' A file's records are added only after the whole file has been parsed, so a
                     ' file that fails adds none of its lines.
                     col.Add(MvtOpComCollection.Load(file, decalage))
                     file.SetStatut(StatutFichierOpCom.Traite)
-                Catch ex As OpComImportException
+                Catch ex As Exception When TypeOf ex Is OpComImportException OrElse TypeOf ex Is InvalidCastException OrElse
+                                           TypeOf ex Is ArgumentException OrElse TypeOf ex Is InvalidOperationException
                     file.SetStatut(StatutFichierOpCom.EnErreur)
                 End Try
                 ' Cleared after success and after an import error alike, so a second run skips
@@ -112,7 +113,8 @@ Public NotInheritable Class MvtOpComCollection
     End Function
 
     ''' <summary>
-    ''' Every line, including the first, is parsed as a movement. An empty file makes First() throw.
+    ''' Every line, including the first, is parsed as a movement; blank lines are skipped. An empty
+    ''' file makes First() throw.
     ''' </summary>
     Private Shared Function LoadCsv(ByVal opFile As FichierOpCom, ByVal decalage As Integer) As MvtOpComCollection
         If opFile Is Nothing Then Throw New ArgumentNullException("opFile")
@@ -132,6 +134,7 @@ Public NotInheritable Class MvtOpComCollection
             Next
 
             For Each line As String In lines
+                If String.IsNullOrWhiteSpace(line) Then Continue For
 
                 Dim fields = line.Split(";"c)
 
@@ -146,8 +149,7 @@ Public NotInheritable Class MvtOpComCollection
                 ' Spaces are removed so the fixed Substring offsets below apply to the compact
                 ' identifier.
                 Dim idElevageSource As String = sourceRow("Column_1").ToString().Trim().Replace(" ", "")
-                ' A non-numeric day makes CInt throw. That exception is not an
-                ' OpComImportException.
+                ' A non-numeric day makes CInt throw InvalidCastException.
                 Dim jourMouvement As Integer = CInt(sourceRow("Column_2").ToString().Trim())
                 Dim idElevageDestination As String = sourceRow("Column_3").ToString().Trim().Replace(" ", "")
                 Dim codeMotif As String = sourceRow("Column_4").ToString().Trim()

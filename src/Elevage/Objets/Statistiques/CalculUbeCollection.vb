@@ -137,12 +137,12 @@ Public NotInheritable Class CalculUbeCollection
                               New SqlParameter("@NumCheptel", numeroCheptel.Numero))
         ' Nothing from the data worker gives a Nothing collection, not an empty one. Callers must
         ' check for it.
+        BaseDataEntityCollection(Of CalculUbe).DisconnectDataProcessingEvents(col, dtw, handler)
         If (dt Is Nothing) Then
             col = Nothing
         Else
             col.Fill(True, dt)
         End If
-        BaseDataEntityCollection(Of CalculUbe).DisconnectDataProcessingEvents(col, dtw, handler)
 
         Return col
 
@@ -170,12 +170,12 @@ Public NotInheritable Class CalculUbeCollection
                               "stats.sp_getcol_CALCUL_UBE",
                               New SqlParameter("@CdAnnee", an.Notation2Chiffres),
                               New SqlParameter("@Departement", strDept))
+        BaseDataEntityCollection(Of CalculUbe).DisconnectDataProcessingEvents(col, dtw, handler)
         If (dt Is Nothing) Then
             col = Nothing
         Else
             col.Fill(True, dt)
         End If
-        BaseDataEntityCollection(Of CalculUbe).DisconnectDataProcessingEvents(col, dtw, handler)
 
         Return col
 

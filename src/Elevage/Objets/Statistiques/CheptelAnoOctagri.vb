@@ -123,10 +123,10 @@ Public Class CheptelAnoOctagri
                         _EstVolailles = True
                 End Select
             End If
-            _Categorie = chept.CategorieCheptelBovin
-            _NomEleveur = chept.Denomination
-            _CommuneEleveur = chept.CommuneTiers
         Next prof
+        _Categorie = chept.CategorieCheptelBovin
+        _NomEleveur = chept.Denomination
+        _CommuneEleveur = chept.CommuneTiers
     End Sub
 
 #Region " Sérialisation "
@@ -160,6 +160,8 @@ Public Class CheptelAnoOctagri
         writer.Write(_EstPorcins)
         writer.Write(_EstVolailles)
         writer.WriteOptimized(_Categorie)
+        writer.WriteOptimized(_NomEleveur)
+        writer.WriteOptimized(_CommuneEleveur)
 
     End Sub
 
@@ -187,6 +189,8 @@ Public Class CheptelAnoOctagri
             _EstPorcins = .ReadBoolean()
             _EstVolailles = .ReadBoolean()
             _Categorie = .ReadOptimizedString()
+            _NomEleveur = .ReadOptimizedString()
+            _CommuneEleveur = .ReadOptimizedString()
         End With
 
     End Sub

@@ -165,7 +165,11 @@ Namespace Elevage.Objets.Statistiques
 
         Public ReadOnly Property IdentifiantTiers() As String Implements ITiersInformation.IdentifiantTiers
             Get
-                Return _NumeroCheptel.Numero
+                If _NumeroCheptel IsNot Nothing Then
+                    Return _NumeroCheptel.Numero
+                Else
+                    Return String.Empty
+                End If
             End Get
         End Property
 
