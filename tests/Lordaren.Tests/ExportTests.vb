@@ -59,6 +59,8 @@ Public Class ExportTests
         Assert.Equal("#,##0.00 $", sh.GetRow(1).GetCell(9).CellStyle.GetDataFormatString())
         Assert.Equal("Payée", Texte(sh, 2, 11))
         Assert.Equal("Chèque", Texte(sh, 2, 12))
+        Assert.Equal(New Date(2025, 3, 1), CDate(sh.GetRow(1).GetCell(12).DateCellValue))
+        Assert.Equal("dd/mm/yyyy", sh.GetRow(1).GetCell(12).CellStyle.GetDataFormatString())
         Assert.Equal("0000042", Texte(sh, 2, 14))
         Assert.Equal("Impayée", Texte(sh, 3, 11))
         Assert.Equal(BorderStyle.Thin, sh.GetRow(0).GetCell(0).CellStyle.BorderLeft)
@@ -100,8 +102,8 @@ Public Class ExportTests
         Assert.Equal(chept67.NumeroCheptel.Numero, Texte(sh, 2, 2))
         Assert.Equal("M. DUPONT", Texte(sh, 2, 3))
         Assert.Equal(120.0, sh.GetRow(1).GetCell(10).NumericCellValue)
-        Assert.Equal(0.0, sh.GetRow(1).GetCell(13).NumericCellValue)
-        Assert.Equal(120.0, sh.GetRow(1).GetCell(16).NumericCellValue)
+        Assert.Equal(120.0, sh.GetRow(1).GetCell(13).NumericCellValue)
+        Assert.Equal(0.0, sh.GetRow(1).GetCell(16).NumericCellValue)
         Assert.Equal("", Texte(sh, 2, 18))
         Assert.Equal(New Date(2025, 2, 15), CDate(sh.GetRow(1).GetCell(18).DateCellValue))
         Assert.Equal("dd/mm/yyyy", sh.GetRow(1).GetCell(18).CellStyle.GetDataFormatString())
@@ -109,7 +111,7 @@ Public Class ExportTests
         Assert.Equal("03 88 12 34 56", Texte(sh, 2, 21))
 
         sh = Ouvrir(Path.Combine(dossier.FullName, "Liste CVO ATM Ruminants 2025 - Département 68 - Version 2.xls")).GetSheet("Fichier Type")
-        Assert.Equal(60.0, sh.GetRow(1).GetCell(13).NumericCellValue)
+        Assert.Equal(60.0, sh.GetRow(1).GetCell(16).NumericCellValue)
         Assert.Equal("Ce cheptel n'est actuellement plus actif pour l'espèce bovine.", Texte(sh, 2, 18))
     End Sub
 

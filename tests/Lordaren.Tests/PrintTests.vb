@@ -38,6 +38,12 @@ Public Class PrintTests
 
     ''' <summary>Runs the print and gives the text of each page of the PDF file that the queue wrote.</summary>
     Friend Shared Function PagesImprimees(impression As Action) As List(Of String)
+        Dim texte As String = Outil("pdftotext", "-layout """ & FichierImprime(impression) & """ -")
+        Return texte.Split(ChrW(12)).Where(Function(p) p.Trim().Length > 0).ToList()
+    End Function
+
+    ''' <summary>Runs the print and gives the PDF file that the queue wrote.</summary>
+    Private Shared Function FichierImprime(impression As Action) As String
         Dim dossier As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), "PDF")
         Dim avant As New HashSet(Of String)(If(Directory.Exists(dossier), Directory.GetFiles(dossier), Array.Empty(Of String)()))
         impression()
@@ -54,8 +60,14 @@ Public Class PrintTests
             taille = New FileInfo(fichier).Length
             Threading.Thread.Sleep(300)
         End While
-        Dim texte As String = Outil("pdftotext", "-layout """ & fichier & """ -")
-        Return texte.Split(ChrW(12)).Where(Function(p) p.Trim().Length > 0).ToList()
+        Return fichier
+    End Function
+
+    ''' <summary>The words of one page of the PDF file, each with its box (xMin, yMin, xMax, yMax), in drawing order.</summary>
+    Private Shared Function Mots(fichier As String, page As Integer) As List(Of (Mot As String, Boite As Double()))
+        Dim pages As String() = Outil("pdftotext", "-bbox """ & fichier & """ -").Split("<page ")
+        Return Text.RegularExpressions.Regex.Matches(pages(page + 1), "<word xMin=""([\d.]+)"" yMin=""([\d.]+)"" xMax=""([\d.]+)"" yMax=""([\d.]+)"">([^<]*)</word>").
+            Select(Function(m) (Net.WebUtility.HtmlDecode(m.Groups(5).Value), Enumerable.Range(1, 4).Select(Function(i) Double.Parse(m.Groups(i).Value, Globalization.CultureInfo.InvariantCulture)).ToArray())).ToList()
     End Function
 
     Private Shared Function Outil(nom As String, args As String) As String
@@ -130,7 +142,8 @@ Public Class PrintTests
             ExportTests.InsererFacture(typCot, chept, i, 100D, If(i <= 15, "P", "I"))
         Next
 
-        Dim pages As List(Of String) = PagesImprimees(Sub() Call New ListeCotisation(typCot, FactureCollection.Load(typCot), "", 1).Print())
+        Dim fichier As String = FichierImprime(Sub() Call New ListeCotisation(typCot, FactureCollection.Load(typCot), "", 1).Print())
+        Dim pages As List(Of String) = Outil("pdftotext", "-layout """ & fichier & """ -").Split(ChrW(12)).Where(Function(p) p.Trim().Length > 0).ToList()
 
         Assert.Equal(2, pages.Count)
         Assert.Contains("Cotisation des tests", pages(0))
@@ -139,6 +152,19 @@ Public Class PrintTests
         Assert.DoesNotContain("TOTAL", pages(0))
         Assert.Contains("TOTAL", pages(1))
         Assert.Contains("Page 2 sur 2", pages(1))
+
+        ' The status stays left of the "Paye par" column's line, 50 units left of that cell's centre
+        ' and 75 units from the title number's centre.
+        Dim entete As List(Of (Mot As String, Boite As Double())) = Mots(fichier, 0)
+        Dim x As Func(Of String, Integer, Double) = Function(mot, i) entete.Last(Function(m) m.Mot = mot).Boite(i)
+        Dim centrePaye As Double = (x("Paye", 0) + x("par", 2)) / 2
+        Dim ligne As Double = centrePaye - ((x("N°", 0) + x("Titre", 2)) / 2 - centrePaye) * 50 / 75
+        Assert.True(x("Statut", 2) < ligne)
+        Assert.True(x("Impayée", 2) < ligne)
+        ' The recap's three rows follow each other at one row's height.
+        Dim recap As List(Of (Mot As String, Boite As Double())) = Mots(fichier, 1)
+        Dim y As Func(Of String, Double) = Function(mot) recap.Last(Function(m) m.Mot = mot).Boite(1)
+        Assert.Equal(y("Impayé") - y("Payé"), y("Total") - y("Impayé"), 1)
     End Sub
 
     <Fact>

@@ -178,7 +178,7 @@ Namespace Facturation.Editions.Etats
                                MyBase.TxtAlignMiddleCenter)
                     MyBase.DrawString("Statut",
                                fInfo, Drawing.Brushes.Black,
-                               New Drawing.RectangleF(e.MarginBounds.Width - 220.0F, _HEntetePage, 120.0F, _HLigne),
+                               New Drawing.RectangleF(e.MarginBounds.Width - 220.0F, _HEntetePage, 60.0F, _HLigne),
                                MyBase.TxtAlignMiddleCenter)
                     MyBase.DrawString("Paye par",
                                fInfo, Drawing.Brushes.Black,
@@ -242,7 +242,7 @@ Namespace Facturation.Editions.Etats
                                    MyBase.TxtAlignMiddleRight)
                         MyBase.DrawString(f.LibelleStatutCourt,
                                    fInfo, Drawing.Brushes.Black,
-                                   New Drawing.RectangleF(e.MarginBounds.Width - 220.0F, yPos + 1, 120.0F, _HLigne - 1),
+                                   New Drawing.RectangleF(e.MarginBounds.Width - 220.0F, yPos + 1, 60.0F, _HLigne - 1),
                                    MyBase.TxtAlignMiddleCenter)
                         MyBase.DrawString(s,
                                    fSimple, Drawing.Brushes.Black,

@@ -140,6 +140,9 @@ Namespace Facturation.Process.Export
 
                     objWorkSheet.Cells(row, 11).Value2 = f.LibelleStatutCourt
                     objWorkSheet.Cells(row, 12).Value2 = f.LibelleModePaiement
+                    ' The title date, like the title number, is written only when a title is set.
+                    If f.DateTitre <> DateOnly.MinValue Then objWorkSheet.Cells(row, 13).Value2 = f.DateTitre
+                    objWorkSheet.Cells(row, 13).NumberFormat = "dd/mm/yyyy"
                     objWorkSheet.Cells(row, 14).Value2 = "'" & f.LibelleNumeroTitre
 
                 Next

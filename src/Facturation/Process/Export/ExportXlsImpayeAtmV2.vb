@@ -145,9 +145,9 @@ echec:
                             Dim totalSolde As New Montant
 
                             If fact.RestePayer > 0 Then
-                                totalPaye.Add(fact.Total)
-                            Else
                                 totalSolde.Add(fact.Total)
+                            Else
+                                totalPaye.Add(fact.Total)
                             End If
 
                             Dim ch As Elevage.Objets.Arsoe.Cheptel = CType(fact.Tiers, Elevage.Objets.Arsoe.Cheptel)

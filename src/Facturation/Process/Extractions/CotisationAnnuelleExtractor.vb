@@ -129,9 +129,6 @@ Namespace Facturation.Process.Extractions
       ' reads the fields.
       InitializeParametres(typCot, chept, allowDoublon, dept, nbMaxElev, adhHcp, adhCpl, adhCpv, adhCplv)
 
-      ParentCursorSetHourglass()
-      ParentStatusSetInfo(FormIcons.Import, "Recherche et extraction de nouvelles cotisations ...")
-
       ' The public overloads set the mode before calling. A NonDefini mode means this method was
       ' reached without them.
       If _Mode = ModeTraitement.NonDefini Then
@@ -205,6 +202,9 @@ Namespace Facturation.Process.Extractions
         UserMessage.MessageInformation("Traitement annul�", "Le traitement d'extraction a �t� annul�.")
         Return Nothing
       End If
+
+      ParentCursorSetHourglass()
+      ParentStatusSetInfo(FormIcons.Import, "Recherche et extraction de nouvelles cotisations ...")
 
       'identification du type de calcul � r�aliser
       Dim msgtypCalcul As String
@@ -315,10 +315,11 @@ Namespace Facturation.Process.Extractions
       extractCollect = CotisationAnnuelleCollection.LoadBovin(_TypeCotisation, filtreCheptel, _AllowDoublon, _AnneeReference,
                                                                _AdhHcp, _AdhCpl, _AdhCpv, _AdhCplv, AddressOf HandleBaseFormEvents)
 
-      ' Only a warning. With an empty collection, the loop below does nothing and no save happens.
+      ' Only a warning: an empty result is returned, with no error and nothing saved.
       If extractCollect Is Nothing OrElse extractCollect.Count = 0 Then
         UserMessage.MessageWarning("Aucune �dition trouv�e !", "Aucune �dition de livre des bovins n'a pu �tre trouv�e pour la campagne {0} !", _AnneeReference.Notation4Chiffres)
         resExtract.Cotisations = CotisationCollection.NewInstance()
+        Return resExtract
       End If
 
       'Lancement d'une boucle pour cr�er les cotisations d�crites dans la collection
@@ -529,6 +530,7 @@ ErrorEnd:
       If extractCollect Is Nothing OrElse extractCollect.Count = 0 Then
         UserMessage.MessageWarning("Aucun suivi qualit� trouv�e !", "Aucun calcul de suivi qualit� non trait� n'a �t� trouv� pour l'ann�e civile {0} dans le cadre cette cotisation !", _AnneeReference.Notation4Chiffres)
         resExtract.Cotisations = CotisationCollection.NewInstance()
+        Return resExtract
       End If
 
       nbCotis = 0
@@ -869,6 +871,7 @@ ErrorEnd2:
       If extractCollect Is Nothing OrElse extractCollect.Count = 0 Then
         UserMessage.MessageWarning("Aucune cheptel trouv� !", "Aucun cheptel actif n'a pu �tre trouv� � la date du {0} !", _TypeCotisation.DateRechercheActifOC.ToShortDateString)
         resExtract.Cotisations = CotisationCollection.NewInstance()
+        Return resExtract
       End If
 
       'Lancement d'une boucle pour cr�er les cotisations d�crites dans la collection
@@ -1122,6 +1125,7 @@ ErrorEnd3:
       If extractCollect Is Nothing OrElse extractCollect.Count = 0 Then
         UserMessage.MessageWarning("Aucune cheptel trouv� !", "Aucune donn�e de mise en place n'a pu �tre trouv� pour la p�riode du {0} au {1} !", _TypeCotisation.Campagne.PremierJour, _TypeCotisation.Campagne.DernierJour)
         resExtract.Cotisations = CotisationCollection.NewInstance()
+        Return resExtract
       End If
 
       'Lancement d'une boucle pour cr�er les cotisations d�crites dans la collection
