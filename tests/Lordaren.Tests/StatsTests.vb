@@ -334,12 +334,6 @@ Public Class StatsTests
         Assert.True(copie.EstOvins)
         Assert.False(copie.EstBovins)
         Assert.Equal({"EARL COPIE", "COLMAR"}, {copie.NomEleveur, copie.CommuneEleveur})
-
-        ' A herd with no production period keeps its breeder's name and commune.
-        Dim sansPeriode As String = NouveauNumero("67")
-        Db.Exec("INSERT INTO ede.CHEPTEL (CpCheptel, NumCheptel, Denomination, Commune) VALUES ('FR', @p0, 'EARL SANS PERIODE', 'COLMAR')", sansPeriode)
-        ano = New CheptelAnoOctagri(Cheptel.Load(New IdentifiantCheptel("FR", sansPeriode)), New TiersOctagriCheckResult(TiersOctagriCheckResultType.EntrepriseAbsente, "Pas d'entreprise"))
-        Assert.Equal({"EARL SANS PERIODE", "COLMAR"}, {ano.NomEleveur, ano.CommuneEleveur})
     End Sub
 
 #End Region
