@@ -38,7 +38,12 @@ Public Class PrintTests
 
     ''' <summary>Runs the print and gives the text of each page of the PDF file that the queue wrote.</summary>
     Friend Shared Function PagesImprimees(impression As Action) As List(Of String)
-        Dim texte As String = Outil("pdftotext", "-layout """ & FichierImprime(impression) & """ -")
+        Return Pages(FichierImprime(impression))
+    End Function
+
+    ''' <summary>The text of each page of the PDF file.</summary>
+    Private Shared Function Pages(fichier As String) As List(Of String)
+        Dim texte As String = Outil("pdftotext", "-layout """ & fichier & """ -")
         Return texte.Split(ChrW(12)).Where(Function(p) p.Trim().Length > 0).ToList()
     End Function
 
@@ -143,7 +148,7 @@ Public Class PrintTests
         Next
 
         Dim fichier As String = FichierImprime(Sub() Call New ListeCotisation(typCot, FactureCollection.Load(typCot), "", 1).Print())
-        Dim pages As List(Of String) = Outil("pdftotext", "-layout """ & fichier & """ -").Split(ChrW(12)).Where(Function(p) p.Trim().Length > 0).ToList()
+        Dim pages As List(Of String) = PrintTests.Pages(fichier)
 
         Assert.Equal(2, pages.Count)
         Assert.Contains("Cotisation des tests", pages(0))
