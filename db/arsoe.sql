@@ -1,4 +1,4 @@
--- Herds, animals, milk-recording sectors and the miscellaneous references (issue 4): the tables that
+-- Herds, animals, milk-recording sectors and the miscellaneous references: the tables that
 -- Lordaren.Elevage.Objets.Arsoe and .References read. Other areas insert test rows into them:
 --   ede.CHEPTEL (CpCheptel CHAR(2), NumCheptel CHAR(8), Denomination, DenominationCourte,
 --       Destinataire1, Destinataire2, ComplementAdresse, AdresseVoie, DistributionSpeciale,

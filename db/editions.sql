@@ -1,4 +1,4 @@
--- Edition history, its follow-ups and the edition templates (issue 10): the tables, view and
+-- Edition history, its follow-ups and the edition templates: the tables, view and
 -- procedures that Lordaren.Elevage.Editions reads and writes.
 --   ede.EDI_HISTO (IdEditHisto AUTO_INCREMENT, NumeroTiers, TypeTiers, CdEdition = template,
 --       TypeEdition = ModeEdition, ExtLinkID + ExtLinkType = linked object, CdAnnee CHAR(2), CdOrganisme).

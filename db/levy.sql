@@ -1,5 +1,5 @@
 -- Levies (cotisations): levy types with their service and articles, the levies of the herds and
--- their articles, automatic debit mandates, and what the yearly extraction reads (issue 12).
+-- their articles, automatic debit mandates, and what the yearly extraction reads.
 -- Procedure parameters are named p_<name of the code's @parameter> (the data worker adds the prefix).
 
 DROP TABLE IF EXISTS ede.COT_PRESTATION;

@@ -1,4 +1,4 @@
--- Printed lists, documents and exports (issues 11 and 13): cattle and sheep/goat tags, invoices,
+-- Printed lists, documents and exports: cattle and sheep/goat tags, invoices,
 -- ATM transfer batches, holders.
 
 DROP TABLE IF EXISTS ede.BOUC_BOVIN;

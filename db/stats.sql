@@ -1,4 +1,4 @@
--- Statistics (issue 8): herd headcounts by category, UBE calculations, Octagri anomalies (schema
+-- Statistics: herd headcounts by category, UBE calculations, Octagri anomalies (schema
 -- stats), and the Arsoe data they read (schema ede): bovine movements, the herds' Octagri
 -- enterprises; ear tags are those of ede.BOUC_BOVIN (db/print.sql). Other areas insert test rows into:
 --   ede.MVT_BOVIN (CpCheptel, NumCheptel, CpBovin, NumBovin, DtEntree DATE, CauseEntree CHAR(1),
