@@ -200,8 +200,7 @@ Namespace Elevage.Editions
          For Each suivi As EditHistoSuiviElevage In Suivis
             If suivi.DataState <> GallaTor.Objets.Core.DataState.Deleted Then
                suivi.CodeEditHisto = Id
-               Dim success As Boolean = suivi.SaveToDatabase()
-               If Not success Then
+               If Not suivi.SaveToDatabase() Then
                   Return False
                End If
             End If
@@ -468,9 +467,9 @@ Namespace Elevage.Editions
          Get
             ' The token returned by the lock must be handed back to UnlockDataStateValue. The view
             ' collection is built between the two calls.
-            Dim v As Guid = LockDateStateValue()
+            Dim dataStateLockId As Guid = LockDateStateValue()
             Dim editHistoViews As EditHistoViewElevageCollection = EditHistoViewElevageCollection.NewInstance(Me)
-            UnlockDataStateValue(v)
+            UnlockDataStateValue(dataStateLockId)
             Return editHistoViews
          End Get
       End Property
@@ -778,8 +777,8 @@ Namespace Elevage.Editions
       Private Shared Function InternalLoad(ByVal idModele As IdPublipostage, ByVal modeEdit As ModeEdition, ByVal handler As EventHandler(Of DataProcessingEventArgs)) As EditHistoElevageCollection
          ' Both values must be nonzero. Otherwise ArgumentException is thrown before any database
          ' access.
-         If idModele = 0 Then Throw New ArgumentException("Le mode d'édition doit être défini pour cette opération")
-         If modeEdit = 0 Then Throw New ArgumentException("Le mode d'édition doit être défini pour cette opération")
+         If idModele = IdPublipostage.Aucun Then Throw New ArgumentException("Le mode d'édition doit être défini pour cette opération")
+         If modeEdit = ModeEdition.NonDefini Then Throw New ArgumentException("Le mode d'édition doit être défini pour cette opération")
          Dim worker As NewLordarenDataWorker = NewEdeDataWorker.NewInstance()
          Dim tmpColl As EditHistoElevageCollection = NewInstance()
 
@@ -807,13 +806,13 @@ Namespace Elevage.Editions
          ' The cutoff is the current time minus nombreJours days. For example, 15 gives the moment
          ' 15 days before now, and a negative count moves the cutoff into the future. Items come
          ' from the view collection and are unwrapped to their EditHisto.
-         For Each editHisto As EditHistoViewElevage In EditHistoViewElevageCollection.LoadAttenteReponse(DateTime.Now.AddDays(nombreJours * -1), idEdition, an, Nothing, handler)
+         For Each view As EditHistoViewElevage In EditHistoViewElevageCollection.LoadAttenteReponse(DateTime.Now.AddDays(nombreJours * -1), idEdition, an, Nothing, handler)
             ' And binds tighter than Or, so the test is maxRecords = 0 Or (Count < maxRecords And
             ' maxRecords > 0). Zero means no limit and a negative value adds nothing. With
             ' maxRecords = 3, only the first 3 of, say, 10 views are kept, but the loop still
             ' walks all 10.
             If maxRecords = 0 Or tmpColl.Count < maxRecords And maxRecords > 0 Then
-               tmpColl.Add(editHisto.EditHisto)
+               tmpColl.Add(view.EditHisto)
             End If
          Next
          DisconnectDataProcessingEvents(tmpColl, worker, handler)

@@ -145,7 +145,7 @@ Namespace Elevage.Editions
         ''' comes back, 0 is returned, which cannot be told apart from a highest rank of 0.
         ''' </summary>
         Protected Overrides Function LoadRangMaximum() As Byte
-            Dim maxRang As Object = CType(NewEdeDataWorker.NewInstance, SqlServerWorker).ExecuteScalar(CommandType.StoredProcedure, "ede.sp_getmax_EDI_HISTO_SUIVI",
+            Dim maxRang As Object = NewEdeDataWorker.NewInstance.ExecuteScalar(CommandType.StoredProcedure, "ede.sp_getmax_EDI_HISTO_SUIVI",
                 {
                     New SqlParameter("@CdEditHisto", CodeEditHisto)
                 })
@@ -160,7 +160,7 @@ Namespace Elevage.Editions
         ''' Reads a single follow-up row, keyed by both the document code and the rank.
         ''' </summary>
         Private Shared Function ReadData(cdEditHisto As Integer, rang As Byte) As DataRow
-            Return CType(NewEdeDataWorker.NewInstance, SqlServerWorker).GetDataRow(CommandType.StoredProcedure, "ede.sp_get_EDI_HISTO_SUIVI",
+            Return NewEdeDataWorker.NewInstance.GetDataRow(CommandType.StoredProcedure, "ede.sp_get_EDI_HISTO_SUIVI",
                 {
                     New SqlParameter("@CdEditHisto", cdEditHisto),
                     New SqlParameter("@Rang", rang)

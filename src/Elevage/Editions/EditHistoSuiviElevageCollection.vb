@@ -137,7 +137,7 @@ Namespace Elevage.Editions
             ' disconnected afterwards so the worker holds no reference to the handler.
             ConnectDataProcessingEvents(tmp, edeWorker, handler)
 
-            Dim suivisTable As DataTable = CType(edeWorker, SqlServerWorker).GetDataTable(handler, CommandType.StoredProcedure, "ede.sp_getcol_EDI_HISTO_SUIVI",
+            Dim suivisTable As DataTable = edeWorker.GetDataTable(handler, CommandType.StoredProcedure, "ede.sp_getcol_EDI_HISTO_SUIVI",
                 {
                     New SqlParameter("@CdEditHisto", cdEditHisto)
                 })

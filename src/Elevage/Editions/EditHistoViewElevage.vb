@@ -24,7 +24,7 @@ Namespace Elevage.Editions
         ''' </summary>
         Public Sub New(editHisto As EditHistoElevage, rang As Byte)
             ' Appel du constructeur de la superclasse
-            MyBase.New(CType(editHisto, GallaTor.Objets.Editions.SqlServer.SqlServerBaseEditHisto), rang)
+            MyBase.New(editHisto, rang)
         End Sub
 
         ''' <summary>
@@ -280,7 +280,7 @@ Namespace Elevage.Editions
         ''' This view is keyed by IdEditHisto, whereas follow-ups are read by CdEditHisto.
         ''' </summary>
         Private Shared Function ReadData(idEditHisto As Integer, rang As Byte) As DataRow
-            Return CType(NewEdeDataWorker.NewInstance, SqlServerWorker).GetDataRow(CommandType.StoredProcedure, "ede.sp_get_V_EDI_HISTO",
+            Return NewEdeDataWorker.NewInstance.GetDataRow(CommandType.StoredProcedure, "ede.sp_get_V_EDI_HISTO",
                 {
                     New SqlParameter("@IdEditHisto", idEditHisto),
                     New SqlParameter("@Rang", rang)

@@ -251,24 +251,24 @@ Namespace Elevage.Editions
                     ' history loads as Nothing is skipped without a Fill call.
                     Dim ehe As EditHistoElevage = EditHistoElevage.Load(CType(row("IdEditHisto"), Integer))
                     If ehe IsNot Nothing Then
-                        Dim ehvc As New EditHistoViewElevage(ehe, CType(row("Rang"), Byte))
+                        Dim ehv As New EditHistoViewElevage(ehe, CType(row("Rang"), Byte))
                         ' Only departments 67 and 68 filter rows, keeping holders whose identifier
                         ' starts with the same two digits. Any other value keeps every row. A
                         ' filtered-out row goes to Continue For and so skips i += 1.
-                        If dept = 67 Then
-                            If ehvc.IdentifiantTiers.StartsWith("67") Then
-                                newEHVC.Fill(False, ehvc, i, dtResult.Rows.Count, guidLot)
+                        If dept = Departement.BasRhin Then
+                            If ehv.IdentifiantTiers.StartsWith("67") Then
+                                newEHVC.Fill(False, ehv, i, dtResult.Rows.Count, guidLot)
                             Else
                                 Continue For
                             End If
-                        ElseIf dept = 68 Then
-                            If ehvc.IdentifiantTiers.StartsWith("68") Then
-                                newEHVC.Fill(False, ehvc, i, dtResult.Rows.Count, guidLot)
+                        ElseIf dept = Departement.HautRhin Then
+                            If ehv.IdentifiantTiers.StartsWith("68") Then
+                                newEHVC.Fill(False, ehv, i, dtResult.Rows.Count, guidLot)
                             Else
                                 Continue For
                             End If
                         Else
-                            newEHVC.Fill(False, ehvc, i, dtResult.Rows.Count, guidLot)
+                            newEHVC.Fill(False, ehv, i, dtResult.Rows.Count, guidLot)
                         End If
                     End If
                     ' i advances for kept rows and for rows whose history loaded as Nothing, but

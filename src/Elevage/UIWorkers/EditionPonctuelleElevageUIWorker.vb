@@ -92,8 +92,8 @@ Namespace Elevage.UIWorkers
                 ''' </summary>
                 Public Overloads Sub Ajouter(ByVal entity As Tiers) Implements IEditionPonctuelleUIWorker.Ajouter
                         If (entity IsNot Nothing) Then
-                                Dim x As Cheptel = Cheptel.Load(New IdentifiantCheptel(entity.NumeroTiers))
-                                If (x IsNot Nothing) Then CType(MyBase.InternalPublipostage, IEditionPonctuelle(Of Cheptel)).AjouterElement(x)
+                                Dim chept As Cheptel = Cheptel.Load(New IdentifiantCheptel(entity.NumeroTiers))
+                                If (chept IsNot Nothing) Then CType(MyBase.InternalPublipostage, IEditionPonctuelle(Of Cheptel)).AjouterElement(chept)
                         End If
                 End Sub
 
@@ -104,8 +104,8 @@ Namespace Elevage.UIWorkers
                 ''' </summary>
                 Public Overloads Sub Supprimer(ByVal entity As Tiers) Implements IEditionPonctuelleUIWorker.Supprimer
                         If (entity IsNot Nothing) Then
-                                Dim x = DirectCast(entity, Cheptel)
-                                CType(MyBase.InternalPublipostage, IEditionPonctuelle(Of Cheptel)).SupprimerElement(x)
+                                Dim chept = DirectCast(entity, Cheptel)
+                                CType(MyBase.InternalPublipostage, IEditionPonctuelle(Of Cheptel)).SupprimerElement(chept)
                         End If
                 End Sub
 

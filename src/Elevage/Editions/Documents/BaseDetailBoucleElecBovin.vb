@@ -102,9 +102,8 @@ Namespace Elevage.Editions.Documents
 						frag = New SerieN10() With {.Debut = b.Bovin, .Fin = b.Bovin, .TypeElectronique = b.TypeElectronique, .DateCommande = b.DateCommande, .Nombre = 0}
 					End If
 					' A gap in the number sequence starts a new series. An equal number does not,
-					' so a duplicate stays in the current series and is counted again. Both sides
-					' are widened to Long before the +1.
-					If frag.Fin.NumeroNational <> b.Bovin.NumeroNational AndAlso CType(frag.Fin.NumeroNational, Long) + 1 <> CType(b.Bovin.NumeroNational, Long) Then
+					' so a duplicate stays in the current series and is counted again.
+					If frag.Fin.NumeroNational <> b.Bovin.NumeroNational AndAlso frag.Fin.NumeroNational + 1 <> b.Bovin.NumeroNational Then
 						newFrag = True
 					End If
 					If frag.TypeElectronique <> b.TypeElectronique Then
@@ -154,7 +153,7 @@ Namespace Elevage.Editions.Documents
 			Next
 			' Two R2 Elec tags go on each table row. For example, 5 tags need 3 rows: 5 / 2 = 2.5,
 			' rounded up to 3.
-			Dim pageCount As Integer = Math.Ceiling(tabR2.Count() / 2)
+			Dim nbLignesR2 As Integer = Math.Ceiling(tabR2.Count() / 2)
 
 			' Notification de réduction du nombe de boucles
 			Dim reducR2 As String = String.Empty
@@ -200,9 +199,9 @@ Namespace Elevage.Editions.Documents
 			End If
 
 			' Pour R2 ELEC
-			If pageCount > 1 Then
+			If nbLignesR2 > 1 Then
 				' écrire plusieurs lignes dans le tableau.
-				doc.TableauAjouterLignesDessous("TabR2Elec", 2, pageCount - 1)
+				doc.TableauAjouterLignesDessous("TabR2Elec", 2, nbLignesR2 - 1)
 			End If
 
 			For idx As Integer = 0 To tabN10.Count() - 1 Step 1
@@ -216,12 +215,12 @@ Namespace Elevage.Editions.Documents
 
 			Dim idx1 As Integer = 0
 			Dim idx2 As Integer = 0
-			For Each boub As BoucleR2Elec In tabR2
+			For Each boucle As BoucleR2Elec In tabR2
 				' Deux colonnes.
-				doc.TableauSetValeurCellule("TabR2Elec", 2 + idx1, 1 + idx2, boub.Numero.IdentifiantBovinFormatted)
-				doc.TableauSetValeurCellule("TabR2Elec", 2 + idx1, 2 + idx2, boub.TypeElectronique)
+				doc.TableauSetValeurCellule("TabR2Elec", 2 + idx1, 1 + idx2, boucle.Numero.IdentifiantBovinFormatted)
+				doc.TableauSetValeurCellule("TabR2Elec", 2 + idx1, 2 + idx2, boucle.TypeElectronique)
 				' Date commande
-				doc.TableauSetValeurCellule("TabR2Elec", 2 + idx1, 3 + idx2, boub.DateCommande.ToShortDateString())
+				doc.TableauSetValeurCellule("TabR2Elec", 2 + idx1, 3 + idx2, boucle.DateCommande.ToShortDateString())
 
 				' The left tag uses columns 1 to 3 and the right tag uses columns 5 to 7. Column 4
 				' is never written. The row only advances after the right-hand tag.

@@ -141,7 +141,7 @@ Namespace Elevage.Editions.Etats
 			Dim gLeft As Single = (e.MarginBounds.Width - (Me._LColonne * Me._MaxColonneParPage)) / 2
 			Dim yDeb As Single
 			Dim xDeb As Single
-			Dim hLig As Int32
+			Dim iLigne As Int32
 
 			' Boucle sur les colonnes.
 			Dim iColonne As Int32 = 1
@@ -149,7 +149,7 @@ Namespace Elevage.Editions.Etats
 			' across pages, so each page resumes at the first tag not yet printed.
 			While iColonne <= Me._MaxColonneParPage And Me._Reperes.Count > Me._NbTraite
 				' Init
-				hLig = 1
+				iLigne = 1
 				xDeb = gLeft + ((iColonne - 1) * Me._LColonne)
 				yDeb = hBas + _HEntetePage
 
@@ -159,12 +159,12 @@ Namespace Elevage.Editions.Etats
 				End If
 
 				' Boucle sur les lignes.
-				While hLig <= _MaxLigneParPage And Me._Reperes.Count > Me._NbTraite
+				While iLigne <= _MaxLigneParPage And Me._Reperes.Count > Me._NbTraite
 					Dim bRepere As BoucleOvinCaprin = Me._Reperes(Me._NbTraite)
 
 					' Each row is 27 high, starting under the 30-high header. The 10 × 10 check
 					' box is centered on the row at yDeb + 13.5.
-					yDeb = hBas + _HEntetePage + ((hLig - 1) * _HLigne)
+					yDeb = hBas + _HEntetePage + ((iLigne - 1) * _HLigne)
 
 					' La case à cocher
 					MyBase.DrawRectangle(Pens.Black, xDeb + 10, yDeb + 13.5F - 5, 10, 10)
@@ -187,7 +187,7 @@ Namespace Elevage.Editions.Etats
 						End Select
 					End Using
 
-					hLig += 1
+					iLigne += 1
 					Me._NbTraite += 1
 				End While
 

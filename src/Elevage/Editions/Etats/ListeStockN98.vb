@@ -87,7 +87,7 @@ Namespace Elevage.Editions.Etats
 
 		Protected Overrides Function InternalCalculNombrePages(e As EtatPrintPageEventArgs) As Int32
 			' 56 is 28 rows × 2 tables per page. For example, 60 tags give 2 pages, 56 give 1.
-			Return (Me._ListeBoucles.Count - 1) \ 56 + 1
+			Return (Me._ListeBoucles.Count - 1) \ (_IMaxLigneParPage * _IMaxColonneParPage) + 1
 		End Function
 
 		Protected Overrides Sub OnDocumentBeginPrint(e As PrintEventArgs)

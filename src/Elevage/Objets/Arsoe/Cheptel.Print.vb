@@ -12,8 +12,8 @@ Namespace Elevage.Objets.Arsoe
         ''' <summary>The herd's current sheep/goat indicatif, or Nothing.</summary>
         Public ReadOnly Property IndicatifOvinCaprinActif As IndicatifOvinCaprin
             Get
-                Dim num As Object = NewEdeDataWorker.NewInstance().ExecuteScalar(CommandType.StoredProcedure, "ede.sp_get_CHEPTEL_INDICATIF_OC_Actif", Me.ParametresCheptel())
-                Return If(num Is Nothing OrElse IsDBNull(num), Nothing, New IndicatifOvinCaprin(num.ToString()))
+                Dim numIndicatif As Object = NewEdeDataWorker.NewInstance().ExecuteScalar(CommandType.StoredProcedure, "ede.sp_get_CHEPTEL_INDICATIF_OC_Actif", Me.ParametresCheptel())
+                Return If(numIndicatif Is Nothing OrElse IsDBNull(numIndicatif), Nothing, New IndicatifOvinCaprin(numIndicatif.ToString()))
             End Get
         End Property
 

@@ -259,9 +259,9 @@ Namespace Elevage.Objets.ControlePerfLait
         ' first read after loading looks up the sector's AgentZoneCL. A zone whose IdZoneCL is 0
         ' counts as unresolved and triggers another lookup.
         If (Me._Zone Is Nothing) OrElse (Me._Zone.IdZoneCL = 0) Then
-          Dim zoneCL As AgentZoneCL = AgentZoneCL.Load(Me.NumeroSecteur)
+          Dim agentZone As AgentZoneCL = AgentZoneCL.Load(Me.NumeroSecteur)
           ' When the sector has no zone link, ZoneCL.EmptyZone is used instead of Nothing.
-          Me._Zone = If(zoneCL Is Nothing, ControlePerfLait.ZoneCL.EmptyZone, zoneCL.Zone)
+          Me._Zone = If(agentZone Is Nothing, ZoneCL.EmptyZone, agentZone.Zone)
         End If
         Return Me._Zone
       End Get

@@ -887,13 +887,13 @@ Namespace Elevage.Objets.ControlePerfLait
                 ' time accrues whatever the data.
                 For numMois = 1 To 12
                     Dim mois As New Mois(_Annee.AnneeNumber, numMois)
-                    Dim _TpsTravailJour As Integer = 0 'Heure décimales d'une journée de travail
+                    Dim _TpsTravailJour As Integer = 0 'Minutes d'une journée de travail
                     ' The reference day length and the activity rate are read as of the first day
                     ' of each month. A change in the middle of a month only takes effect from the
                     ' next month.
                     Dim _RefTpsTravailJour As RefTpsTravailJour = RefTpsTravailJour.Load(mois.PremierJour)
                     ' The reference day length is stored in seconds and divided by 60, so
-                    ' _TpsTravailJour holds minutes despite its comment. CInt rounds half to even,
+                    ' _TpsTravailJour holds minutes. CInt rounds half to even,
                     ' so 25230 s gives 420.5, which becomes 420. With no reference it stays 0,
                     ' theoretical time is 0 and the whole recorded duration becomes balance.
                     If _RefTpsTravailJour IsNot Nothing Then _
@@ -911,7 +911,7 @@ Namespace Elevage.Objets.ControlePerfLait
                         ' Theoretical time for the month is working days × daily minutes ×
                         ' activity rate, truncated to Integer by CInt. Example: 20 days × 420 (a 7
                         ' h day) × 0.8 gives 6720.
-                        Dim _SoldeActivite As New DureeActiviteCL(CInt(nbJoursQuotidiens * _TpsTravailJour * _TauxActiviteAgent))
+                        Dim dureeTheorique As New DureeActiviteCL(CInt(nbJoursQuotidiens * _TpsTravailJour * _TauxActiviteAgent))
                         ' MoisCourantSansRecul months are always left out whatever the option.
                         ' MoisCourant months are left out only when _SansMoisCourant is set.
                         If mois.Situation <> SituationTemporelle.MoisCourantSansRecul Then
@@ -934,12 +934,12 @@ Namespace Elevage.Objets.ControlePerfLait
                                 End If
                                 Dim soldeMois As DureeActiviteCL
                                 If dureeMois IsNot Nothing Then
-                                    soldeMois = dureeMois - _SoldeActivite
+                                    soldeMois = dureeMois - dureeTheorique
                                 Else
                                     ' A month with no recorded activity still gets a balance equal
                                     ' to minus its theoretical time, so the cumulative balance
                                     ' falls for idle months.
-                                    soldeMois = New DureeActiviteCL(0) - _SoldeActivite
+                                    soldeMois = New DureeActiviteCL(0) - dureeTheorique
                                 End If
                                 _BilansSolde.Add(mois.NumeroMois, soldeMois)
                                 cumulSoldeTotal += soldeMois

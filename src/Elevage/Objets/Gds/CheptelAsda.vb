@@ -334,7 +334,7 @@ Namespace Elevage.Objets.Gds
         Public ReadOnly Property EstActif As Boolean
             Get
                 Return _DtFin = Nothing
-            end get
+            End Get
         End Property
         
 #End Region

@@ -164,7 +164,7 @@ Namespace Elevage.Objets.GestionCheptel
                 ' handler receives only this load's events.
                 ConnectDataProcessingEvents(col, db, handler)
 
-                dt = CType(db, SqlServerWorker).GetDataTable(handler,
+                dt = db.GetDataTable(handler,
                                                              CommandType.StoredProcedure, "ede.sp_getcol_CHEP_COMPLEMENTS_Cheptel",
                                                              New SqlParameter("@Cheptel", numeroCheptel.Numero))
 
@@ -197,7 +197,7 @@ Namespace Elevage.Objets.GestionCheptel
 
             ConnectDataProcessingEvents(col, db, handler)
 
-            dt = CType(db, SqlServerWorker).GetDataTable(handler,
+            dt = db.GetDataTable(handler,
                                                          CommandType.StoredProcedure, "ede.sp_getcol_CHEP_COMPLEMENTS",
                                                          New SqlParameter("@OnlyActif", bOnlyActif))
 
@@ -229,7 +229,7 @@ Namespace Elevage.Objets.GestionCheptel
 
             ConnectDataProcessingEvents(col, db, handler)
 
-            dt = CType(db, SqlServerWorker).GetDataTable(handler,
+            dt = db.GetDataTable(handler,
                                                          CommandType.StoredProcedure, "ede.sp_getcol_CHEP_COMPLEMENTS_OrgaTypeDt",
                                                          New SqlParameter("@CdOrganisme", typCompl.CodeOrganisme),
                                                          New SqlParameter("@CdTypeComplement", typCompl.IdTypeComplement),

@@ -480,7 +480,7 @@ Namespace Elevage.Objets.GestionCheptel
         Private Shared Function ReadData(ByVal idCompl As Integer) As DataRow
 
             ' Load treats a Nothing result as "no record for this key".
-            Return CType(NewEdeDataWorker.NewInstance, SqlServerWorker).GetDataRow(CommandType.StoredProcedure, "ede.sp_get_CHEP_COMPLEMENTS_Id",
+            Return NewEdeDataWorker.NewInstance.GetDataRow(CommandType.StoredProcedure, "ede.sp_get_CHEP_COMPLEMENTS_Id",
                                                 New SqlParameter("@IdComplement", idCompl))
 
         End Function
@@ -539,7 +539,7 @@ Namespace Elevage.Objets.GestionCheptel
             If dt = Nothing Then Throw New ArgumentNullException("dt")
 
             ' Lecture de la DataRow.
-            dRow = CType(NewEdeDataWorker.NewInstance, SqlServerWorker).GetDataRow(CommandType.StoredProcedure, "ede.sp_get_CHEP_COMPLEMENTS_CheptelOrgaTypeDt",
+            dRow = NewEdeDataWorker.NewInstance.GetDataRow(CommandType.StoredProcedure, "ede.sp_get_CHEP_COMPLEMENTS_CheptelOrgaTypeDt",
                                                 New SqlParameter("@Cheptel", numeroCheptel.Numero),
                                                 New SqlParameter("@CdOrganisme", typeCompl.CodeOrganisme),
                                                 New SqlParameter("@CdTypeComplement", typeCompl.IdTypeComplement),
@@ -581,7 +581,7 @@ Namespace Elevage.Objets.GestionCheptel
             If dt = Nothing Then Throw New ArgumentNullException("dt")
 
             ' Lecture de la DataRow.
-            compteur = CType(NewEdeDataWorker.NewInstance, SqlServerWorker).ExecuteScalar(CommandType.StoredProcedure, "ede.sp_getCount_CHEP_COMPLEMENTS_CheptelOrgaTypeDt",
+            compteur = NewEdeDataWorker.NewInstance.ExecuteScalar(CommandType.StoredProcedure, "ede.sp_getCount_CHEP_COMPLEMENTS_CheptelOrgaTypeDt",
                                                 New SqlParameter("@Cheptel", numeroCheptel.Numero),
                                                 New SqlParameter("@CdOrganisme", typeCompl.CodeOrganisme),
                                                 New SqlParameter("@CdTypeComplement", typeCompl.IdTypeComplement),
@@ -654,7 +654,7 @@ Namespace Elevage.Objets.GestionCheptel
 
             ' Any positive count means the period overlaps another one for the same herd,
             ' organisme and type.
-            Return (CInt(CType(dWork, SqlServerWorker).ExecuteScalar(CommandType.StoredProcedure, "ede.sp_getchevauchement_CHEP_COMPLEMENTS",
+            Return (CInt(dWork.ExecuteScalar(CommandType.StoredProcedure, "ede.sp_getchevauchement_CHEP_COMPLEMENTS",
                                                              paramPK,
                                                              paramCheptel,
                                                              paramOrga,

@@ -139,9 +139,7 @@ Public NotInheritable Class MvtOpComCollection
                 Dim fields = line.Split(";"c)
 
                 Dim currentRow As DataRow = dt.Rows.Add()
-                Dim rowValues = (From field In fields
-                    Select field).ToArray()
-                currentRow.ItemArray = rowValues
+                currentRow.ItemArray = fields
             Next
 
             For Each sourceRow As DataRow In dt.Rows
@@ -172,14 +170,14 @@ Public NotInheritable Class MvtOpComCollection
                 ' Holding identifiers need at least 10 characters and are split 2 + 8, so
                 ' "AB12345678" gives ("AB", "12345678"). The animal identifier keeps everything
                 ' after its first 2 characters.
-                Dim o As New MvtOpCom(
+                Dim mouvement As New MvtOpCom(
                     New IdentifiantCheptel(idElevageSource.Substring(0, 2), idElevageSource.Substring(2, 8)),
                     New IdentifiantCheptel(idElevageDestination.Substring(0, 2), idElevageDestination.Substring(2, 8)),
                     codeMotif, dateMouvement, opFile.TypeMouvement,
                     New IdentifiantBovin(idAnimal.Substring(0, 2), idAnimal.Substring(2)),
                     New IdentifiantCheptel(idMere.Substring(0, 2), idMere.Substring(2, 8))
                     )
-                col.Add(o)
+                col.Add(mouvement)
 
             Next
 

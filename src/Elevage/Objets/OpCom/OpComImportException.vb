@@ -1,7 +1,7 @@
 Namespace Elevage.Objets.OpCom
 ''' <summary>
-''' Thrown when a movement's day does not fall within its file's week. InnerLoad catches only this
-''' type to mark a file EnErreur.
+''' Thrown when a movement's day does not fall within its file's week. InnerLoad catches it, with
+''' the exceptions of a malformed line, to mark a file EnErreur.
 ''' </summary>
 <Serializable()> _
 Public Class OpComImportException

@@ -61,8 +61,8 @@ Namespace Elevage.Objets.References
 #Region " LOAD METHODS "
 
         ' ===================================================================================================
-        ' TYPE:			Collection de Ã©lÃ©ments
-        ' OBJET:		Fonction gÃ©rant le chargement d'une collection de Ã©lÃ©ments
+        ' TYPE:			Collection de éléments
+        ' OBJET:		Fonction gérant le chargement d'une collection de éléments
         ' MODIFS:		Date - Nom - Description				
         ' ===================================================================================================
         Public Overloads Shared Function Load() As CategorieEffectifCollection
@@ -76,8 +76,8 @@ Namespace Elevage.Objets.References
         End Function
 
         ' ===================================================================================================
-        ' TYPE:			Collection de Ã©lÃ©ments
-        ' OBJET:		Fonction gÃ©rant le chargement d'une liste de catÃ©gories pour un mode d'extraction donnÃ©
+        ' TYPE:			Collection de éléments
+        ' OBJET:		Fonction gérant le chargement d'une liste de catégories pour un mode d'extraction donné
         ' MODIFS:		Date - Nom - Description				
         ' ===================================================================================================
         Public Overloads Shared Function Load(ByVal mode As ModeExtractionEffectif) As CategorieEffectifCollection
@@ -99,10 +99,10 @@ Namespace Elevage.Objets.References
             Dim dWork As NewLordarenDataWorker = NewEdeDataWorker.NewInstance
             Dim col As CategorieEffectifCollection = NewInstance()
 
-            ' Connexion aux Ã©vÃ©nements
+            ' Connexion aux événements
             ConnectDataProcessingEvents(col, dWork, handler)
 
-            ' RÃ©cupÃ©ration des Ã©lÃ©ments et chargement de la collection
+            ' Récupération des éléments et chargement de la collection
             Dim dt As DataTable = dWork.GetDataTable(handler, CommandType.StoredProcedure, "ref.sp_getcol_EFF_CATEGORIE")
             ' A Nothing table gives a Nothing collection rather than an empty one, so callers must
             ' test for Nothing as well as for zero items.
@@ -112,7 +112,7 @@ Namespace Elevage.Objets.References
                 col.Fill(True, dt)
             End If
 
-            ' DÃ©connexion des Ã©vÃ©nements
+            ' Déconnexion des événements
             DisconnectDataProcessingEvents(col, dWork, handler)
 
             Return col
@@ -130,10 +130,10 @@ Namespace Elevage.Objets.References
             Dim dWork As NewLordarenDataWorker = NewEdeDataWorker.NewInstance
             Dim col As CategorieEffectifCollection = NewInstance()
 
-            ' Connexion aux Ã©vÃ©nements
+            ' Connexion aux événements
             ConnectDataProcessingEvents(col, dWork, handler)
 
-            ' RÃ©cupÃ©ration des Ã©lÃ©ments et chargement de la collection
+            ' Récupération des éléments et chargement de la collection
             Dim dt As DataTable = dWork.GetDataTable(handler, CommandType.Text, "SELECT * FROM ref.EFF_CATEGORIE WHERE CdModeExtraction=@CdModeExtraction " & _
                                                                                 "ORDER BY Sexe ASC, EstVache ASC, LimiteAgeDebut ASC", _
                                                     New SqlParameter("@CdModeExtraction", mode.IdModeExtraction))
@@ -144,7 +144,7 @@ Namespace Elevage.Objets.References
                 col.Fill(True, dt)
             End If
 
-            ' DÃ©connexion des Ã©vÃ©nements
+            ' Déconnexion des événements
             DisconnectDataProcessingEvents(col, dWork, handler)
 
             Return col

@@ -105,7 +105,7 @@ Namespace Elevage.Objets.References
 #Region " COPIE "
 
         ' ===================================================================================================
-        ' OBJET:		ImplÃ©mente la copie de l'objet pour l'interface ICopyable
+        ' OBJET:		Implémente la copie de l'objet pour l'interface ICopyable
         ' MODIFS:		Date - Nom - Description				
         ' ===================================================================================================
         Public Shadows Function Copy() As EquarissageCommune Implements ICopyable(Of EquarissageCommune).Copy
@@ -119,7 +119,7 @@ Namespace Elevage.Objets.References
 #Region " CORE "
 
         ' ===================================================================================================
-        ' OBJET:		PropriÃ©tÃ© de rechargement du DataRow de l'objet au format de la base de donnÃ©es
+        ' OBJET:		Propriété de rechargement du DataRow de l'objet au format de la base de données
         ' MODIFS:		Date - Nom - Description		
         ' ===================================================================================================
         Protected Overrides ReadOnly Property ReloadDataRow() As DataRow
@@ -130,7 +130,7 @@ Namespace Elevage.Objets.References
         End Property
 
         ' ===================================================================================================
-        ' OBJET:		Remplissage de l'objet Ã  partir des donnÃ©es d'un datarow
+        ' OBJET:		Remplissage de l'objet à partir des données d'un datarow
         ' MODIFS:		Date - Nom - Description
         ' ===================================================================================================
         Protected Overrides Sub FillEntityFromDataRow(ByVal dRow As DataRow, ByVal rowPosition As Integer)
@@ -208,7 +208,7 @@ Namespace Elevage.Objets.References
 #Region " PROPRIETES PUBLIQUES "
 
         ' ===================================================================================================
-        ' PROPRIETE:		RÃ©cupÃ©ration de l'identitÃ© de l'objet
+        ' PROPRIETE:		Récupération de l'identité de l'objet
         ' MODIFS:		Date - Nom - Description
         ' ===================================================================================================
         Public Overrides ReadOnly Property IdentiteEntiteMetier() As String
@@ -220,7 +220,7 @@ Namespace Elevage.Objets.References
         End Property
 
         ' ===================================================================================================
-        ' PROPRIETE:		RÃ©cupÃ©ration du type de l'objet
+        ' PROPRIETE:		Récupération du type de l'objet
         ' MODIFS:		Date - Nom - Description			
         ' ===================================================================================================
         Public Overrides ReadOnly Property TypeEntiteMetier() As String
@@ -259,7 +259,7 @@ Namespace Elevage.Objets.References
         End Property
 
         ' ===================================================================================================
-        ' OBJET:		Code Ã©tablissement d'Ã©quarrissage
+        ' OBJET:		Code établissement d'équarrissage
         ' MODIFS:		Date - Nom - Description																
         ' ===================================================================================================
         Public Property CodeEtablissementEquarissage() As String
@@ -278,7 +278,7 @@ Namespace Elevage.Objets.References
         End Property
 
         ' ===================================================================================================
-        ' OBJET:		Etablissement d'Ã©quarrissage
+        ' OBJET:		Etablissement d'équarrissage
         ' MODIFS:		Date - Nom - Description																
         ' ===================================================================================================
         Public ReadOnly Property EtablissementEquarissage() As EquarissageEtablissement
@@ -291,7 +291,7 @@ Namespace Elevage.Objets.References
         End Property
 
         ' ===================================================================================================
-        ' OBJET:		Nom d'Ã©tablissement d'Ã©quarrissage
+        ' OBJET:		Nom d'établissement d'équarrissage
         ' MODIFS:		Date - Nom - Description																
         ' ===================================================================================================
         Public ReadOnly Property NomEtablissementEquarissage() As String
@@ -303,7 +303,7 @@ Namespace Elevage.Objets.References
         End Property
 
         ' ===================================================================================================
-        ' PROPRIETE:		Date de dÃ©but de l'objet
+        ' PROPRIETE:		Date de début de l'objet
         ' MODIFS:		Date - Nom - Description																
         ' ===================================================================================================
         Public Property DateDebut() As Date
@@ -341,11 +341,11 @@ Namespace Elevage.Objets.References
 #Region " METHODES PRIVEES "
 
         ' ===================================================================================================
-        ' OBJET:		Lecture des donnÃ©es d'une commune pour des coordonnÃ©es donnÃ©es
+        ' OBJET:		Lecture des données d'une commune pour des coordonnées données
         ' MODIF: 		Date - Nom - Description
         ' ===================================================================================================
         Private Shared Function ReadData(ByVal id As Integer) As DataRow
-            ' Lecture de la ligne sans crÃ©ation de table temporaire
+            ' Lecture de la ligne sans création de table temporaire
             Return NewEdeDataWorker.NewInstance.GetDataRow(Global.System.Data.CommandType.StoredProcedure, "ref.sp_get_EQUA_COMMUNE_Id", New SqlParameter("@IdCommune", id))
 
         End Function
@@ -355,7 +355,7 @@ Namespace Elevage.Objets.References
 #Region " METHODES PUBLIQUES "
 
         ' ===================================================================================================
-        ' OBJET:		VÃ©rification de de l'existence d'une fiche incohÃ©rente
+        ' OBJET:		Vérification de de l'existence d'une fiche incohérente
         ' MODIFS:		Date - Nom - Description	
         ' ===================================================================================================
         Public Shared Function EstChevauchement(ByVal com As EquarissageCommune) As Boolean
@@ -382,7 +382,7 @@ Namespace Elevage.Objets.References
         End Function
 
         ' ===================================================================================================
-        ' OBJET:		VÃ©rification de de l'existence d'une fiche incohÃ©rente
+        ' OBJET:		Vérification de de l'existence d'une fiche incohérente
         ' MODIFS:		Date - Nom - Description	
         ' ===================================================================================================
         Public Shared Function EstIncoherent(ByVal com As EquarissageCommune) As Boolean
@@ -410,7 +410,7 @@ Namespace Elevage.Objets.References
 #Region " LOAD METHODS "
 
         ' ===================================================================================================
-        ' OBJET:		Fonction gÃ©rant le chargement d'un objet Ã  partir de son identifiant et de la date de recherche
+        ' OBJET:		Fonction gérant le chargement d'un objet à partir de son identifiant et de la date de recherche
         ' MODIFS:		Date - Nom - Description				
         ' ===================================================================================================
         Public Overloads Shared Function Load(ByVal cdInsee As String, ByVal dtRech As Date) As EquarissageCommune
@@ -419,7 +419,7 @@ Namespace Elevage.Objets.References
         End Function
 
         ' ===================================================================================================
-        ' OBJET:		Fonction gÃ©rant le chargement d'une commune pour un numÃ©ro de cheptel donnÃ©
+        ' OBJET:		Fonction gérant le chargement d'une commune pour un numéro de cheptel donné
         ' MODIFS:		Date - Nom - Description				
         ' ===================================================================================================
         Public Overloads Shared Function Load(ByVal numChept As IdentifiantCheptel, ByVal dtRech As Date) As EquarissageCommune
@@ -435,7 +435,7 @@ Namespace Elevage.Objets.References
 
         ' ===================================================================================================
         Private Overloads Shared Function InternalLoad(ByVal cdInsee As String, ByVal dtRech As Date) As EquarissageCommune
-            ' Lecture de la ligne sans crÃ©ation de table temporaire
+            ' Lecture de la ligne sans création de table temporaire
             Dim dRow As DataRow = NewEdeDataWorker.NewInstance.GetDataRow(Global.System.Data.CommandType.StoredProcedure, "ref.sp_get_EQUA_COMMUNE_CommuneDt", _
                                                                             New SqlParameter("@CodeInsee", cdInsee), _
                                                                             New SqlParameter("@DtRech", dtRech))
@@ -502,8 +502,8 @@ Namespace Elevage.Objets.References
 #Region " LOAD METHODS "
 
         ' ===================================================================================================
-        ' TYPE:			Collection de Ã©lÃ©ments
-        ' OBJET:		Fonction gÃ©rant le chargement d'une collection de toutes les communes Ã©ventuellement Ã©quarries
+        ' TYPE:			Collection de éléments
+        ' OBJET:		Fonction gérant le chargement d'une collection de toutes les communes éventuellement équarries
         ' MODIFS:		Date - Nom - Description				
         ' ===================================================================================================
         Public Overloads Shared Function Load() As EquarissageCommuneCollection
@@ -517,8 +517,8 @@ Namespace Elevage.Objets.References
         End Function
 
         ' ===================================================================================================
-        ' TYPE:			Collection de Ã©lÃ©ments
-        ' OBJET:		Fonction gÃ©rant le chargement d'une ensemble de communes Ã©ventuellement Ã©quarries pour une commune donnÃ©e
+        ' TYPE:			Collection de éléments
+        ' OBJET:		Fonction gérant le chargement d'une ensemble de communes éventuellement équarries pour une commune donnée
         ' MODIFS:		Date - Nom - Description		
         ' ===================================================================================================
         Public Overloads Shared Function Load(ByVal cdInsee As String) As EquarissageCommuneCollection
@@ -531,8 +531,8 @@ Namespace Elevage.Objets.References
         End Function
 
         ' ===================================================================================================
-        ' TYPE:			Collection de Ã©lÃ©ments
-        ' OBJET:		Fonction gÃ©rant le chargement d'une collection de Ã©lÃ©ments pour un Ã©tablissement donnÃ©
+        ' TYPE:			Collection de éléments
+        ' OBJET:		Fonction gérant le chargement d'une collection de éléments pour un établissement donné
         ' MODIFS:		Date - Nom - Description		
         ' ===================================================================================================
         Public Overloads Shared Function Load(ByVal etab As EquarissageEtablissement) As EquarissageCommuneCollection
@@ -545,8 +545,8 @@ Namespace Elevage.Objets.References
         End Function
 
         ' ===================================================================================================
-        ' TYPE:			Collection de Ã©lÃ©ments
-        ' OBJET:		Fonction gÃ©rant le chargement d'une collection de Ã©lÃ©ments pour un Ã©tablissement donnÃ© Ã  une date donnÃ©e
+        ' TYPE:			Collection de éléments
+        ' OBJET:		Fonction gérant le chargement d'une collection de éléments pour un établissement donné à une date donnée
         ' MODIFS:		Date - Nom - Description		
         ' ===================================================================================================
         Public Overloads Shared Function Load(ByVal etab As EquarissageEtablissement, ByVal dtRech As Date) As EquarissageCommuneCollection
@@ -566,10 +566,10 @@ Namespace Elevage.Objets.References
             Dim dWork As NewLordarenDataWorker = NewEdeDataWorker.NewInstance
             Dim col As EquarissageCommuneCollection = NewInstance()
 
-            ' Connexion aux Ã©vÃ©nements
+            ' Connexion aux événements
             ConnectDataProcessingEvents(col, dWork, handler)
 
-            ' RÃ©cupÃ©ration des Ã©lÃ©ments et chargement de la collection
+            ' Récupération des éléments et chargement de la collection
             Dim dt As DataTable = dWork.GetDataTable(handler, CommandType.StoredProcedure, "ref.sp_getcol_EQUA_COMMUNE_All")
             ' As in every load here, a Nothing table gives a Nothing collection rather than an
             ' empty one.
@@ -579,7 +579,7 @@ Namespace Elevage.Objets.References
                 col.Fill(True, dt)
             End If
 
-            ' DÃ©connexion des Ã©vÃ©nements
+            ' Déconnexion des événements
             DisconnectDataProcessingEvents(col, dWork, handler)
 
             Return col
@@ -594,10 +594,10 @@ Namespace Elevage.Objets.References
             Dim dWork As NewLordarenDataWorker = NewEdeDataWorker.NewInstance
             Dim col As EquarissageCommuneCollection = NewInstance()
 
-            ' Connexion aux Ã©vÃ©nements
+            ' Connexion aux événements
             ConnectDataProcessingEvents(col, dWork, handler)
 
-            ' RÃ©cupÃ©ration des Ã©lÃ©ments et chargement de la collection
+            ' Récupération des éléments et chargement de la collection
             Dim dt As DataTable = dWork.GetDataTable(handler, CommandType.StoredProcedure, "ref.sp_getcol_EQUA_COMMUNE_CommuneAll", New SqlParameter("@CodeInsee", cdInsee))
             If (dt Is Nothing) Then
                 col = Nothing
@@ -605,7 +605,7 @@ Namespace Elevage.Objets.References
                 col.Fill(True, dt)
             End If
 
-            ' DÃ©connexion des Ã©vÃ©nements
+            ' Déconnexion des événements
             DisconnectDataProcessingEvents(col, dWork, handler)
 
             Return col
@@ -621,10 +621,10 @@ Namespace Elevage.Objets.References
             Dim dWork As NewLordarenDataWorker = NewEdeDataWorker.NewInstance
             Dim col As EquarissageCommuneCollection = NewInstance()
 
-            ' Connexion aux Ã©vÃ©nements
+            ' Connexion aux événements
             ConnectDataProcessingEvents(col, dWork, handler)
 
-            ' RÃ©cupÃ©ration des Ã©lÃ©ments et chargement de la collection
+            ' Récupération des éléments et chargement de la collection
             Dim dt As DataTable = dWork.GetDataTable(handler, CommandType.StoredProcedure, "ref.sp_getcol_EQUA_COMMUNE_EtabAll", _
                                                     New SqlParameter("@CdEtabEquarissage", etab.IdEtablissementEquarissage))
             If (dt Is Nothing) Then
@@ -633,7 +633,7 @@ Namespace Elevage.Objets.References
                 col.Fill(True, dt)
             End If
 
-            ' DÃ©connexion des Ã©vÃ©nements
+            ' Déconnexion des événements
             DisconnectDataProcessingEvents(col, dWork, handler)
 
             Return col
@@ -650,10 +650,10 @@ Namespace Elevage.Objets.References
             Dim dWork As NewLordarenDataWorker = NewEdeDataWorker.NewInstance
             Dim col As EquarissageCommuneCollection = NewInstance()
 
-            ' Connexion aux Ã©vÃ©nements
+            ' Connexion aux événements
             ConnectDataProcessingEvents(col, dWork, handler)
 
-            ' RÃ©cupÃ©ration des Ã©lÃ©ments et chargement de la collection
+            ' Récupération des éléments et chargement de la collection
             Dim dt As DataTable = dWork.GetDataTable(handler, CommandType.StoredProcedure, "ref.sp_getcol_EQUA_COMMUNE_EtabDt", _
                                                     New SqlParameter("@CdEtabEquarissage", etab.IdEtablissementEquarissage), _
                                                     New SqlParameter("@DtRech", dtRech))
@@ -663,7 +663,7 @@ Namespace Elevage.Objets.References
                 col.Fill(True, dt)
             End If
 
-            ' DÃ©connexion des Ã©vÃ©nements
+            ' Déconnexion des événements
             DisconnectDataProcessingEvents(col, dWork, handler)
 
             Return col

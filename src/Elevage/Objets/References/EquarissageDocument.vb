@@ -431,7 +431,7 @@ Namespace Elevage.Objets.References
 
         ''' <summary>Lecture des données.</summary>
         Private Shared Function ReadData(id As Integer) As DataRow
-            Return CType(NewEdeDataWorker.NewInstance, SqlServerWorker).GetDataRow(
+            Return NewEdeDataWorker.NewInstance.GetDataRow(
                 CommandType.StoredProcedure,
                 "ref.sp_get_EQUA_DOCUMENT_Id",
                 New SqlParameter("@IdDocument", id))
@@ -461,7 +461,7 @@ Namespace Elevage.Objets.References
 
             ' The scalar is read as a count: any value above zero marks the period as incoherent,
             ' zero or below as acceptable.
-            Return CInt(CType(sqlWorker, SqlServerWorker).ExecuteScalar(CommandType.StoredProcedure, "dbo.sp_getIncoherent_EQUA_DOCUMENT", prmCdEtabEquarrissage, prmDateDebutDocument, prmDateFinDocument)) > 0
+            Return CInt(sqlWorker.ExecuteScalar(CommandType.StoredProcedure, "dbo.sp_getIncoherent_EQUA_DOCUMENT", prmCdEtabEquarrissage, prmDateDebutDocument, prmDateFinDocument)) > 0
 
         End Function
 

@@ -120,7 +120,7 @@ Namespace Elevage.Objets.References
             ' event wiring and to GetDataTable.
             ConnectDataProcessingEvents(newcollection, dw, handler)
 
-            Dim dt As DataTable = CType(dw, GallaTor.Data.SqlServer.SqlServerWorker).GetDataTable(
+            Dim dt As DataTable = dw.GetDataTable(
                                     handler,
                                     CommandType.StoredProcedure,
                                     "ref.sp_getcol_EQUA_DOCUMENT_All")
@@ -130,8 +130,7 @@ Namespace Elevage.Objets.References
             If (dt Is Nothing) Then
                 newcollection = Nothing
             Else
-                ' The cast reaches the Fill defined on the base collection type.
-                CType(newcollection, BaseDataEntityCollection(Of EquarissageDocument)).Fill(True, dt)
+                newcollection.Fill(True, dt)
             End If
 
             ' Disconnection uses the same handler as connection and receives Nothing for the
@@ -154,7 +153,7 @@ Namespace Elevage.Objets.References
             Dim newcollection As EquarissageDocumentCollection = NewInstance()
             ConnectDataProcessingEvents(newcollection, dw, handler)
 
-            Dim dt As DataTable = CType(dw, GallaTor.Data.SqlServer.SqlServerWorker).GetDataTable(
+            Dim dt As DataTable = dw.GetDataTable(
                 handler,
                 CommandType.StoredProcedure,
                 "ref.sp_getcol_EQUA_DOCUMENT_Etab",
@@ -164,7 +163,7 @@ Namespace Elevage.Objets.References
             If (dt Is Nothing) Then
                 newcollection = Nothing
             Else
-                CType(newcollection, BaseDataEntityCollection(Of EquarissageDocument)).Fill(True, dt)
+                newcollection.Fill(True, dt)
             End If
 
             DisconnectDataProcessingEvents(newcollection, dw, handler)
@@ -190,7 +189,7 @@ Namespace Elevage.Objets.References
 
             ' Filtering by date is left entirely to the stored procedure; the returned rows are
             ' not checked against dtActif here.
-            Dim dt As DataTable = CType(dw, GallaTor.Data.SqlServer.SqlServerWorker).GetDataTable(
+            Dim dt As DataTable = dw.GetDataTable(
                                     handler,
                                     CommandType.StoredProcedure,
                                     "ref.sp_getcol_EQUA_DOCUMENT_EtabDtActif",
@@ -201,7 +200,7 @@ Namespace Elevage.Objets.References
             If (dt Is Nothing) Then
                 newcollection = Nothing
             Else
-                CType(newcollection, BaseDataEntityCollection(Of EquarissageDocument)).Fill(True, dt)
+                newcollection.Fill(True, dt)
             End If
 
             DisconnectDataProcessingEvents(newcollection, dw, handler)

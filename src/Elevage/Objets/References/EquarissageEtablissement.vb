@@ -168,7 +168,7 @@ Namespace Elevage.Objets.References
             ' Strings longer than the declared size are cut to that size when sent. For example, a
             ' name of 35 characters reaches @NomEtablissement as its first 30.
             Dim paramId As New SqlClient.SqlParameter("@IdEtabEquarissage", SqlDbType.VarChar, 10)
-            Dim paramCodeDepartement As New SqlClient.SqlParameter("@CpCheptel", SqlDbType.Char, 2)
+            Dim paramCodePays As New SqlClient.SqlParameter("@CpCheptel", SqlDbType.Char, 2)
             Dim paramNumeroTiers As New SqlClient.SqlParameter("@Cheptel", SqlDbType.Char, 8)
             Dim paramDtDebutActivite As New SqlClient.SqlParameter("@DtDebutActivite", SqlDbType.DateTime)
             Dim paramDtFinActivite As New SqlClient.SqlParameter("@DtFinActivite", SqlDbType.DateTime)
@@ -179,14 +179,14 @@ Namespace Elevage.Objets.References
             Dim paramTelResponsable As New SqlClient.SqlParameter("@TelResponsable", SqlDbType.VarChar, 20)
             Dim paramMailResponsable As New SqlClient.SqlParameter("@MailResponsable", SqlDbType.VarChar, 50)
             Dim paramNotes As New SqlClient.SqlParameter("@Notes", SqlDbType.VarChar, 1000)
-            Dim paramName As New SqlClient.SqlParameter("@NomEtablissement", SqlDbType.VarChar, 30)
+            Dim paramNomEtablissement As New SqlClient.SqlParameter("@NomEtablissement", SqlDbType.VarChar, 30)
 
             paramMode.Value = FillParameter(mode)
 
             paramId.Value = FillParameter(IdEtablissementEquarissage)
             ' The herd number is split across two parameters: CodePays goes in the 2-character
             ' @CpCheptel and Numero in the 8-character @Cheptel.
-            paramCodeDepartement.Value = FillParameter(NumeroCheptel.CodePays)
+            paramCodePays.Value = FillParameter(NumeroCheptel.CodePays)
             paramNumeroTiers.Value = FillParameter(NumeroCheptel.Numero)
             paramDtDebutActivite.Value = FillParameter(DateDebutActivite)
             paramDtFinActivite.Value = FillParameter(DateFinActivite)
@@ -197,7 +197,7 @@ Namespace Elevage.Objets.References
             paramTelResponsable.Value = FillParameter(TelephoneResponsable)
             paramMailResponsable.Value = FillParameter(MailResponsable)
             paramNotes.Value = FillParameter(Notes)
-            paramName.Value = FillParameter(NomEtablissement)
+            paramNomEtablissement.Value = FillParameter(NomEtablissement)
 
             ' The static cache is cleared only when this call succeeds, so the next lookup reloads
             ' every establishment from the database.
@@ -206,7 +206,7 @@ Namespace Elevage.Objets.References
                     "ref.Action_EQUA_ETABLISSEMENT",
                     paramMode,
                     paramId,
-                    paramCodeDepartement,
+                    paramCodePays,
                     paramNumeroTiers,
                     paramDtDebutActivite,
                     paramDtFinActivite,
@@ -217,7 +217,7 @@ Namespace Elevage.Objets.References
                     paramTelResponsable,
                     paramMailResponsable,
                     paramNotes,
-                    paramName
+                    paramNomEtablissement
                 )
 
             ' Si la mise à jour s'est produite on met à jour les données

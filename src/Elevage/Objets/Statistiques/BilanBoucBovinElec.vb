@@ -361,10 +361,10 @@ Namespace Elevage.Objets.Statistiques
 
             ' Results follow dictionary enumeration order, which is not guaranteed to match the
             ' order of the source rows.
-            For Each idCheptel As KeyValuePair(Of String, DecompteBoucles) In cheptels
+            For Each cumul As KeyValuePair(Of String, DecompteBoucles) In cheptels
 
                 ' Créer le bilan de chaque cheptel.
-                Dim bilan As New BilanBoucBovinElec(New IdentifiantCheptel("FR", idCheptel.Key), per, idCheptel.Value)
+                Dim bilan As New BilanBoucBovinElec(New IdentifiantCheptel("FR", cumul.Key), per, cumul.Value)
                 result.Add(bilan)
                 items += 1
 

@@ -57,7 +57,7 @@ Public Class CheptelAnoOctagri
         dRow = ReadData(numeroCheptel, codeEntOctagri, indSynchro)
         ' Nothing here means no anomaly for this herd, enterprise and indicator.
         If (Not dRow Is Nothing) Then
-            Return New CheptelAnoOctagri(dRow, 1S)
+            Return New CheptelAnoOctagri(dRow, 1)
         Else
             Return Nothing
         End If

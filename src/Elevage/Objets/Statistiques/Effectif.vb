@@ -713,7 +713,7 @@ Exit_Sub:
             ' Sorting by CodeCategorie keeps each category's bovins next to each other, so a new
             ' group starts only when the code changes. For example, codes 3, 1, 3 become 1, 3, 3,
             ' which gives two groups and not three.
-            For Each effBovin As EffectifDetailBovin In Bovins.Select(Function(bov) bov).OrderBy(Function(bov) bov.CodeCategorie)
+            For Each effBovin As EffectifDetailBovin In Bovins.OrderBy(Function(bov) bov.CodeCategorie)
 
                 ' la categorie existe t elle ?
                 If lastCat Is Nothing OrElse lastCat.CodeCategorie <> effBovin.CodeCategorie Then

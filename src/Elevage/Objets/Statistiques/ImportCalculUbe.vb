@@ -89,7 +89,7 @@ Namespace Elevage.Objets.Statistiques
                 ' The year shows as "????" when none is set, so the identity can still be built.
                 Dim an = "????"
                 If Annee IsNot Nothing Then an = Annee.Notation4Chiffres
-                Return "{0} ({1})".ToFormatInvariant(CType(NumeroCheptel, Lordaren.InterServices.Objets.IdentifiantTiers).ToString, an)
+                Return "{0} ({1})".ToFormatInvariant(NumeroCheptel.ToString, an)
             End Get
         End Property
 
@@ -181,18 +181,18 @@ Namespace Elevage.Objets.Statistiques
 
         Private Shared Function LoadExcel(sExcelFileName As String, sNomFeuille As String, handler As EventHandler(Of DataProcessingEventArgs)) As ImportCalculUbeCollection
             Dim reponse = UserMessage.MessageQuestion(MessageQuestionType.YesNo, "Pilote à utiliser", "Pour la connexion au fichier Excel, voulez-vous utiliser le pilote Microsoft.ACE.OLEDB.12.0 ?\n\nOUI : Pilote Microsoft.ACE.OLEDB.12.0\n\nNON : Microsoft.Jet.OLEDB.4.0")
-            Dim XlsPath As String
+            Dim chaineConnexion As String
             ' Only an explicit No picks Jet. Any other answer uses ACE.
             If reponse = UserMessageResponse.No Then
                 ' HDR=Yes makes the first sheet row the column names that FillEntityFromDataRow
                 ' looks up. IMEX=1 is set only on this Jet path.
-                XlsPath = OleDBWorker.BuildConnectionString("Microsoft.Jet.OLEDB.4.0", sExcelFileName, ";Extended Properties=""Excel 8.0;HDR=Yes;IMEX=1""")
+                chaineConnexion = OleDBWorker.BuildConnectionString("Microsoft.Jet.OLEDB.4.0", sExcelFileName, ";Extended Properties=""Excel 8.0;HDR=Yes;IMEX=1""")
             Else
-                XlsPath = OleDBWorker.BuildConnectionString("Microsoft.ACE.OLEDB.12.0", sExcelFileName, ";Extended Properties=""Excel 12.0 Xml;HDR=YES"";")
+                chaineConnexion = OleDBWorker.BuildConnectionString("Microsoft.ACE.OLEDB.12.0", sExcelFileName, ";Extended Properties=""Excel 12.0 Xml;HDR=YES"";")
             End If
 
             Dim cmd = MiscOleDBDataWorker.NewInstance
-            cmd.ChaineConnexion = XlsPath
+            cmd.ChaineConnexion = chaineConnexion
 
             Dim retour = NewInstance()
             ' Events are connected before the query so the handler also sees progress while the
