@@ -185,8 +185,7 @@ Namespace Facturation.Objets
           New SqlParameter("@NumeroTiers", numeroTiers.Numero),
           New SqlParameter("@IdTypeCotisation", typCotis.IdTypeCotisation))
       If dRow Is Nothing Then Return Nothing
-      Dim cotis As New Cotisation(dRow, 1)
-      Return cotis
+      Return New Cotisation(dRow, 1)
     End Function
 
 #End Region

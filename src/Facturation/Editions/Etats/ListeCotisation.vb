@@ -189,11 +189,11 @@ Namespace Facturation.Editions.Etats
                                New Drawing.RectangleF(e.MarginBounds.Width - 60.0F, _HEntetePage, 50.0F, _HLigne),
                                MyBase.TxtAlignMiddleCenter)
 
-                    Dim s As String = String.Empty
+                    Dim modePaiement As String = String.Empty
                     While nbLigneEntete <= _MaxLigneParPage And _Factures.Count >= debut + nbLigneEntete
                         Dim f As Facture = _Factures(debut + nbLigneEntete - 1)
 
-                        s = f.LibelleModePaiement
+                        modePaiement = f.LibelleModePaiement
 
                         ' Row n sits at 50 + n * 27; row 24, the last, spans 698 to 725.
                         yPos = _HEntetePage + nbLigneEntete * _HLigne
@@ -244,7 +244,7 @@ Namespace Facturation.Editions.Etats
                                    fInfo, Drawing.Brushes.Black,
                                    New Drawing.RectangleF(e.MarginBounds.Width - 220.0F, yPos + 1, 60.0F, _HLigne - 1),
                                    MyBase.TxtAlignMiddleCenter)
-                        MyBase.DrawString(s,
+                        MyBase.DrawString(modePaiement,
                                    fSimple, Drawing.Brushes.Black,
                                    New Drawing.RectangleF(e.MarginBounds.Width - 160.0F, yPos + 1, 100.0F, _HLigne - 1),
                                    MyBase.TxtAlignMiddleCenter)

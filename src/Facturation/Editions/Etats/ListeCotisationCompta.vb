@@ -71,7 +71,7 @@ Namespace Facturation.Editions.Etats
       Dim delta As Integer = Me._Factures.Count Mod maxLigne
       ' Full pages plus one, e.g. 30 invoices give 1 + 1 = 2 pages; an exact multiple such as 24
       ' also gives 2, the second holding only the summary.
-      Dim pageCount = CInt(Me._Factures.Count \ maxLigne) + 1
+      Dim pageCount = (Me._Factures.Count \ maxLigne) + 1
 
       ' Adds a page when fewer than 5 rows stay free, e.g. 22 invoices leave 2, so 2 pages instead
       ' of 1, giving the summary room.
@@ -101,7 +101,7 @@ Namespace Facturation.Editions.Etats
       'Calcul le template de la page.
       Using fontUnderlinedHeader10 As New Font("Arial", 10, FontStyle.Bold Or FontStyle.Underline, GraphicsUnit.Point)
         Using fontTitle18 As New Font("Arial", 18, FontStyle.Bold Or FontStyle.Italic Or FontStyle.Underline, GraphicsUnit.Point)
-          Using fontBoldUnderlinedPageHeader12 As New Font("Arial", 12, FontStyle.Bold, GraphicsUnit.Point)
+          Using fontBoldPageHeader12 As New Font("Arial", 12, FontStyle.Bold, GraphicsUnit.Point)
             Using fontItalicPageHeader10 As New Font("Arial", 10, FontStyle.Italic, GraphicsUnit.Point)
               Me.DrawString(Me._TypCot.Organisme.LibelleLong, fontUnderlinedHeader10, Brushes.Black,
                   New RectangleF(0, 0, e.MarginBounds.Width, hEntetePage), TxtAlignTopLeft)
@@ -122,7 +122,7 @@ Namespace Facturation.Editions.Etats
                     Me._OldVersion.DateEditionVersion.ToLongTimeString()
               End If
 
-              Me.DrawString(versionNumber, fontBoldUnderlinedPageHeader12, Brushes.Black,
+              Me.DrawString(versionNumber, fontBoldPageHeader12, Brushes.Black,
                   New RectangleF(0, 0, e.MarginBounds.Width, 15), TxtAlignMiddleRight)
               Me.DrawString(versionInfo, fontItalicPageHeader10, Brushes.Black,
                   New RectangleF(0, 15, e.MarginBounds.Width, 35), TxtAlignMiddleRight)
@@ -145,7 +145,7 @@ Namespace Facturation.Editions.Etats
         Me.DrawLine(Pens.Black, 0, hEntetePage, 0, 77)
         ' Column edges 0, 50, 130, 319, 518, 568, 757, 817, 937, 1037 and the margin width must
         ' match the x and width of every header and row rectangle below.
-        Me.DrawLine(Pens.Black, hEntetePage, hEntetePage, hEntetePage, 77)
+        Me.DrawLine(Pens.Black, 50, hEntetePage, 50, 77)
         Me.DrawLine(Pens.Black, 130, hEntetePage, 130, 77)
         Me.DrawLine(Pens.Black, 319, hEntetePage, 319, 77)
         Me.DrawLine(Pens.Black, 518, hEntetePage, 518, 77)
@@ -160,15 +160,15 @@ Namespace Facturation.Editions.Etats
               fontDetailRegular8 As New Font("Arial", 8, FontStyle.Regular, GraphicsUnit.Point)
 
           Me.DrawString("N° Ordre", fontHeaderBold8, Brushes.Black,
-              New RectangleF(0, hEntetePage, hEntetePage, hLigne), TxtAlignMiddleCenter)
+              New RectangleF(0, hEntetePage, 50, hLigne), TxtAlignMiddleCenter)
           Me.DrawString("N° Cheptel", fontHeaderBold8, Brushes.Black,
-              New RectangleF(hEntetePage, hEntetePage, 80, hLigne), TxtAlignMiddleCenter)
+              New RectangleF(50, hEntetePage, 80, hLigne), TxtAlignMiddleCenter)
           Me.DrawString("Nom", fontHeaderBold8, Brushes.Black,
               New RectangleF(130, hEntetePage, 189, hLigne), TxtAlignMiddleCenter)
           Me.DrawString("Adresse", fontHeaderBold8, Brushes.Black,
               New RectangleF(319, hEntetePage, 199, hLigne), TxtAlignMiddleCenter)
           Me.DrawString("Code Postal", fontHeaderBold8, Brushes.Black,
-              New RectangleF(518, hEntetePage, hEntetePage, hLigne), TxtAlignMiddleCenter)
+              New RectangleF(518, hEntetePage, 50, hLigne), TxtAlignMiddleCenter)
           Me.DrawString("Commune", fontHeaderBold8, Brushes.Black,
               New RectangleF(568, hEntetePage, 189, hLigne), TxtAlignMiddleCenter)
           Me.DrawString("Total", fontHeaderBold8, Brushes.Black,
@@ -178,7 +178,7 @@ Namespace Facturation.Editions.Etats
           Me.DrawString("Paye par", fontHeaderBold8, Brushes.Black,
               New RectangleF(937, hEntetePage, 100, hLigne), TxtAlignMiddleCenter)
           Me.DrawString("N° Titre", fontHeaderBold8, Brushes.Black,
-              New RectangleF(1037, hEntetePage, hEntetePage, hLigne), TxtAlignMiddleCenter)
+              New RectangleF(1037, hEntetePage, 50, hLigne), TxtAlignMiddleCenter)
 
           Dim modePmt As String = String.Empty
 
@@ -196,7 +196,7 @@ Namespace Facturation.Editions.Etats
             yDetailEntry2 = yDetailEntry + hLigne
 
             Me.DrawLine(Pens.Black, 0, yDetailEntry, 0, yDetailEntry2)
-            Me.DrawLine(Pens.Black, hEntetePage, yDetailEntry, hEntetePage, yDetailEntry2)
+            Me.DrawLine(Pens.Black, 50, yDetailEntry, 50, yDetailEntry2)
             Me.DrawLine(Pens.Black, 130, yDetailEntry, 130, yDetailEntry2)
             Me.DrawLine(Pens.Black, 319, yDetailEntry, 319, yDetailEntry2)
             Me.DrawLine(Pens.Black, 518, yDetailEntry, 518, yDetailEntry2)
@@ -209,15 +209,15 @@ Namespace Facturation.Editions.Etats
             Me.DrawLine(Pens.Black, 0, yDetailEntry2, e.MarginBounds.Width, yDetailEntry2)
 
             Me.DrawString(f.NumeroOrdre.ToNumberFixedString(4), fontHeaderBold8, Brushes.Black,
-                New RectangleF(0, yDetailEntry + 1, hEntetePage, 26), TxtAlignMiddleCenter)
+                New RectangleF(0, yDetailEntry + 1, 50, 26), TxtAlignMiddleCenter)
             Me.DrawString(f.Tiers.FormattedNumeroTiers, fontDetailRegular8, Brushes.Black,
-                New RectangleF(hEntetePage, yDetailEntry + 1, 80, 26), TxtAlignMiddleCenter)
+                New RectangleF(50, yDetailEntry + 1, 80, 26), TxtAlignMiddleCenter)
             Me.DrawString(f.Destinataire1.Trim(), fontDetailRegular8, Brushes.Black,
                 New RectangleF(130, yDetailEntry + 1, 189, 26), TxtAlignMiddleCenter)
             Me.DrawString(f.AdresseSeuleFormatted, fontDetailRegular8, Brushes.Black,
                 New RectangleF(319, yDetailEntry + 1, 199, 26), TxtAlignMiddleCenter)
             Me.DrawString(f.CodePostal, fontDetailRegular8, Brushes.Black,
-                New RectangleF(518, yDetailEntry + 1, hEntetePage, 26), TxtAlignMiddleCenter)
+                New RectangleF(518, yDetailEntry + 1, 50, 26), TxtAlignMiddleCenter)
             Me.DrawString(f.Commune, fontDetailRegular8, Brushes.Black,
                 New RectangleF(568, yDetailEntry + 1, 189, 26), TxtAlignMiddleCenter)
             Me.DrawString(f.Net.Ttc.ToCurrencyString(2), fontDetailRegular8, Brushes.Black,
@@ -229,7 +229,7 @@ Namespace Facturation.Editions.Etats
             ' The title number is printed only when a title date is set.
             If f.DateTitre <> Nothing Then
               Me.DrawString(f.NumeroTitre.ToNumberFixedString(7), fontDetailRegular8, Brushes.Black,
-                  New RectangleF(1037, yDetailEntry + 1, hEntetePage, 26), TxtAlignMiddleCenter)
+                  New RectangleF(1037, yDetailEntry + 1, 50, 26), TxtAlignMiddleCenter)
             End If
 
             lineCount += 1

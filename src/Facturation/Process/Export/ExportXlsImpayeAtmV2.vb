@@ -34,8 +34,8 @@ Namespace Facturation.Process.Export
             If MakeListeFactures() Then
                 ' Stops at the first department that fails. Files already created for earlier
                 ' departments stay on disk.
-                For Each chept As KeyValuePair(Of Departement, SortedDictionary(Of String, FactureCollection)) In _Facts
-                    If Not CreateFile(chept.Key, chept.Value) Then GoTo echec
+                For Each dept As KeyValuePair(Of Departement, SortedDictionary(Of String, FactureCollection)) In _Facts
+                    If Not CreateFile(dept.Key, dept.Value) Then GoTo echec
                 Next
                 Call UserMessage.MessageInformation("Création des fichiers ATM d'impayé", "Les fichiers d'impayé ATM ont été généré avec succès.")
                 Return True
@@ -158,7 +158,7 @@ echec:
                             ' Only "BO" (written as B) and "OC" (written as Z) are handled. Any
                             ' other species aborts the whole department file, including rows
                             ' already written, because Save is skipped.
-                            Select Case DirectCast(fact.ComplementCotisation.TypeCotisation.Espece, BaseRefDivers).ValRef
+                            Select Case fact.ComplementCotisation.TypeCotisation.Espece.ValRef
                                 Case "BO"
                                     espece = "B"
                                 Case "OC"
@@ -166,7 +166,7 @@ echec:
                                 Case Else
                                     Call UserMessage.MessageCritical("Espèce non prévue dans le traitement",
                                                                      "L'espèce '{0}' n'est pas prévue dans ce traitement.",
-                                                                     DirectCast(fact.ComplementCotisation.TypeCotisation.Espece, BaseRefDivers).ValRef)
+                                                                     fact.ComplementCotisation.TypeCotisation.Espece.ValRef)
                                     retour = False
                                     GoTo exitThisEvent
                             End Select
@@ -205,7 +205,7 @@ echec:
 
                             ' Stays empty when the holding is still active for the invoiced
                             ' species.
-                            Dim lmInt As String = String.Empty
+                            Dim messageInactivite As String = String.Empty
                             Dim speciesActive As New HashSet(Of String)
                             For Each pdp As Elevage.Objets.Arsoe.PeriodeProduction In ch.PeriodesProduction
                                 ' A period with no end date counts as open, so its species counts
@@ -219,15 +219,15 @@ echec:
                             ' Bovine is reported inactive when no open "B" period exists, or when
                             ' no cattle are present even though a period is open.
                             If espece = "B" And (Not speciesActive.Contains("B") Or ch.NombreBovinsPresents = 0) Then
-                                lmInt = "Ce cheptel n'est actuellement plus actif pour l'espèce bovine."
+                                messageInactivite = "Ce cheptel n'est actuellement plus actif pour l'espèce bovine."
                             End If
                             ' Small ruminants count as active if either an "O" or a "C" period is
                             ' still open.
                             If espece = "Z" And (Not speciesActive.Contains("O") And Not speciesActive.Contains("C")) Then
-                                lmInt = "Ce cheptel n'est actuellement plus actif au niveau des petits ruminants."
+                                messageInactivite = "Ce cheptel n'est actuellement plus actif au niveau des petits ruminants."
                             End If
 
-                            xlsWks.Cells(CurrentRows, 18).Value2 = lmInt
+                            xlsWks.Cells(CurrentRows, 18).Value2 = messageInactivite
                             xlsWks.Cells(CurrentRows, 19).Value2 = fact.DateValeur
                             xlsWks.Cells(CurrentRows, 19).NumberFormat = "dd/mm/yyyy"
                             xlsWks.Cells(CurrentRows, 20).Value2 = espece

@@ -68,7 +68,7 @@ Namespace Facturation.Process.Extractions
       _TypeCotisation = typCot
       ' The reference year is the campaign minus one: campaign 2024 reads 2023 data. It is Nothing
       ' when the type is missing, so the check below reports it instead of throwing.
-      _AnneeReference = If(typCot Is Nothing, Nothing, CType(typCot.Campagne - 1, GallaTor.Objets.References.Annee))
+      _AnneeReference = If(typCot Is Nothing, Nothing, typCot.Campagne - 1)
       _Cheptel = chept
       _AllowDoublon = allowDoublon
       _NbMaxElev = nbMaxElev
@@ -207,11 +207,11 @@ Namespace Facturation.Process.Extractions
       ParentStatusSetInfo(FormIcons.Import, "Recherche et extraction de nouvelles cotisations ...")
 
       'identification du type de calcul � r�aliser
-      Dim msgtypCalcul As String
+      Dim typCalcul As String
       ' The key joins the species code and the selection mode with the same separator character as
       ' the Case labels below. Both sides must use it.
-      msgtypCalcul = _TypeCotisation.CodeEspece & "�" & _TypeCotisation.CodeModeSelection
-      Select Case msgtypCalcul
+      typCalcul = _TypeCotisation.CodeEspece & "�" & _TypeCotisation.CodeModeSelection
+      Select Case typCalcul
         Case "BO�LB"
           'cotisation bovine bas�e sur le livre des bovins
           resExtract = ExtractFromLivreBovin()
@@ -916,8 +916,8 @@ ErrorEnd2:
           End If
 
           'documents de circulation OC de l'ann�e pr�c�dente
-          Dim acnee = _TypeCotisation.Campagne - 1
-          doccircCollect = DocumentCircOCCollection.Load(chept, DateOnly.FromDateTime(acnee.PremierJour), DateOnly.FromDateTime(acnee.DernierJour), "P")
+          Dim anneePrecedente = _TypeCotisation.Campagne - 1
+          doccircCollect = DocumentCircOCCollection.Load(chept, DateOnly.FromDateTime(anneePrecedente.PremierJour), DateOnly.FromDateTime(anneePrecedente.DernierJour), "P")
           ' An empty collection replaces Nothing, because CreateCotisation throws
           ' ArgumentNullException when docCirc is Nothing.
           If doccircCollect Is Nothing Then doccircCollect = DocumentCircOCCollection.NewInstance()
