@@ -148,8 +148,7 @@ Namespace Elevage.Editions.Documents
 			' R2 Elec tags are listed one by one, sorted by order date and then by number, instead
 			' of being grouped into series.
 			For Each b As BoucleBovin In blcsR2.OrderBy(Function(x) x.DateCommande).ThenBy(Function(x) x.Bovin.NumeroNational)
-				Dim bobElec As BoucleR2Elec = New BoucleR2Elec() With {.Numero = b.Bovin, .TypeElectronique = b.TypeElectronique, .DateCommande = b.DateCommande}
-				tabR2.Add(bobElec)
+				tabR2.Add(New BoucleR2Elec() With {.Numero = b.Bovin, .TypeElectronique = b.TypeElectronique, .DateCommande = b.DateCommande})
 			Next
 			' Two R2 Elec tags go on each table row. For example, 5 tags need 3 rows: 5 / 2 = 2.5,
 			' rounded up to 3.

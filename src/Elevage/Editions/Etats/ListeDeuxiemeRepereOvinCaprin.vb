@@ -109,7 +109,6 @@ Namespace Elevage.Editions.Etats
 			Me._TxtNumCheptel = boucle.Cheptel.FormattedNumeroTiers & " [IM : " &
 								boucle.Cheptel.IndicatifOvinCaprinActif.NumIndicatif &
 								"]"
-			boucle = Nothing
 
 			' Initialisation travaux
 			Me._NbTraite = 0

@@ -310,7 +310,7 @@ Namespace Elevage.Editions.Etats
 						' tick is at 300 + 30 = 330, and the right one is at 390 + 300 + 30 = 720.
 						xLeft = 330
 						MyBase.DrawLine(Pens.Black, xLeft, ySuiv + HLigne1 + 3, xLeft, ySuiv + HLigne1 + 13)
-						MyBase.DrawLine(Pens.Black, xLeft + 360 + _HInfoBouc2ans, ySuiv + HLigne1 + 3, xLeft + 360 + _HInfoBouc2ans, ySuiv + HLigne1 + 13)
+						MyBase.DrawLine(Pens.Black, xLeft + 390, ySuiv + HLigne1 + 3, xLeft + 390, ySuiv + HLigne1 + 13)
 
 						' Calculer la taille
 						Dim size As SizeF = MyBase.MeasureString("Joindre un document de notification si cette case est cochée", italicFont)
@@ -318,7 +318,7 @@ Namespace Elevage.Editions.Etats
 						' between the two ticks. The label is padded by 5 on each side.
 						Dim rect As New RectangleF(xLeft + (390 - size.Width) / 2 - 5, ySuiv + HLigne1 + 3, size.Width + 10, HLigne1)
 
-						MyBase.DrawLine(Pens.Black, xLeft, ySuiv + HLigne1 + 13, xLeft + 360 + _HInfoBouc2ans,
+						MyBase.DrawLine(Pens.Black, xLeft, ySuiv + HLigne1 + 13, xLeft + 390,
 										ySuiv + HLigne1 + 13)
 						' The white fill erases the bracket line behind the label, so the line
 						' must be drawn before this call.

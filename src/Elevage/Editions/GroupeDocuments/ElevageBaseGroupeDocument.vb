@@ -41,14 +41,14 @@ Namespace Elevage.Editions.GroupeDocuments
 
 			' Both follow-ups share this one timestamp.
 			Dim dateNow As DateTime = DateTime.Now
-			Dim suivEditRepTous As IEditHistoSuivi =
+			Dim suivEditOrigine As IEditHistoSuivi =
 					CType(edit.Suivis(edit.Suivis.Count - 1), IEditHistoSuivi)
 
 			' S'occuper du suivi Origine.
 			' mettre une date de réponse et la valeur True pour SuiviBool.
-			suivEditRepTous.DateReponse = dateNow
-			suivEditRepTous.CodeReponse = "RE"
-			suivEditRepTous.SuiviReponse = True
+			suivEditOrigine.DateReponse = dateNow
+			suivEditOrigine.CodeReponse = "RE"
+			suivEditOrigine.SuiviReponse = True
 
 			' S'occuper du suivi de la Relance.
 			' Créer le EditHistoSuivi

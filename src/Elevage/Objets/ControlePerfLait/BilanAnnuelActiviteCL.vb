@@ -907,11 +907,11 @@ Namespace Elevage.Objets.ControlePerfLait
                     ' AnneeDuree still counts it.
                     If _TauxActiviteAgent <> 0 Then
                         ' Durée théorique d'activité
-                        Dim nbJoursQuotidiens As Integer = mois.NombreJoursOuvres
+                        Dim nbJoursOuvres As Integer = mois.NombreJoursOuvres
                         ' Theoretical time for the month is working days × daily minutes ×
                         ' activity rate, truncated to Integer by CInt. Example: 20 days × 420 (a 7
                         ' h day) × 0.8 gives 6720.
-                        Dim dureeTheorique As New DureeActiviteCL(CInt(nbJoursQuotidiens * _TpsTravailJour * _TauxActiviteAgent))
+                        Dim dureeTheorique As New DureeActiviteCL(CInt(nbJoursOuvres * _TpsTravailJour * _TauxActiviteAgent))
                         ' MoisCourantSansRecul months are always left out whatever the option.
                         ' MoisCourant months are left out only when _SansMoisCourant is set.
                         If mois.Situation <> SituationTemporelle.MoisCourantSansRecul Then
