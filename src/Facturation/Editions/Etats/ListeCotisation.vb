@@ -17,7 +17,7 @@ Namespace Facturation.Editions.Etats
         Private ReadOnly _Bilan As EtatCompteEleveur
         Private ReadOnly _TypCot As TypeCotisation
 
-        'Hauteur d'une ligne
+        'Nombre de lignes par page
         Private Const _MaxLigneParPage As Integer = 24
         ''' <summary>
         ''' Height of the title band; the column header row starts at this y.

@@ -130,7 +130,7 @@ echec:
                     ' Row 1 holds the template header, so the first invoice goes on row 2. If
                     ' every invoice is cancelled, the row stays at 1 and the borders frame only
                     ' the header.
-                    Dim CurrentRows As Integer = 1
+                    Dim currentRow As Integer = 1
 
                     For Each cheptf As FactureCollection In chepts.Values
                         For Each fact As Facture In cheptf
@@ -139,7 +139,7 @@ echec:
                             ' only cancelled invoices still gets a file.
                             If fact.Annule Then Continue For
 
-                            CurrentRows += 1
+                            currentRow += 1
 
                             Dim totalPaye As New Montant
                             Dim totalSolde As New Montant
@@ -174,33 +174,33 @@ echec:
                             ' The leading apostrophe makes Excel store the value as text, which
                             ' keeps leading zeros. Only the first two characters of the holding
                             ' number are written here.
-                            xlsWks.Cells(CurrentRows, 1).Value2 = "'" & ch.NumeroCheptel.ToString.Substring(0, 2)
-                            xlsWks.Cells(CurrentRows, 2).Value2 = "'" & ch.NumeroCheptel.Numero
-                            xlsWks.Cells(CurrentRows, 3).Value2 = (dt.Civilite & " " & dt.Nom).Trim
-                            xlsWks.Cells(CurrentRows, 4).Value2 = dt.Nom
-                            xlsWks.Cells(CurrentRows, 5).Value2 = dt.Adresse1
-                            xlsWks.Cells(CurrentRows, 6).Value2 = dt.Adresse2
-                            xlsWks.Cells(CurrentRows, 7).Value2 = "'" & dt.CodePostal
-                            xlsWks.Cells(CurrentRows, 8).Value2 = dt.Commune
+                            xlsWks.Cells(currentRow, 1).Value2 = "'" & ch.NumeroCheptel.ToString.Substring(0, 2)
+                            xlsWks.Cells(currentRow, 2).Value2 = "'" & ch.NumeroCheptel.Numero
+                            xlsWks.Cells(currentRow, 3).Value2 = (dt.Civilite & " " & dt.Nom).Trim
+                            xlsWks.Cells(currentRow, 4).Value2 = dt.Nom
+                            xlsWks.Cells(currentRow, 5).Value2 = dt.Adresse1
+                            xlsWks.Cells(currentRow, 6).Value2 = dt.Adresse2
+                            xlsWks.Cells(currentRow, 7).Value2 = "'" & dt.CodePostal
+                            xlsWks.Cells(currentRow, 8).Value2 = dt.Commune
 
-                            xlsWks.Cells(CurrentRows, 9).Value2 = fact.Total.HT
-                            xlsWks.Cells(CurrentRows, 9).NumberFormat = "# ##0.00 $"
-                            xlsWks.Cells(CurrentRows, 10).Value2 = fact.Total.Tva
-                            xlsWks.Cells(CurrentRows, 10).NumberFormat = "# ##0.00 $"
-                            xlsWks.Cells(CurrentRows, 11).Value2 = fact.Total.Ttc
-                            xlsWks.Cells(CurrentRows, 11).NumberFormat = "# ##0.00 $"
-                            xlsWks.Cells(CurrentRows, 12).Value2 = totalSolde.HT
-                            xlsWks.Cells(CurrentRows, 12).NumberFormat = "# ##0.00 $"
-                            xlsWks.Cells(CurrentRows, 13).Value2 = totalSolde.Tva
-                            xlsWks.Cells(CurrentRows, 13).NumberFormat = "# ##0.00 $"
-                            xlsWks.Cells(CurrentRows, 14).Value2 = totalSolde.Ttc
-                            xlsWks.Cells(CurrentRows, 14).NumberFormat = "# ##0.00 $"
-                            xlsWks.Cells(CurrentRows, 15).Value2 = totalPaye.HT
-                            xlsWks.Cells(CurrentRows, 15).NumberFormat = "# ##0.00 $"
-                            xlsWks.Cells(CurrentRows, 16).Value2 = totalPaye.Tva
-                            xlsWks.Cells(CurrentRows, 16).NumberFormat = "# ##0.00 $"
-                            xlsWks.Cells(CurrentRows, 17).Value2 = totalPaye.Ttc
-                            xlsWks.Cells(CurrentRows, 17).NumberFormat = "# ##0.00 $"
+                            xlsWks.Cells(currentRow, 9).Value2 = fact.Total.HT
+                            xlsWks.Cells(currentRow, 9).NumberFormat = "# ##0.00 $"
+                            xlsWks.Cells(currentRow, 10).Value2 = fact.Total.Tva
+                            xlsWks.Cells(currentRow, 10).NumberFormat = "# ##0.00 $"
+                            xlsWks.Cells(currentRow, 11).Value2 = fact.Total.Ttc
+                            xlsWks.Cells(currentRow, 11).NumberFormat = "# ##0.00 $"
+                            xlsWks.Cells(currentRow, 12).Value2 = totalSolde.HT
+                            xlsWks.Cells(currentRow, 12).NumberFormat = "# ##0.00 $"
+                            xlsWks.Cells(currentRow, 13).Value2 = totalSolde.Tva
+                            xlsWks.Cells(currentRow, 13).NumberFormat = "# ##0.00 $"
+                            xlsWks.Cells(currentRow, 14).Value2 = totalSolde.Ttc
+                            xlsWks.Cells(currentRow, 14).NumberFormat = "# ##0.00 $"
+                            xlsWks.Cells(currentRow, 15).Value2 = totalPaye.HT
+                            xlsWks.Cells(currentRow, 15).NumberFormat = "# ##0.00 $"
+                            xlsWks.Cells(currentRow, 16).Value2 = totalPaye.Tva
+                            xlsWks.Cells(currentRow, 16).NumberFormat = "# ##0.00 $"
+                            xlsWks.Cells(currentRow, 17).Value2 = totalPaye.Ttc
+                            xlsWks.Cells(currentRow, 17).NumberFormat = "# ##0.00 $"
 
 
                             ' Stays empty when the holding is still active for the invoiced
@@ -227,10 +227,10 @@ echec:
                                 messageInactivite = "Ce cheptel n'est actuellement plus actif au niveau des petits ruminants."
                             End If
 
-                            xlsWks.Cells(CurrentRows, 18).Value2 = messageInactivite
-                            xlsWks.Cells(CurrentRows, 19).Value2 = fact.DateValeur
-                            xlsWks.Cells(CurrentRows, 19).NumberFormat = "dd/mm/yyyy"
-                            xlsWks.Cells(CurrentRows, 20).Value2 = espece
+                            xlsWks.Cells(currentRow, 18).Value2 = messageInactivite
+                            xlsWks.Cells(currentRow, 19).Value2 = fact.DateValeur
+                            xlsWks.Cells(currentRow, 19).NumberFormat = "dd/mm/yyyy"
+                            xlsWks.Cells(currentRow, 20).Value2 = espece
 
                             ' Both numbers are joined with ", ". A single number is written alone,
                             ' and the cell is left empty when neither exists.
@@ -249,12 +249,12 @@ echec:
                                 phones = dt.Telephone2Formatted
                             End If
 
-                            xlsWks.Cells(CurrentRows, 21).Value2 = phones
+                            xlsWks.Cells(currentRow, 21).Value2 = phones
 
                         Next
                     Next
 
-                    Dim plage As ExcelApi.Range = xlsWks.Range(xlsWks.Cells(1, 1), xlsWks.Cells(CurrentRows, 21))
+                    Dim plage As ExcelApi.Range = xlsWks.Range(xlsWks.Cells(1, 1), xlsWks.Cells(currentRow, 21))
                     plage.Borders(ExcelApi.Enums.XlBordersIndex.xlEdgeLeft).LineStyle = ExcelApi.Enums.XlLineStyle.xlContinuous
                     plage.Borders(ExcelApi.Enums.XlBordersIndex.xlEdgeRight).LineStyle = ExcelApi.Enums.XlLineStyle.xlContinuous
                     plage.Borders(ExcelApi.Enums.XlBordersIndex.xlEdgeTop).LineStyle = ExcelApi.Enums.XlLineStyle.xlContinuous
